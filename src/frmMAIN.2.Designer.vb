@@ -1,0 +1,139 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class frmMAIN
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.RotuloCodigo = New System.Windows.Forms.Label()
+        Me.RotuloData = New System.Windows.Forms.Label()
+        Me.RotuloHora = New System.Windows.Forms.Label()
+        Me.RotuloUtente = New System.Windows.Forms.Label()
+        Me.RotuloProxRef = New System.Windows.Forms.Label()
+        Me.RotuloRefActual = New System.Windows.Forms.Label()
+        Me.Dados0 = New System.Windows.Forms.RichTextBox()
+        Me.Dados1 = New System.Windows.Forms.RichTextBox()
+        Me.SuspendLayout()
+        '
+        'RotuloCodigo
+        '
+        Me.RotuloCodigo.AutoSize = True
+        Me.RotuloCodigo.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RotuloCodigo.Location = New System.Drawing.Point(38, 8)
+        Me.RotuloCodigo.Name = "RotuloCodigo"
+        Me.RotuloCodigo.Size = New System.Drawing.Size(61, 20)
+        Me.RotuloCodigo.TabIndex = 0
+        Me.RotuloCodigo.Text = "Código"
+        '
+        'RotuloData
+        '
+        Me.RotuloData.AutoSize = True
+        Me.RotuloData.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RotuloData.Location = New System.Drawing.Point(142, 8)
+        Me.RotuloData.Name = "RotuloData"
+        Me.RotuloData.Size = New System.Drawing.Size(45, 20)
+        Me.RotuloData.TabIndex = 1
+        Me.RotuloData.Text = "Data"
+        '
+        'RotuloHora
+        '
+        Me.RotuloHora.AutoSize = True
+        Me.RotuloHora.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RotuloHora.Location = New System.Drawing.Point(268, 8)
+        Me.RotuloHora.Name = "RotuloHora"
+        Me.RotuloHora.Size = New System.Drawing.Size(46, 20)
+        Me.RotuloHora.TabIndex = 2
+        Me.RotuloHora.Text = "Hora"
+        '
+        'RotuloUtente
+        '
+        Me.RotuloUtente.AutoSize = True
+        Me.RotuloUtente.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RotuloUtente.Location = New System.Drawing.Point(388, 8)
+        Me.RotuloUtente.Name = "RotuloUtente"
+        Me.RotuloUtente.Size = New System.Drawing.Size(58, 20)
+        Me.RotuloUtente.TabIndex = 3
+        Me.RotuloUtente.Text = "Nome "
+        '
+        'RotuloProxRef
+        '
+        Me.RotuloProxRef.AutoSize = True
+        Me.RotuloProxRef.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RotuloProxRef.Location = New System.Drawing.Point(848, 8)
+        Me.RotuloProxRef.Name = "RotuloProxRef"
+        Me.RotuloProxRef.Size = New System.Drawing.Size(135, 20)
+        Me.RotuloProxRef.TabIndex = 4
+        Me.RotuloProxRef.Text = "Próxima refeição"
+        Me.RotuloProxRef.Visible = False
+        '
+        'RotuloRefActual
+        '
+        Me.RotuloRefActual.AutoSize = True
+        Me.RotuloRefActual.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.RotuloRefActual.Location = New System.Drawing.Point(674, 8)
+        Me.RotuloRefActual.Name = "RotuloRefActual"
+        Me.RotuloRefActual.Size = New System.Drawing.Size(125, 20)
+        Me.RotuloRefActual.TabIndex = 5
+        Me.RotuloRefActual.Text = "Refeição actual"
+        Me.RotuloRefActual.Visible = False
+        '
+        'Dados0
+        '
+        Me.Dados0.AccessibleRole = System.Windows.Forms.AccessibleRole.Column
+        Me.Dados0.BackColor = System.Drawing.SystemColors.GradientInactiveCaption
+        Me.Dados0.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Dados0.Location = New System.Drawing.Point(16, 31)
+        Me.Dados0.Name = "Dados0"
+        Me.Dados0.Size = New System.Drawing.Size(600, 391)
+        Me.Dados0.TabIndex = 10
+        Me.Dados0.Text = ""
+        '
+        'Dados1
+        '
+        Me.Dados1.AccessibleRole = System.Windows.Forms.AccessibleRole.Column
+        Me.Dados1.BackColor = System.Drawing.SystemColors.GradientInactiveCaption
+        Me.Dados1.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Dados1.Location = New System.Drawing.Point(622, 31)
+        Me.Dados1.Name = "Dados1"
+        Me.Dados1.Size = New System.Drawing.Size(600, 391)
+        Me.Dados1.TabIndex = 11
+        Me.Dados1.Text = ""
+        '
+        'frmMAIN
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(8.0!, 16.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.BackColor = System.Drawing.SystemColors.Window
+        Me.ClientSize = New System.Drawing.Size(1234, 434)
+        Me.Controls.Add(Me.Dados1)
+        Me.Controls.Add(Me.Dados0)
+        Me.Controls.Add(Me.RotuloRefActual)
+        Me.Controls.Add(Me.RotuloProxRef)
+        Me.Controls.Add(Me.RotuloUtente)
+        Me.Controls.Add(Me.RotuloHora)
+        Me.Controls.Add(Me.RotuloData)
+        Me.Controls.Add(Me.RotuloCodigo)
+        Me.HelpButton = True
+        Me.Name = ""
+        Me.Text = ""
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+End Class

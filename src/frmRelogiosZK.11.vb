@@ -1,0 +1,4 @@
+Partial Public Class frmRelogiosZK
+    Inherits System.Windows.Forms.Form
+
+End Class
