@@ -105,6 +105,24 @@ Module Principal
     Public lngEvento As Long                               'Número do Evento
     Public Const OBJ_PESSOAL As Integer = 40                  'Objecto a recolher do Pessero MDB
     Public Const OBJ_DIGITAIS As Integer = 41                 'Objecto a recolher do Digitais do MDB
+    Public Const PrmEventoRecPon As Integer = 11               'Evento Recolha do ponto
+    Public Const PrmEventoProcPon As Integer = 12              'Evento Processamento do ponto
+    Public Const PrmEventoProcObras As Integer = 13            'Evento Processamento obras
+    Public Const PrmEventoPE As Integer = 14                   'Evento Ponto previsto
+    Public Const PrmEventoRecMar As Integer = 15               'Evento Reprocessamento dos dias dos empregados
+    Public Const PrmEventoVerHI_HF As Integer = 17             'Evento Verificação hora início/fim do dia
+    Public Const PrmEventoFaltasPontoWeb As Integer = 18       'Evento Faltas do ponto Web
+    Public Const PrmEventoExecMde As Integer = 19              'Evento Execução do Cronos MDE
+    Public Const PrmOperaPEvREmGr As Integer = 30              'Operação Processamento do ponto
+    Public Const PrmOperaPEvREmGrAuto As Integer = 31          'Operação Processamento obras
+    Public Const PrmOperaPEvExecGr As Integer = 33             'Operação Execução de eventos em grupo
+    Public Obvolor As String = ""                              'Endereço do serviço Obvolor
+    Public Enum gTipoJustificacao                              'Tipo de justificação
+        Abono = 2
+    End Enum
+    Public Enum Semana                                         'Dias da semana a considerar
+        Todas = -1
+    End Enum
 
     Sub Main()
         Dim I As Integer

@@ -10,13 +10,13 @@ Partial Module Processamento
     Public Function InserirHorasEmpregado(ByVal lngNumeroEmpregado As Long, ByVal varData As Date, _
     ByVal dtDataInicio As Date, ByVal VarDataFim As Date, _
     ByVal dtHoras As Date, ByVal varTipoHora As Integer, _
-    ByVal varCodigoExtra As Integer, ByVal CodigoFalta As Integer, _
-    ByVal intNovo As Integer, ByVal ArredondarPara As Date, _
-    ByVal ArredondarDepoisDe As Date, _
-    ByVal Limite As Date, ByVal blnArredondamentoParcial As Boolean, ByVal intFuncao As Integer, _
-    ByVal strOficina As String, ByVal RegistarErro As Boolean, ByVal FaltouTodoDia As Boolean, _
-    ByVal dtMaximoHoras As Date, ByVal intExtraPeriodoDescanso As Integer, ByVal blnFeriados As Boolean, _
-    ByVal strUnidadeTempo As String, ByVal intSinal As Integer, ByVal lngHorario As Long) As Boolean
+    ByVal varCodigoExtra As Integer, Optional ByVal CodigoFalta As Integer = 0, _
+    Optional ByVal intNovo As Integer = -1, Optional ByVal ArredondarPara As Date = Nothing, _
+    Optional ByVal ArredondarDepoisDe As Date = Nothing, _
+    Optional ByVal Limite As Date = Nothing, Optional ByVal blnArredondamentoParcial As Boolean = False, Optional ByVal intFuncao As Integer = 0, _
+    Optional ByVal strOficina As String = "", Optional ByVal RegistarErro As Boolean = False, Optional ByVal FaltouTodoDia As Boolean = False, _
+    Optional ByVal dtMaximoHoras As Date = Nothing, Optional ByVal intExtraPeriodoDescanso As Integer = 0, Optional ByVal blnFeriados As Boolean = False, _
+    Optional ByVal strUnidadeTempo As String = "0", Optional ByVal intSinal As Integer = 1, Optional ByVal lngHorario As Long = 0) As Boolean
 
         Dim intSeInicio As Integer
         Dim rs2 As DataTable = New DataTable

@@ -113,19 +113,4 @@ TrataErro:
 
     End Function
 
-    ''' <summary>
-    ''' For example, " 12, -3" becomes "12,-3".
-    ''' </summary>
-    Private Function ListaNumerosEmpregado(ByVal strLista As String) As String
-        Dim numeros As New System.Collections.Generic.List(Of String)
-        Dim numero As Long
-        For Each parte As String In strLista.Split(","c)
-            If Not Long.TryParse(parte.Trim(), System.Globalization.NumberStyles.AllowLeadingSign, System.Globalization.CultureInfo.InvariantCulture, numero) Then
-                Err.Raise(5, "OrdemEntrada", "Filtro de empregados inválido: " & strLista)
-            End If
-            numeros.Add(numero.ToString(System.Globalization.CultureInfo.InvariantCulture))
-        Next
-        Return String.Join(",", numeros.ToArray())
-    End Function
-
 End Module

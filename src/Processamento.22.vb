@@ -166,7 +166,7 @@ Partial Module Processamento
                                 If tbAtrasos.Rows(i)("Tipo") = 3 Then
                                     ' For Tipo 3 the stored time is the found record's Horas
                                     ' passed through Arredonda with AtrasoAte.
-                                    dtAtrasada = Arredonda(CDate(tbHorasEmpregadoAux(0)("Horas")), CDate(tbAtrasos.Rows(i)("AtrasoAte")), Date.MinValue)
+                                    dtAtrasada = Arredonda(CDate(tbHorasEmpregadoAux.Rows(0)("Horas")), CDate(tbAtrasos.Rows(i)("AtrasoAte")), Date.MinValue)
                                 End If
                                 CodigoFalta = tbAtrasos.Rows(i)("CodigoFalta")
 

@@ -254,7 +254,7 @@ TrataErro:
             ' With dblAtrasos set, a row is used only while the remaining overtime total still
             ' covers the remaining absence. Otherwise every row is used.
             If IIf(dblAtrasos, dtHorasExtrasTodas >= dtHorasFalta, True) Then
-                dtHorasExtras = SomaHoras(rsCM2(N)("Horas"), Format(dtHorasFalta, "HH:mm"), -1)
+                dtHorasExtras = SomaHoras(rsCM2.Rows(N)("Horas"), Format(dtHorasFalta, "HH:mm"), -1)
                 If dtHorasExtras < Date.MinValue Then
                     ' This branch marks the whole row with the absence code without changing its
                     ' hours. It then lowers both the remaining absence and the remaining total by
@@ -265,27 +265,27 @@ TrataErro:
                                 " WHERE HorasEmpregado.NumeroEmpregado = " & rsCM2.Rows(N)("NumeroEmpregado") & _
                                 " And HorasEmpregado.TipoHora = 2" & _
                                 " And HorasEmpregado.DataInicio = " & strDelimitador & Format(rsCM2.Rows(N)("DataInicio"), "yyyy-MM-dd HH:mm") & strDelimitador) '//ESta linha pode ser re-escrita. Mas nao quero estragar
-                    dtHorasExtrasTodas = DateTimeDif(rsCM2(N)("Horas"), dtHorasExtrasTodas)
-                    dtHorasFalta = DateTimeDif(rsCM2(N)("Horas"), dtHorasFalta)
-                    VarHorasToRemove = SomaHoras(VarHorasToRemove, rsCM2(N)("Horas"), 1)
+                    dtHorasExtrasTodas = DateTimeDif(rsCM2.Rows(N)("Horas"), dtHorasExtrasTodas)
+                    dtHorasFalta = DateTimeDif(rsCM2.Rows(N)("Horas"), dtHorasFalta)
+                    VarHorasToRemove = SomaHoras(VarHorasToRemove, rsCM2.Rows(N)("Horas"), 1)
                     GoTo CO_SegueProximo
                 End If
                 ' The row is split at DataInicio plus the remaining absence. The original row
                 ' keeps the part that offsets the absence, and the rest goes to a new row.
-                vData(1, 1) = SomaHoras(rsCM2(N)("DataInicio"), Format(dtHorasFalta, "HH:mm"), 1)
-                vData(1, 2) = rsCM2(N)("DataFim")
+                vData(1, 1) = SomaHoras(rsCM2.Rows(N)("DataInicio"), Format(dtHorasFalta, "HH:mm"), 1)
+                vData(1, 2) = rsCM2.Rows(N)("DataFim")
                 rsCM3 = LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado" & _
                         " Set DataFim=" & strDelimitador & Format(vData(1, 1), "yyyy-MM-dd HH:mm") & strDelimitador & "," & _
-                            " Horas=" & strDelimitador & "1899-12-30 " & Format(DateTimeDif(dtHorasExtras, rsCM2(N)("Horas")), "HH:mm") & strDelimitador & "," & _
+                            " Horas=" & strDelimitador & "1899-12-30 " & Format(DateTimeDif(dtHorasExtras, rsCM2.Rows(N)("Horas")), "HH:mm") & strDelimitador & "," & _
                             " CodigoFalta=" & intCodigoFalta & _
                         ", JustificacaoExtra=" & intJustificacaoExtra & _
                         " WHERE HorasEmpregado.NumeroEmpregado = " & rsCM2.Rows(N)("NumeroEmpregado") & _
                         " And HorasEmpregado.TipoHora = 2" & _
                         " And HorasEmpregado.DataInicio = " & strDelimitador & Format(rsCM2.Rows(N)("DataInicio"), "yyyy-MM-dd HH:mm") & strDelimitador)
-                VarHorasToRemove = SomaHoras(VarHorasToRemove, DateTimeDif(dtHorasExtras, rsCM2(N)("Horas")), 1)
+                VarHorasToRemove = SomaHoras(VarHorasToRemove, DateTimeDif(dtHorasExtras, rsCM2.Rows(N)("Horas")), 1)
                 ' The remainder row carries CodigoFalta 0 and no justification from this call, so
                 ' it can still offset a later absence.
-                InserirHorasEmpregado(rsCM2(N)("NumeroEmpregado"), rsCM2(N)("Data"), vData(1, 1), vData(1, 2), dtHorasExtras, 2, rsCM2(N)("CodigoExtra"), 0, -1, Date.MinValue, Date.MinValue, Date.MinValue, False, 0, "", False, False, Date.MinValue, intExtraPeriodoDescanso, False, "0", 0, 0)
+                InserirHorasEmpregado(rsCM2.Rows(N)("NumeroEmpregado"), rsCM2.Rows(N)("Data"), vData(1, 1), vData(1, 2), dtHorasExtras, 2, rsCM2.Rows(N)("CodigoExtra"), 0, -1, Date.MinValue, Date.MinValue, Date.MinValue, False, 0, "", False, False, Date.MinValue, intExtraPeriodoDescanso, False, "0", 0, 0)
                 ' Clearing the absence ends the loop, because the While condition needs it above
                 ' Date.MinValue.
                 dtHorasFalta = Nothing

@@ -82,7 +82,7 @@ Partial Module Processamento
                 If CodigoExtra <> 0 Then
                     ' Turns the summed minutes back into a time on the 1899-12-30 base, so 570
                     ' minutes gives 09:30 on that day.
-                    DthorasAFim = DateAdd(DateInterval.Minute, DTHorasEmpregado.Rows(x).Item("Tothoras"), "1899-12-30")
+                    DthorasAFim = DateAdd(DateInterval.Minute, CDbl(DTHorasEmpregado.Rows(x).Item("Tothoras")), CDate("1899-12-30"))
                     ' The day's TipoHora 0 hours are combined with the absence total using flag 1,
                     ' and MinimoHoras with flag -1. The result is the amount written under
                     ' CodigoExtra.

@@ -78,13 +78,13 @@ Partial Module ProcessamentoObras
                     ' meal window.
                     If dblPontoObra Then
                         If DataInicio <= dtEntradaRefeicao And (DataFim > dtEntradaRefeicao And DataFim < dtSaidaRefeicao) Then
-                            If TemPontoEntre(lngNumeroEmpregado, dtEntradaRefeicao, dtSaidaRefeicao) = False Then
+                            If TemPontoEntre(lngNumeroEmpregado, DataInicio, dtEntradaRefeicao, dtSaidaRefeicao) = False Then
                                 dtInicio = dtEntradaRefeicao
                                 dtFim = DataFim
                                 DescontaAlmocoMinimo = True
                             End If
                         ElseIf (DataInicio > dtEntradaRefeicao And DataInicio < dtSaidaRefeicao) And DataFim >= dtSaidaRefeicao Then
-                            If TemPontoEntre(lngNumeroEmpregado, dtEntradaRefeicao, dtSaidaRefeicao) = False Then
+                            If TemPontoEntre(lngNumeroEmpregado, DataInicio, dtEntradaRefeicao, dtSaidaRefeicao) = False Then
                                 dtInicio = DataInicio
                                 dtFim = dtSaidaRefeicao
                                 DescontaAlmocoMinimo = True
@@ -112,7 +112,7 @@ TrataErro:
     End Function
 
 
-    Public Function TemPontoEntre(ByVal lngNumeroEmpregado As Long, ByVal DataHoraIni As Date, _
+    Public Function TemPontoEntre(ByVal lngNumeroEmpregado As Long, ByVal dtData As Date, ByVal DataHoraIni As Date, _
                                   ByVal DataHoraFim As Date, _
                                   Optional ByRef dtPonto As Date = #12:00:00 AM#) As Boolean
         Dim dtsPontoEmpregado As New DataTable

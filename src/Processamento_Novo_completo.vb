@@ -170,7 +170,7 @@ Partial Module Processamento
             strCampo = strCampo & " AND Ponto.Data < " & sp & Format(DateAdd(DateInterval.Day, 1, datae), "yyyy-MM-dd") & sp
             strCampo = strCampo & " And Ponto.Manual <> -1 And Ponto.Manual <> -6 And Ponto.RegistadoPor Is Null"
             lngTotalRecordsAfetados = FastExecNonQuery(strCampo)
-            ProcessamentoObras.ExportardadosparaPonto(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, True)
+            ProcessamentoObras.ExportardadosparaPonto(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae)
             OrdemEntrada(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, lngEvento, strNEmp)
         End If
 

@@ -146,6 +146,18 @@ ImportarDadosAnviz_MDB_err:
     End Function
 
     ''' <summary>
+    ''' Abre o ficheiro Access indicado pelo fornecedor Jet e devolve as linhas do comando Sql.
+    ''' Os erros (ficheiro inexistente, tabela em falta) passam para quem chama.
+    ''' </summary>
+    Function LigaTabelaAccess(ByVal strFicheiroMdb As String, ByVal strSql As String) As DataTable
+        Dim Cx As New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strFicheiroMdb & ";")
+        Dim DA As New System.Data.OleDb.OleDbDataAdapter(strSql, Cx)
+
+        LigaTabelaAccess = New DataTable
+        DA.Fill(LigaTabelaAccess)
+    End Function
+
+    ''' <summary>
     ''' Reassigns Ponto.Data, the workday of each punch, for the employee range or event and the
     ''' period given. It compares each punch's time of day with the schedule's start or end hour and
     ''' the global boundary FronteiraInicioFimDia. Rows must be processed in employee and DataHora

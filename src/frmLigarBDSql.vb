@@ -91,7 +91,7 @@ NaoSair:
       Resume Next
    End Sub
 
-   Public Function LerFicheiroIni(ByVal nomeFicheiro As String, ByVal parametros) As Boolean
+   Public Function LerFicheiroIni(ByVal nomeFicheiro As String, ByVal parametros As String(,)) As Boolean
 
       Dim FileNr As Integer
       Dim strLinha As String

@@ -77,7 +77,7 @@ Partial Public Class frmRelogiosZK
                     InserirRegistoPonto(Str(lngEnrollNumber), dtDataHora, numRelogio, lngAttState, 0, True, True)
                 Case 15 'Gestão de Refeições
                     intAux = lngWorkCode
-                    Refeicoes.GravaTabelaRefeicoesUtente(Str(lngEnrollNumber), dtDataHora, numRelogio, intAux, strMSG, strMSGCronos)
+                    Refeicoes.GravaTabelaRefeicoesUtente(Str(lngEnrollNumber), dtDataHora, numRelogio, intAux, strMSG, strMSGCronos, "")
             End Select
         End If
 

@@ -731,7 +731,7 @@ TrataErro:
     End Function
 
     Public Function StrTran(strOrigem As String, strBusca As String, strSubstituicao As String, _
-            ColunaIni As Integer, Digitos As Integer) As String
+            Optional ColunaIni As Integer = 0, Optional Digitos As Integer = 0) As String
         Dim strResultado As String
         Dim k As Integer
         Dim intPosicaoBusca As Integer

@@ -46,6 +46,20 @@ Namespace LordaVex.DAL.OLEDB
 
         End Function
 
+        Public Shared Function FastExecReaderBaseSql(ByVal SQL As String) As DataTable
+
+            Dim Db As New LigacaoOLEDBBaseSql
+            Dim DT As New DataTable
+            Try
+                Db.DataAdapter.SelectCommand.CommandText = SQL
+                Db.DataAdapter.Fill(DT)
+                Return DT
+            Catch ex As Exception
+                Throw ex
+            End Try
+
+        End Function
+
         Public Shared Function LerDataSet(ByVal Criterio As String) As DataSet
             Dim Cx As OleDbConnection
             Dim DA As OleDbDataAdapter
