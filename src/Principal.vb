@@ -305,9 +305,6 @@ Module Principal
 
         Dim Forms As System.Windows.Forms.Form
         Dim intLinha As Integer                  'Número da linha do programa
-        ' This local hides the module field of the same name, so a number set by /NUMEROEMPREGADO=
-        ' in lerParametros is not seen anywhere in Main2; here it starts at 0.
-        Dim lngNumeroEmpregado As Long
         Dim strObjectoWeb As String
         Dim strMsg As String
         Dim strLocalizacaoFidedigna As String
@@ -609,8 +606,6 @@ Module Principal
             Exit Function
 
         ElseIf IntOperacao = 54 Then
-            ' lngNumeroEmpregado is the Main2 local, which nothing assigns on this path, so the
-            ' web service is asked for employee 0.
             MsgBox("Utilizador: " & lerUtilizador(lngNumeroEmpregado, CronosWeb))
 
         End If
