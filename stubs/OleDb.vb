@@ -663,7 +663,7 @@ Namespace Global.System.Data.OleDb
                     Return If(TypeOf a(1) Is DBNull, a(2), a(1))
                 Case "iif"
                     Return If(Verdade(a(1)), a(2), If(a.Length > 3, a(3), DBNull.Value))
-                Case "date" : Return TextoData(Date.Today)
+                Case "date" : Return If(a.Length > 1, Moldar(a(1), "date"), TextoData(Date.Today))
                 Case "now" : Return TextoData(Date.Now)
             End Select
             If nulo Then Return DBNull.Value
