@@ -5,7 +5,7 @@ Imports WelnoLia.LordaVex.FuncoesWeb
 Partial Public Class frmRelogiosZK
     Inherits System.Windows.Forms.Form
 
-    Private Sub CZKEM1_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInValid As Long, ByVal AttState As Long, ByVal VerifyMethod As Long, ByVal Year As Long, ByVal Month As Long, ByVal Day As Long, ByVal Hour As Long, ByVal Minute As Long, ByVal Second As Long, ByVal WorkCode As Long)
+    Private Sub CZKEM1_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInValid As Long, ByVal AttState As Long, ByVal VerifyMethod As Long, ByVal Year As Long, ByVal Month As Long, ByVal Day As Long, ByVal Hour As Long, ByVal Minute As Long, ByVal Second As Long, ByVal WorkCode As Long) Handles CZKEM1.OnAttTransactionEx
         On Error GoTo ErrorHandler
         Dim blnPontoObra As Boolean, blnWSCronos As Boolean
         Dim IntFim As Long, IntIni As Long

@@ -4,7 +4,7 @@ Imports WelnoLia.LordaVex.FuncoesWeb
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class frmRelogiosZK
     Inherits System.Windows.Forms.Form
-    Public CZKEM1 As New zkemkeeper.CZKEM
+    Public WithEvents CZKEM1 As New zkemkeeper.CZKEM
 
     'Variáveis para o TimeOut da Leitura ver plRecolherPontos
     Public lerRelogioZK_Hide As Boolean
@@ -175,6 +175,101 @@ Partial Public Class frmRelogiosZK
     Friend WithEvents Dados0 As System.Windows.Forms.RichTextBox
     Friend WithEvents Dados1 As System.Windows.Forms.RichTextBox
 
+    ''' <summary>
+    ''' Runs the operation in IntOperacao as the form loads, as frmRelogiosDimep_Load does for the
+    ''' Dimep clocks: 1 and 33 collect punches from each clock in Relogios, 3, 4 and 5 read, send
+    ''' and delete templates, 14 and 15 keep the connection open for online punches and meals, 16,
+    ''' 17 and 18 read, send and delete users; the others do nothing.
+    ''' </summary>
+    Private Sub frmRelogiosZK_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Dim i As Integer
+        Dim nuEnderecos As Long
+        Dim Msg As String = ""
+        Dim MsgNenhum As String = ""
+
+        sair = False
+        Me.Show()
+        dtTime = Now
+
+        If strEndereco = "" And nCom > 0 Then strEndereco = nCom
+
+        If (IntOperacao = 1 Or IntOperacao = 33) And (BaseAccessCronos <> "" Or FicheiroTXT <> "" Or CronosWeb <> "") Then
+            ' An empty address, model or baud column keeps the value of the clock before.
+            Do While Relogios(i, 0) <> ""
+                numRelogio = Relogios(i, 0)
+                If Relogios(i, 1) <> "" Then strEndereco = Relogios(i, 1)
+                If Relogios(i, 2) <> "" Then strModeloRelogio = Relogios(i, 2)
+                If Relogios(i, 3) <> "" Then intBaud_Rate = Relogios(i, 3)
+
+                nuEnderecos = LerRelogioZK(strEndereco, numRelogio, strModeloRelogio, intBaud_Rate, dtDataUltimaRecolha, dblEliminarAposRecolha)
+                If nuEnderecos <= -1 Then
+                    Msg = "Erro na ligação ao relógio nº " & Str(numRelogio)
+                ElseIf nuEnderecos = 0 Then
+                    Msg = "Não existem registos no relógio " & numRelogio & "."
+                Else
+                    Msg = "Recolha de (" & nuEnderecos & ") registo" & IIf(nuEnderecos >= 2, "s", "") & " do relógio " & numRelogio & ", efectuada com sucesso."
+                End If
+                i = i + 1
+
+                If MsgOk = 1 Then MsgBox(Msg, MsgBoxStyle.Information, "Informação")
+                If MsgLog = 1 Then GravaLinha(DirectoriaAplicacao & "\LigacaoEquip.Log", Now & " " & Msg)
+            Loop
+
+        ElseIf IntOperacao = 3 And (BaseAccessCronos <> "" Or FicheiroTXT <> "") And strEndereco <> "" Then
+            nuEnderecos = LerDigitaisRelogioZK(strEndereco, numRelogio, intBaud_Rate)
+            Msg = "Leitura de (" & nuEnderecos & ") " & IIf(nuEnderecos >= 2, "digitais", "digital") & " do relógio " & numRelogio & ", efectuada com sucesso."
+            MsgNenhum = "Nenhuma digital lida do relógio nº "
+
+        ElseIf IntOperacao = 4 And (BaseAccessCronos <> "" Or FicheiroTXT <> "") And strEndereco <> "" Then
+            nuEnderecos = enviarDigitaisRelogioZK(strEndereco, numRelogio, intBaud_Rate)
+            Msg = "Envio de (" & nuEnderecos & ") " & IIf(nuEnderecos >= 2, "digitais", "digital") & " para o relógio " & numRelogio & ", efectuada com sucesso."
+            MsgNenhum = "Nenhuma digital enviada para o relógio nº "
+
+        ElseIf IntOperacao = 5 And (BaseAccessCronos <> "" Or FicheiroTXT <> "") And strEndereco <> "" Then
+            nuEnderecos = EliminarDigitaisRelogioZK(strEndereco, numRelogio, intBaud_Rate)
+            Msg = "(" & nuEnderecos & ") " & IIf(nuEnderecos >= 2, "digitais eliminadas ", "digital eliminada ") & " do relógio " & numRelogio & ", efectuada com sucesso."
+            MsgNenhum = "Nenhuma digital eliminada do relógio nº "
+
+        ElseIf IntOperacao = 14 Or IntOperacao = 15 Then
+            ' The connection stays open: each punch the clock reports runs CZKEM1_OnAttTransactionEx
+            ' until the form is closed.
+            RotuloRefActual.Visible = (IntOperacao = 15)
+            RotuloProxRef.Visible = (IntOperacao = 15)
+            If iniciarComunicacaoRelogioZK(strEndereco, numRelogio, intBaud_Rate) Then
+                CZKEM1.RegEvent(numRelogio, 1)
+            ElseIf MsgOk = 1 Then
+                MsgBox("Erro na ligação ao relógio nº " & Str(numRelogio), MsgBoxStyle.Information, "Informação")
+            End If
+
+        ElseIf IntOperacao = 16 Then
+            nuEnderecos = LerDadosUtilizadorRelogioZK(strEndereco, numRelogio, intBaud_Rate)
+            Msg = "Leitura de dados de (" & nuEnderecos & ") utilizador" & IIf(nuEnderecos >= 2, "es", "") & " lidos do relógio " & numRelogio & ", efectuada com sucesso."
+            MsgNenhum = "Nenhum dado lido do relógio nº "
+
+        ElseIf IntOperacao = 17 Then
+            nuEnderecos = enviarDadosUtilizadorRelogioZK(strEndereco, numRelogio, intBaud_Rate)
+            Msg = "Envio de dados de (" & nuEnderecos & ") utilizador" & IIf(nuEnderecos >= 2, "es", "") & " enviados para o relógio " & numRelogio & ", efectuada com sucesso."
+            MsgNenhum = "Nenhum dado enviado para o relógio nº "
+
+        ElseIf IntOperacao = 18 Then
+            nuEnderecos = EliminarUtilizadorRelogioZK(strEndereco, numRelogio, intBaud_Rate)
+            Msg = "Eliminação de (" & nuEnderecos & ") utilizador" & IIf(nuEnderecos >= 2, "es", "") & "  do relógio " & numRelogio & ", efectuada com sucesso."
+            MsgNenhum = "Nenhum utilizador eliminado do relógio nº "
+        End If
+
+        ' Operations 3 to 5 and 16 to 18: a box only with MsgOk 1, none for other codes (-3, -9).
+        If MsgOk = 1 And MsgNenhum <> "" Then
+            If nuEnderecos > 0 Then
+                MsgBox(Msg, MsgBoxStyle.Information, "Informação")
+            ElseIf nuEnderecos = -1 Then
+                MsgBox("Erro na ligação ao relógio nº " & Str(numRelogio), MsgBoxStyle.Information, "Informação")
+            ElseIf nuEnderecos = -2 Then
+                MsgBox("Erro na ligação da base de dados", MsgBoxStyle.Information, "Informação")
+            ElseIf nuEnderecos = 0 Then
+                MsgBox(MsgNenhum & Str(numRelogio), MsgBoxStyle.Information, "Informação")
+            End If
+        End If
+    End Sub
 
     Public Function LerRelogioZK(ByVal strEndereco As String, ByVal Num_Relogio As Byte, ByVal strModeloRelogio As String, ByVal intBaud_Rate As Int64, ByVal DataUltimaRecolha As Date, ByVal dblEliminar As Boolean) As Int64
 
