@@ -79,7 +79,7 @@ Partial Public Class frmRelogiosZK
                     If intIdRelogio <> 0 Then
                         strNumeroSerie = ""
                         Me.CZKEM1.GetSerialNumber(Num_Relogio, strNumeroSerie)
-                        AlteraCampoTabela("sisConfiguracaoRelogios", "NumeroSerie", strNumeroSerie, "TipoRelogio=" & intIdRelogio)
+                        AlteraCampoTabela("sisConfiguracaoRelogios", "NumeroSerie", "'" & strNumeroSerie & "'", "TipoRelogio=" & intIdRelogio)
                     End If
                 Else
                     ' With no local database, blnFiltraData is True, which bypasses the date test,
