@@ -1,16 +1,25 @@
 ''' <summary>
-''' Relógios ZK: frmRelogiosZK como Main2 o abre. Cada relógio simulado é o ficheiro
-''' ZK_&lt;endereço&gt;.txt da pasta de dados (formato no cabeçalho de stubs/zkemkeeper.vb).
+''' Relógios ZK: frmRelogiosZK como Main2 o abre, pelo programa arrancado como o README indica.
+''' Cada relógio simulado é o ficheiro ZK_&lt;endereço&gt;.txt da pasta (formato em stubs/zkemkeeper.vb).
 ''' </summary>
 Public Class RelogiosZKTestes
 
-    Private Shared Function Opcoes(ByVal strPasta As String) As String
-        Return " /MSGOK=0 /MSGLOG=1 /DIRECTORIAAPLICACAO=" & strPasta
+    ''' <summary>Pasta com a base Access (Cronos.db e cronos.mdw) e o relógio 127.0.0.1.</summary>
+    Private Shared Function Preparar(ByRef strBase As String, ByVal Relogio() As String, ParamArray Instrucoes() As String) As String
+        Dim strPasta As String = NovaPasta()
+        strBase = NovaBaseDados(strPasta, Instrucoes)
+        File.WriteAllText(Path.Combine(strPasta, "cronos.mdw"), "")
+        File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt"), Relogio)
+        Return strPasta
     End Function
 
-    ''' <summary>Corre uma operação que fica aberta (14, 15): junta a linha ao registo do relógio
-    ''' a cada segundo até blnFeito, e termina o programa.</summary>
-    Private Shared Function ExecutarOnline(ByVal strPasta As String, ByVal strArgumentos As String, ByVal strLinha As String, ByVal blnFeito As Func(Of Boolean)) As Boolean
+    Private Shared Function Opcoes(ByVal strPasta As String, ByVal strBase As String) As String
+        Return " /BASEACCESSCRONOS=" & strBase & " /MSGOK=0 /MSGLOG=1 /DIRECTORIAAPLICACAO=" & strPasta
+    End Function
+
+    ''' <summary>Corre uma operação que fica aberta (14, 15): junta a linha ao registo do relógio a
+    ''' cada segundo até strSaida existir, e termina o programa.</summary>
+    Private Shared Function ExecutarOnline(ByVal strPasta As String, ByVal strArgumentos As String, ByVal strLinha As String, ByVal strSaida As String) As Boolean
         Dim Info As New ProcessStartInfo("mono", """" & Programa & """ " & strArgumentos)
         Info.WorkingDirectory = strPasta
         Info.UseShellExecute = False
@@ -20,7 +29,7 @@ Public Class RelogiosZKTestes
                 For i As Integer = 1 To 60
                     File.AppendAllText(Path.Combine(strPasta, "ZK_127.0.0.1.txt"), strLinha & vbLf)
                     System.Threading.Thread.Sleep(1000)
-                    If blnFeito() Then Return True
+                    If File.Exists(strSaida) Then Return True
                 Next
                 Return False
             Finally
@@ -30,23 +39,25 @@ Public Class RelogiosZKTestes
     End Function
 
     <Fact>
-    Public Sub RecolhaDeDoisRelogiosParaFicheiroApagaORegistoEAssinalaORelogioSemLigacao()
-        Dim strPasta As String = NovaPasta()
+    Public Sub RecolhaDeDoisRelogiosGravaPontoEFicheiroApagaORegistoEAssinalaORelogioSemLigacao()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {"DEVICE|SN0001", "LOG|5|1|0|2026-03-02 08:01:10|0", "LOG|7|15|1|2026-03-02 17:30:05|3"},
+            "INSERT INTO sisConfiguracaoGeral (Codigo, DataUltimaRecolha, LerNumerosNaoIdentificados) VALUES (1, '2026-01-01', -1)",
+            "INSERT INTO sisConfiguracaoRelogios (TipoRelogio, Relogio) VALUES (1, 1)")
+        File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.2.txt"), {"DEVICE|SN0002", "LOG|0012|1|0|2026-03-03 09:00:00|4"})
         Dim strSaida As String = Path.Combine(strPasta, "Registos.txt")
-        File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt"), {"LOG|5|1|0|2026-03-02 08:01:10|0", "LOG|7|15|1|2026-03-02 17:30:05|3"})
-        File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.2.txt"), {"LOG|0012|1|0|2026-03-03 09:00:00|4"})
 
-        Assert.Equal(0, Executar(strPasta, "/OPERACAO=1 /RELOGIO=ZK_P;ZK_C /IP=127.0.0.1;127.0.0.2;127.0.0.9 /NUMRELOGIO=1;2;3 /APAGAR=1 /FICHEIROTXT=" & strSaida & Opcoes(strPasta)))
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=1 /RELOGIO=ZK_P;ZK_C /IP=127.0.0.1;127.0.0.2;127.0.0.9 /NUMRELOGIO=1;2;3 /IDRELOGIO=1 /APAGAR=1 /FICHEIROTXT=" & strSaida & Opcoes(strPasta, strBase)))
 
+        Assert.Equal({"5|2026-03-02 08:01:00|1|0", "7|2026-03-02 17:30:00|1|1", "12|2026-03-03 09:00:00|2|0"},
+                     Consultar(strBase, "SELECT NumeroEmpregado, DataHora, Relogio, Funcao FROM Ponto ORDER BY DataHora"))
+        Assert.Equal({"SN0002"}, Consultar(strBase, "SELECT NumeroSerie FROM sisConfiguracaoRelogios"))
         Dim Linhas() As String = File.ReadAllLines(strSaida)
         Assert.Equal(3, Linhas.Length)
-        Assert.StartsWith("1,5,", Linhas(0))
-        Assert.Contains("08:01:10", Linhas(0))
         Assert.StartsWith("1,7,", Linhas(1))
         Assert.EndsWith(",1,3, 15", Linhas(1))
-        Assert.StartsWith("2,12,", Linhas(2))
-        Assert.Empty(File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt")))
-        Assert.Empty(File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.2.txt")))
+        Assert.Equal({"DEVICE|SN0001"}, File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt")))
+        Assert.Equal({"DEVICE|SN0002"}, File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.2.txt")))
         Dim strLog As String = File.ReadAllText(Path.Combine(strPasta, "LigacaoEquip.Log"))
         Assert.Contains("Recolha de (2) registos do relógio 1, efectuada com sucesso.", strLog)
         Assert.Contains("Recolha de (1) registo do relógio 2, efectuada com sucesso.", strLog)
@@ -59,9 +70,22 @@ Public Class RelogiosZKTestes
         Dim strSaida As String = Path.Combine(strPasta, "Utilizadores.txt")
         File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt"), {"USER|5|Ana|1234|0|1|123456|1|", "USER|7|Rui||14|0|777|2|"})
 
-        Assert.Equal(0, Executar(strPasta, "/OPERACAO=16 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & strSaida & Opcoes(strPasta)))
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=16 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & strSaida & " /MSGOK=0 /DIRECTORIAAPLICACAO=" & strPasta))
 
         Assert.Equal({"1,5,Ana,0,True,123456", "1,7,Rui,14,False,777"}, File.ReadAllLines(strSaida))
+    End Sub
+
+    <Fact>
+    Public Sub EnviarUtilizadoresDaBaseComCartoes()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {"DEVICE|SN0001"},
+            "INSERT INTO Objectos VALUES (1, 40, 'Ana'), (2, 40, 'Rui')",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome, IdObjecto, Processar) VALUES (5, 'Ana Silva', 1, -1), (7, 'Rui Costa', 2, -1)",
+            "INSERT INTO ConversaoNumCartaoNumEmp (NumeroCartaoPonto, NumeroEmpregado, CodigoCartao, SenhaRelogio, TipoUtilizador, Activo, GrupoHorarioAcesso, HorariosAcesso) VALUES (105, 5, '123456', '99', 0, -1, 2, '1:2'), (7, 7, NULL, NULL, 14, 0, NULL, NULL)")
+
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=17 /RELOGIO=ZK /IP=127.0.0.1 /NUMRELOGIO=1" & Opcoes(strPasta, strBase)))
+
+        Assert.Equal({"DEVICE|SN0001", "USER|105|Ana|99|0|1|123456|2|1:2", "USER|7|Rui||14|0||1|"}, File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt")))
     End Sub
 
     <Fact>
@@ -71,21 +95,47 @@ Public Class RelogiosZKTestes
         File.WriteAllLines(strRelogio, {"USER|5|Ana||0|1||1|", "FP|5|0|1|TPL5", "USER|7|Rui||0|1||1|"})
         File.WriteAllLines(Path.Combine(strPasta, "Apagar.txt"), {"1,5"})
 
-        Assert.Equal(0, Executar(strPasta, "/OPERACAO=18 /RELOGIO=ZK /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & Path.Combine(strPasta, "Apagar.txt") & Opcoes(strPasta)))
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=18 /RELOGIO=ZK /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & Path.Combine(strPasta, "Apagar.txt") & " /MSGOK=0 /DIRECTORIAAPLICACAO=" & strPasta))
 
         Assert.Equal({"USER|7|Rui||0|1||1|"}, File.ReadAllLines(strRelogio))
     End Sub
 
     <Fact>
-    Public Sub PontoOnlineRegistaCadaMarcacaoDoRelogio()
-        Dim strPasta As String = NovaPasta()
-        Dim strSaida As String = Path.Combine(strPasta, "Online.txt")
-        File.WriteAllText(Path.Combine(strPasta, "ZK_127.0.0.1.txt"), "")
+    Public Sub DigitaisLidasParaABaseEnviadasParaOutroRelogioEEliminadas()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {"DEVICE|SN0001|Ver 6.60", "USER|5|Ana||0|1||1|", "USER|7|Rui||0|1||1|", "FP|5|0|1|TPLANA0", "FP|5|1|1|TPLANA1", "FP|7|0|1|TPLRUI0"})
+        Dim strNovo As String = Path.Combine(strPasta, "ZK_127.0.0.2.txt")
+        File.WriteAllLines(strNovo, {"DEVICE|SN0002|Ver 6.60"})
 
-        Assert.True(ExecutarOnline(strPasta, "/OPERACAO=14 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & strSaida & Opcoes(strPasta),
-                                   "LOG|5|1|0|2026-03-02 08:01:10|0", Function() File.Exists(strSaida)))
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=3 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1" & Opcoes(strPasta, strBase)))
+        Assert.Equal({"5|11|TPLANA0", "5|12|TPLANA1", "7|11|TPLRUI0"}, Consultar(strBase, "SELECT NumeroEmpregado, Contador, Memo FROM ObjectosImagens INNER JOIN Pessoal ON Pessoal.IdObjecto = ObjectosImagens.IdObjecto WHERE TipoImagem = 41 ORDER BY NumeroEmpregado, Contador"))
 
-        Assert.StartsWith("1,5,02-03-2026 08:01:10,0,checkIn,1,0", File.ReadAllLines(strSaida)(0))
+        Consultar(strBase, "UPDATE Pessoal SET Processar = -1")
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=4 /RELOGIO=ZK_C /IP=127.0.0.2 /NUMRELOGIO=1" & Opcoes(strPasta, strBase)))
+        Assert.Equal({"DEVICE|SN0002|Ver 6.60", "USER|5|Ana||0|1||1|", "FP|5|0|1|TPLANA0", "FP|5|1|1|TPLANA1", "USER|7|Rui||0|1||1|", "FP|7|0|1|TPLRUI0"}, File.ReadAllLines(strNovo))
+
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=5 /RELOGIO=ZK_C /IP=127.0.0.2 /NUMRELOGIO=1" & Opcoes(strPasta, strBase)))
+        Assert.Equal({"DEVICE|SN0002|Ver 6.60", "USER|5|Ana||0|1||1|", "USER|7|Rui||0|1||1|"}, File.ReadAllLines(strNovo))
+    End Sub
+
+    <Fact>
+    Public Sub PontoERefeicaoOnlineRegistamCadaMarcacaoDoRelogio()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {},
+            "INSERT INTO sisConfiguracaoGeral (Codigo) VALUES (1)",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome, TipoEmpregado) VALUES (5, 'Ana', 1)",
+            "INSERT INTO ConversaoNumCartaoNumEmp (NumeroCartaoPonto, NumeroEmpregado) VALUES (5, 5)",
+            "INSERT INTO FixaTipoEmpregados VALUES (1, 0, 0, -1, 0, 0, 0)",
+            "INSERT INTO Refeicoes VALUES (3, 'Bacalhau', 2)")
+        Dim strArgumentos As String = " /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & Path.Combine(strPasta, "Online") & Opcoes(strPasta, strBase)
+
+        Assert.True(ExecutarOnline(strPasta, "/OPERACAO=14" & strArgumentos, "LOG|5|1|0|2026-03-02 08:01:10|0", Path.Combine(strPasta, "Online")))
+        Assert.StartsWith("1,5,02-03-2026 08:01:10,0,checkIn,1,0", File.ReadAllLines(Path.Combine(strPasta, "Online"))(0))
+        Assert.Equal("5|2026-03-02 08:01:00|1", Consultar(strBase, "SELECT NumeroEmpregado, DataHora, Relogio FROM Ponto")(0))
+
+        File.Delete(Path.Combine(strPasta, "Online"))
+        Assert.True(ExecutarOnline(strPasta, "/OPERACAO=15" & strArgumentos, "LOG|5|1|0|2026-03-02 12:31:00|3", Path.Combine(strPasta, "Online")))
+        Assert.Equal("5|2|3|1", Consultar(strBase, "SELECT NumeroEmpregado, TipoRefeicao, Refeicao, Relogio FROM RefeicoesUtente")(0))
     End Sub
 
 End Class
