@@ -82,7 +82,10 @@ CREATE TABLE DiasProcEmpregado (
 
 CREATE TABLE DiasProcessamento (
     Dia DATETIME,
-    DiadeSemana INTEGER
+    FronteiraInicioFimDia DATETIME,
+    DiadeSemana INTEGER,
+    Ano INTEGER,
+    Mes INTEGER
 );
 
 CREATE TABLE ErrosImportacaoExportacao (
@@ -342,6 +345,8 @@ CREATE TABLE HorasEmpregado (
     JustificacaoExtra INTEGER,
     CodigoSubsidio INTEGER,
     Validado BOOLEAN,
+    Importado BOOLEAN,
+    kmViaturaPropria REAL,
     UnidadeTempo TEXT,
     OficinaHorario TEXT,
     Emissor INTEGER,

@@ -516,11 +516,11 @@ Partial Module Processamento
                                 End If
 
                                 If CDate(Format(datHorasCalc, "HH:mm")) = #00:00:00# Then
-                                    strSql = "Delete From FROM HorasEmpregado "
+                                    strSql = "Delete FROM HorasEmpregado "
                                     strSql = strSql & " WHERE HorasEmpregado.TipoHora = 1 AND HorasEmpregado.CodigoFalta Is Null"
                                     strSql = strSql & " AND HorasEmpregado.NumeroEmpregado = " & Str(tbHorasEmp.Rows(intQuantidadeRegs)("NumeroEmpregado"))
                                     strSql = strSql & " And HorasEmpregado.DataInicio = " & strQuery & Format(tbHorasEmp.Rows(intQuantidadeRegs)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & strQuery
-                                    lngRegistosAfectados = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("")
+                                    lngRegistosAfectados = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(strSql)
                                 Else
                                     ' TipoFalta 4 with compensation type 1 leaves the record
                                     ' uncoded.

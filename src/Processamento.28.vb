@@ -228,14 +228,13 @@ TrataErro:
             If dtDataAux < dtDataIni Then dtDataAux = dtDataIni
             ' Only overtime rows (TipoHora 2 or 3) with no JustificacaoExtra are affected, so
             ' justified extras keep their code.
-            strSql = "SELECT Update HorasEmpregado Set CodigoExtra=" & Rst.Rows(i)("AjudasCusto") _
+            strSql = "Update HorasEmpregado Set CodigoExtra=" & Rst.Rows(i)("AjudasCusto") _
                      & " WHERE HorasEmpregado.JustificacaoExtra Is Null And HorasEmpregado.TipoHora In (2,3)" _
                      & " AND HorasEmpregado.NumeroEmpregado >= " & EmpregadoIni _
                      & " AND HorasEmpregado.NumeroEmpregado <= " & EmpregadoFim _
                      & " AND HorasEmpregado.CodigoExtra = " & Rst.Rows(i)("Escalao") _
                      & " AND HorasEmpregado.Data >= " & STRDELIM & Format(dtDataAux, "yyyy-MM-dd") & STRDELIM _
-                     & " AND HorasEmpregado.Data <= " & STRDELIM & Format(dtDataFim, "yyyy-MM-dd") & STRDELIM _
-                     & " ORDER BY HorasEmpregado.NumeroEmpregado, HorasEmpregado.DataInicio"
+                     & " AND HorasEmpregado.Data <= " & STRDELIM & Format(dtDataFim, "yyyy-MM-dd") & STRDELIM
             Rst1 = ligacao.FastExecReader(strSql)
         Next
         Rst.Clear()

@@ -380,7 +380,8 @@ Namespace Global.System.Data.OleDb
             Return s = "(" OrElse s = ")" OrElse s = "," OrElse s = ";" OrElse Comparacoes.Contains(s) OrElse Chaves.Contains(s)
         End Function
 
-        ' True/False, dbo., DELETE without FROM, SET T.Campo=, TOP n (also in subqueries) -> LIMIT n.
+        ' True/False, dbo., DELETE without FROM, SET T.Campo=, UPDATE T ... FROM T, TOP n (also in
+        ' subqueries) -> LIMIT n.
         Private Shared Sub Declaracoes(ByVal t As List(Of String))
             Dim uniao As Boolean = t.Exists(Function(x) String.Equals(x, "union", StringComparison.OrdinalIgnoreCase))
             Dim i As Integer = 0
@@ -419,6 +420,8 @@ Namespace Global.System.Data.OleDb
                         alvo = nivel = 0 AndAlso t(j) = ","
                         j += 1
                     End While
+                    ' T-SQL "UPDATE T SET ... FROM T WHERE": that FROM names the target itself.
+                    If i > 0 AndAlso Igual(t, j, "from") AndAlso Igual(t, j + 1, t(i - 1)) AndAlso (j + 2 = t.Count OrElse Igual(t, j + 2, "where")) Then t.RemoveRange(j, 2)
                 ElseIf Igual(t, i, "top") AndAlso i + 1 < t.Count AndAlso (Igual(t, i - 1, "select") OrElse Igual(t, i - 1, "distinct") OrElse Igual(t, i - 1, "all")) Then
                     Dim quantos As String = t(i + 1)
                     Dim tirar As Integer = 2
@@ -534,7 +537,8 @@ Namespace Global.System.Data.OleDb
 
         ' Reads every row, then types each column from its declared type (DATETIME -> Date,
         ' INTEGER -> Integer/Long, BOOLEAN -> Boolean, REAL -> Double, TEXT -> String) or, for an
-        ' expression, from its values (a stored-form date text -> Date).
+        ' expression, from its values (a stored-form date text -> Date; date texts beside numbers,
+        ' as a UNION of a date column and 0 gives, -> Date with the numbers as day numbers).
         Friend Shared Function Carregar(ByVal rd As SqliteDataReader, ByVal dt As DataTable) As Integer
             Dim n As Integer = rd.FieldCount
             If n = 0 Then Return 0
@@ -623,7 +627,6 @@ Namespace Global.System.Data.OleDb
                     inteiros = False
                     If datas Then datas = CStr(x).Length >= 10 AndAlso CStr(x)(4) = "-"c AndAlso LerData(CStr(x), False).HasValue
                 Else
-                    datas = False
                     Dim d As Double = Convert.ToDouble(x, Inv)
                     If d <> Math.Floor(d) Then inteiros = False
                     If d > Integer.MaxValue OrElse d < Integer.MinValue Then grandes = True
