@@ -1,0 +1,171 @@
+''' <summary>
+''' Reprocessamento dos dias (operação 52) e processamento do ponto (operação 30) sobre a base SQLite,
+''' pelo caminho SQL Server (/BASESQLCRONOS=Cronos.db /SERVIDOR=localhost).
+''' </summary>
+Public Class ProcessamentoTestes
+
+    Private Const Zero As String = "'1899-12-30 00:00:00'"
+
+    ' Os campos do módulo como lerParametros os deixa para /BASESQLCRONOS=Cronos.db /SERVIDOR=localhost /MSGOK=0.
+    Private Sub Preparar(ByVal strPasta As String, ByVal intOperacao As Integer)
+        ChDir(strPasta)
+        Principal.DirectoriaAplicacao = strPasta
+        Principal.BaseAccessCronos = ""
+        Principal.BaseSqlCronos = "Cronos.db"
+        Principal.strServidor = "localhost"
+        Principal.MsgOk = 0
+        Principal.lngEvento = 0
+        Principal.strFiltroEntrada = ""
+        Principal.IntOperacao = intOperacao
+    End Sub
+
+    Private Shared Function Dia(ByVal d As Date, ByVal strHora As String) As String
+        Return "'" & Format(d, "yyyy-MM-dd") & " " & strHora & ":00'"
+    End Function
+
+    ' Horário 1 nos dias da semana dados: 09:00-13:00 e 14:00-18:00 normais (mínimo do dia 08:00 no
+    ' primeiro período), 18:00-22:00 extra do escalão 1 e 22:00-24:00 do escalão 2; um mês aberto de
+    ' dtInicio a um mês depois de hoje e os empregados dados com esse horário.
+    Private Shared Function Horario(ByVal dtInicio As Date, ByVal Empregados() As Integer, ParamArray Dias() As Date) As List(Of String)
+        Dim Linhas As New List(Of String) From {
+            "INSERT INTO sisConfiguracaoGeral (Codigo, FronteiraInicioFimDia, ArredondamentoParcialObras, ArredondamentoParcial) VALUES (1, '1899-12-30 05:00:00', 0, 0)",
+            "INSERT INTO MesesAberturaFecho (Ano, Mes, DataInicio, DataFim, Situacao) VALUES (" & Year(Today) & ", " & Month(Today) & ", " & Dia(dtInicio, "00:00") & ", " & Dia(Today.AddMonths(1), "00:00") & ", 1)",
+            "INSERT INTO Faltas (CodigoFalta, Descricao, TipoFalta) VALUES (11, 'Falta por omissão', 11)",
+            "INSERT INTO EspecialidadesEscaloes (Escalao, LimiteInferiorTempoExtra) VALUES (1, " & Zero & "), (2, " & Zero & ")",
+            "INSERT INTO Horarios (Horario, Descricao, TipoHorario, HorasSemanais, ToleranciaDia, ToleranciaAnularTempos, AnularTempDuranteRefeicao, TipoCompensacao) VALUES (1, 'Normal', 1, 40, " & Zero & ", " & Zero & ", 0, 0)",
+            "INSERT INTO HorariosTiposPeriodos (TipoPeriodo, TipoHoras, Descanso) VALUES (1, 0, 0), (2, 1, 0), (3, 2, 0)"}
+        For Each d As Date In Dias
+            Dim intDia As Integer = Weekday(d)
+            Linhas.Add("INSERT INTO FixaDiasSemana (Dia, Seg, Ter, Qua, Qui, Sex, Sab, Dom) VALUES (" & intDia & String.Concat(Enumerable.Range(2, 7).Select(Function(k) ", " & If(k Mod 7 = intDia Mod 7, intDia.ToString(), "NULL"))) & ")")
+            For Each p As String() In {({"1", "09:00", "13:00", "08:00"}), ({"1", "14:00", "18:00", "00:00"}), ({"2", "18:00", "22:00", "00:00"}), ({"3", "22:00", "23:59", "00:00"})}
+                Linhas.Add("INSERT INTO HorariosPeriodos (Horario, TipoPeriodo, DiaDeSemana, DiaInicio, HoraInicio, DiaFim, HoraFim, FlexInicio, ToleranciaInicio, FlexFim, ToleranciaFim, MinimoHoras, MaximoHoras) VALUES (1, " & p(0) & ", " & intDia & ", 0, '1899-12-30 " & p(1) & ":00', 0, '1899-12-30 " & p(2) & ":00', " & Zero & ", " & Zero & ", " & Zero & ", " & Zero & ", '1899-12-30 " & p(3) & ":00', " & Zero & ")")
+            Next
+        Next
+        For Each intEmpregado As Integer In Empregados
+            Linhas.Add("INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (" & intEmpregado & ", 'Empregado " & intEmpregado & "')")
+            Linhas.Add("INSERT INTO HorarioEmpregado (NumeroEmpregado, Data, DataVigor, Horario) VALUES (" & intEmpregado & ", '2020-01-01 00:00:00', '2020-01-01 00:00:00', 1)")
+        Next
+        Return Linhas
+    End Function
+
+    Private Shared Function Picagens(ByVal intEmpregado As Integer, ByVal d As Date, ParamArray Horas() As String) As String
+        Return "INSERT INTO Ponto (NumeroEmpregado, Data, DataHora, DataHoraHorario, Relogio) VALUES " &
+            String.Join(", ", Horas.Select(Function(h) "(" & intEmpregado & ", " & Dia(d, "00:00") & ", " & Dia(d, h) & ", " & Dia(d, h) & ", 1)"))
+    End Function
+
+    ' Processa o ponto como Main2 o chama na operação 30 e devolve as horas (sem os saldos, tipo 4).
+    Private Function Processar(ByVal strPasta As String, ByVal strBase As String) As List(Of String)
+        Preparar(strPasta, 30)
+        Assert.True(Processamento.ProcessamentoPonto(False, 0, 0, #12:00:00 AM#, Now, 0, ""))
+        Assert.False(File.Exists(Path.Combine(strPasta, "ErrosWS.txt")))
+        Assert.Equal({"0"}, Consultar(strBase, "SELECT Count(*) FROM Pessoal WHERE Processar <> 0"))
+        Return Consultar(strBase, "SELECT NumeroEmpregado, TipoHora, date(Data), time(DataInicio), time(DataFim), time(Horas), CodigoFalta, CodigoExtra FROM HorasEmpregado WHERE TipoHora <> 4 ORDER BY NumeroEmpregado, Data, TipoHora, DataInicio")
+    End Function
+
+    <Fact>
+    Public Sub Operacao52PreencheOsDiasDosEmpregadosComHorario()
+        Dim strPasta As String = NovaPasta()
+        Dim strBase As String = NovaBaseDados(strPasta,
+            "INSERT INTO sisConfiguracaoGeral (Codigo, FronteiraInicioFimDia, ProcessamentoVesperaFeriado) VALUES (1, '1899-12-30 05:00:00', 0)",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome, CentroCusto) VALUES (1, 'Ana', 'A'), (2, 'Bruno', NULL), (3, 'Carla sem horário', NULL)",
+            "INSERT INTO Horarios (Horario, Descricao, TipoHorario) VALUES (1, 'Semana', 1), (2, 'Sábado', 1)",
+            "INSERT INTO HorariosPeriodos (Horario, TipoPeriodo, DiaDeSemana, HoraInicio, HoraFim) VALUES (1, 1, 2, '1899-12-30 09:00:00', '1899-12-30 13:00:00'), (1, 1, 3, '1899-12-30 09:00:00', '1899-12-30 13:00:00'), (2, 1, 7, '1899-12-30 09:00:00', '1899-12-30 13:00:00')",
+            "INSERT INTO HorarioEmpregado (NumeroEmpregado, Data, DataVigor, Horario) VALUES (1, '2026-01-01 00:00:00', '2026-01-01 00:00:00', 1), (2, '2026-03-01 00:00:00', '2026-03-01 00:00:00', 1), (2, '2026-03-04 00:00:00', '2026-03-04 00:00:00', 2)",
+            "INSERT INTO FeriadosNacionais (Data, ZonaTerritorial, Descricao) VALUES ('2026-03-04 00:00:00', '*', 'Feriado')",
+            "INSERT INTO DiasProcessamento (Dia) VALUES ('2026-03-02 00:00:00'), ('2026-03-03 00:00:00'), ('2026-03-04 00:00:00'), ('2026-03-05 00:00:00')")
+        Preparar(strPasta, 52)
+
+        Principal.Main2({""}, "")
+
+        ' Segunda 2, terça 3, feriado -1, quinta 5; o horário do dia de trabalho só onde o horário tem
+        ' períodos nesse dia; o empregado 3, sem horário, fica sem dias.
+        Assert.Equal({
+            "1|2026-03-02 00:00:00|2|1|1|1899-12-30 05:00:00|A",
+            "1|2026-03-03 00:00:00|3|1|1|1899-12-30 05:00:00|A",
+            "1|2026-03-04 00:00:00|-1|1|0|1899-12-30 05:00:00|A",
+            "1|2026-03-05 00:00:00|5|1|0|1899-12-30 05:00:00|A",
+            "2|2026-03-02 00:00:00|2|1|1|1899-12-30 05:00:00|",
+            "2|2026-03-03 00:00:00|3|1|1|1899-12-30 05:00:00|",
+            "2|2026-03-04 00:00:00|-1|2|0|1899-12-30 05:00:00|",
+            "2|2026-03-05 00:00:00|5|2|0|1899-12-30 05:00:00|"},
+            Consultar(strBase, "SELECT NumeroEmpregado, Inicio, DiadeSemana, Horario, HorarioDiaTrabalho, FronteiraInicioFimDia, CentroCusto FROM DiasProcEmpregado ORDER BY NumeroEmpregado, Inicio"))
+        Assert.False(File.Exists(Path.Combine(strPasta, "WelnoLia.Ini")))
+    End Sub
+
+    <Fact>
+    Public Sub Operacao30CalculaHorasNormaisFaltasEExtras()
+        Dim d1 As Date = Today.AddDays(-2), d2 As Date = Today.AddDays(-1)
+        Dim strPasta As String = NovaPasta()
+        Dim Dados As List(Of String) = Horario(d1, {1, 2}, d1, d2)
+        Dados.Add(Picagens(1, d1, "09:00", "13:00", "14:00", "18:00"))
+        Dados.Add(Picagens(1, d2, "09:00", "13:00", "14:00"))
+        Dados.Add(Picagens(2, d1, "09:00", "13:00"))
+        Dados.Add(Picagens(2, d2, "09:00", "13:00", "14:00", "20:00"))
+        Dim strBase As String = NovaBaseDados(strPasta, Dados.ToArray())
+
+        Dim a As String = Format(d1, "yyyy-MM-dd"), b As String = Format(d2, "yyyy-MM-dd")
+        ' Dia completo; com picagens ímpares só conta o par fechado e a tarde fica em falta; manhã só:
+        ' falta da tarde com o código por omissão; saída às 20:00: duas horas extra do escalão 1.
+        Assert.Equal({
+            "1|0|" & a & "|00:00:00|00:00:00|08:00:00||",
+            "1|0|" & b & "|00:00:00|00:00:00|04:00:00||",
+            "1|1|" & b & "|14:00:00|18:00:00|04:00:00|11|",
+            "2|0|" & a & "|00:00:00|00:00:00|04:00:00||",
+            "2|1|" & a & "|14:00:00|18:00:00|04:00:00|11|",
+            "2|0|" & b & "|00:00:00|00:00:00|10:00:00||",
+            "2|2|" & b & "|18:00:00|20:00:00|02:00:00||1"},
+            Processar(strPasta, strBase))
+    End Sub
+
+    <Fact>
+    Public Sub FaltasDentroDaToleranciaNaoContamEAsOutrasSaoArredondadas()
+        Dim d As Date = Today.AddDays(-1)
+        Dim strPasta As String = NovaPasta()
+        Dim Dados As List(Of String) = Horario(d, {1, 2, 3}, d)
+        Dados.Add("UPDATE Horarios SET ToleranciaDia = '1899-12-30 00:10:00'")
+        Dados.Add("UPDATE sisConfiguracaoGeral SET ArredondarFaltasPara = '1899-12-30 00:15:00', ArredondarFaltasDepoisDe = '1899-12-30 00:05:00'")
+        Dados.Add(Picagens(1, d, "09:00", "13:00", "14:00", "17:52"))
+        Dados.Add(Picagens(2, d, "09:00", "13:00", "14:00", "17:48"))
+        Dados.Add(Picagens(3, d, "09:00", "13:00", "14:00", "17:38"))
+        Dim strBase As String = NovaBaseDados(strPasta, Dados.ToArray())
+
+        Dim s As String = Format(d, "yyyy-MM-dd")
+        ' 00:08 cabe na tolerância de 00:10; 00:12 passa-a e sobe a 00:15; 00:22 passa de 00:15 mais
+        ' de 00:05 e sobe a 00:30.
+        Assert.Equal({
+            "1|0|" & s & "|00:00:00|00:00:00|07:52:00||",
+            "2|0|" & s & "|00:00:00|00:00:00|07:48:00||",
+            "2|1|" & s & "|17:48:00|18:00:00|00:15:00|11|",
+            "3|0|" & s & "|00:00:00|00:00:00|07:38:00||",
+            "3|1|" & s & "|17:38:00|18:00:00|00:30:00|11|"},
+            Processar(strPasta, strBase))
+    End Sub
+
+    <Fact>
+    Public Sub CodigosDeFaltaEDeExtraVemDoHorarioEDosAtrasos()
+        Dim d As Date = Today.AddDays(-1)
+        Dim strPasta As String = NovaPasta()
+        Dim Dados As List(Of String) = Horario(d, {1, 2, 3}, d)
+        Dados.Add("UPDATE HorariosPeriodos SET CodigoFalta = 12 WHERE TipoPeriodo = 1")
+        Dados.Add("UPDATE Horarios SET AtrasosGrupo = 1")
+        Dados.Add("INSERT INTO Faltas (CodigoFalta, Descricao, TipoFalta) VALUES (12, 'Falta ao dia', 1), (13, 'Atraso', 1)")
+        Dados.Add("INSERT INTO Atrasos (Grupo, CodigoFalta, Activo, Periodo, Tipo, AtrasoDe, AtrasoAte) VALUES (1, 13, -1, 0, 0, " & Zero & ", '1899-12-30 00:30:00')")
+        Dados.Add(Picagens(1, d, "09:00", "13:00", "14:00", "23:00"))
+        Dados.Add(Picagens(2, d, "09:20", "13:00", "14:00", "18:00"))
+        Dim strBase As String = NovaBaseDados(strPasta, Dados.ToArray())
+
+        Dim s As String = Format(d, "yyyy-MM-dd")
+        ' Extras pelo escalão de cada período; o atraso de 20 minutos com o código da regra de atrasos;
+        ' o dia inteiro em falta com o código do período do horário.
+        Assert.Equal({
+            "1|0|" & s & "|00:00:00|00:00:00|13:00:00||",
+            "1|2|" & s & "|18:00:00|22:00:00|04:00:00||1",
+            "1|2|" & s & "|22:00:00|23:00:00|01:00:00||2",
+            "2|0|" & s & "|00:00:00|00:00:00|07:40:00||",
+            "2|1|" & s & "|09:00:00|09:20:00|00:20:00|13|",
+            "3|0|" & s & "|00:00:00|00:00:00|00:00:00||",
+            "3|1|" & s & "|14:00:00|18:00:00|08:00:00|12|"},
+            Processar(strPasta, strBase))
+    End Sub
+
+End Class
