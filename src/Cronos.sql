@@ -505,6 +505,14 @@ CREATE TABLE Ponto (
     RegistadoEm DATETIME
 );
 
+-- Ponto is related to Pessoal: a punch of an employee not in Pessoal is refused (the program
+-- adds "N/Definido" employees first, or writes the punch to Backup.txt).
+CREATE TRIGGER PontoPessoal BEFORE INSERT ON Ponto
+WHEN NOT EXISTS (SELECT 1 FROM Pessoal WHERE Pessoal.NumeroEmpregado = NEW.NumeroEmpregado)
+BEGIN
+    SELECT RAISE(ABORT, 'É necessário um registo relacionado na tabela ''Pessoal''.');
+END;
+
 CREATE TABLE PontoObras (
     NumeroEmpregado INTEGER,
     Data DATETIME,

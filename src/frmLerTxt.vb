@@ -160,7 +160,7 @@ LerTxt_2:
 SaidaLerTXT:
     End Sub
 
-    Function LerPontoFicheiroTxt(strFicheiroTXT As String, ByVal lngNumeroEmpregadoIni As Long, ByVal lngNumeroEmpregadoFim As Long, ByVal dtDataIni As DateTime, ByVal dtDataFim As DateTime, ByVal LerNumerosNaoIdentificados As Boolean, ByVal LerSemFiltrarData As Boolean, ByVal dtDataUltimaRecolha As Date, ByVal BaseCronosLigada As Boolean, ByVal LigacaoWebOk As Boolean, ByVal ModuloObras As Boolean) As String
+    Function LerPontoFicheiroTxt(strFicheiroTXT As String, ByRef lngNumeroEmpregadoIni As Long, ByRef lngNumeroEmpregadoFim As Long, ByRef dtDataIni As DateTime, ByRef dtDataFim As DateTime, ByVal LerNumerosNaoIdentificados As Boolean, ByVal LerSemFiltrarData As Boolean, ByVal dtDataUltimaRecolha As Date, ByVal BaseCronosLigada As Boolean, ByVal LigacaoWebOk As Boolean, ByVal ModuloObras As Boolean) As String
         Dim intFileNo As Integer
         Dim strLinha As String
         Dim strLinhaPonto As String
