@@ -7,6 +7,8 @@ Public Class ExportacaoTestes
         Dim strDia As String = Format(dtDia, "yyyy-MM-dd")
         Dim strPasta As String = NovaPasta()
         Dim strBase As String = NovaBaseDados(strPasta,
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (5, 'Ana')",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (7, 'Rui')",
             "INSERT INTO Ponto (NumeroEmpregado, Data, DataHora) VALUES (5, '" & strDia & " 00:00:00', '" & strDia & " 08:30:00')",
             "INSERT INTO Ponto (NumeroEmpregado, Data, DataHora) VALUES (7, '" & strDia & " 00:00:00', '" & strDia & " 09:00:00')",
             "INSERT INTO Ponto (NumeroEmpregado, Data, DataHora) VALUES (5, '2020-01-02 00:00:00', '2020-01-02 08:00:00')",
