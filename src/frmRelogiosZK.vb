@@ -237,8 +237,6 @@ Partial Public Class frmRelogiosZK
             RotuloProxRef.Visible = (IntOperacao = 15)
             If iniciarComunicacaoRelogioZK(strEndereco, numRelogio, intBaud_Rate) Then
                 CZKEM1.RegEvent(numRelogio, 1)
-            ElseIf MsgOk = 1 Then
-                MsgBox("Erro na ligação ao relógio nº " & Str(numRelogio), MsgBoxStyle.Information, "Informação")
             End If
 
         ElseIf IntOperacao = 16 Then
