@@ -74,13 +74,17 @@ Public Module Ajuda
         Return Linhas
     End Function
 
-    ''' <summary>Arranca o serviço web de substituição (stubs/CronosWeb) sobre a base e devolve o endereço.</summary>
-    Public Function IniciarServico(ByVal strBase As String, ByRef Servico As Process) As String
+    ''' <summary>Uma porta livre em 127.0.0.1.</summary>
+    Public Function PortaLivre() As Integer
         Dim Escuta As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Escuta.Start()
-        Dim intPorta As Integer = CType(Escuta.LocalEndpoint, Net.IPEndPoint).Port
+        PortaLivre = CType(Escuta.LocalEndpoint, Net.IPEndPoint).Port
         Escuta.Stop()
-        Dim strEndereco As String = "http://127.0.0.1:" & intPorta
+    End Function
+
+    ''' <summary>Arranca o serviço web de substituição (stubs/CronosWeb) sobre a base e devolve o endereço.</summary>
+    Public Function IniciarServico(ByVal strBase As String, ByRef Servico As Process) As String
+        Dim strEndereco As String = "http://127.0.0.1:" & PortaLivre()
         Dim Info As New ProcessStartInfo("mono", """" & Path.Combine(Raiz, "stubs", "CronosWeb", "bin", "Debug", "net48", "CronosWeb.exe") & """ """ & strBase & """ " & strEndereco & "/")
         Info.UseShellExecute = False
         Info.RedirectStandardOutput = True

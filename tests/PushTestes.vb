@@ -8,10 +8,7 @@ Public Class PushTestes
             "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (5, 'Ana')")
         Dim Servico As Process = Nothing
         Dim strCronosWeb As String = IniciarServico(strBase, Servico)
-        Dim Escuta As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        Escuta.Start()
-        Dim strEndereco As String = "127.0.0.1:" & CType(Escuta.LocalEndpoint, Net.IPEndPoint).Port
-        Escuta.Stop()
+        Dim strEndereco As String = "127.0.0.1:" & PortaLivre()
         Dim Info As New ProcessStartInfo("mono", """" & Programa & """ /OPERACAO=1 /RELOGIO=ZK_PUSH /IP=" & strEndereco & " /MSGOK=0 /DIRECTORIAAPLICACAO=" & strPasta & " /CRONOSWEB=" & strCronosWeb & " /FICHEIROTXT=" & Path.Combine(strPasta, "Registos.txt"))
         Info.WorkingDirectory = strPasta
         Info.UseShellExecute = False
