@@ -632,6 +632,7 @@ CREATE TABLE sisConfiguracaoRelogios (
     NumeroSerie TEXT,
     EnderecoIP TEXT,
     Versao INTEGER,
+    VersaoFirmware TEXT,
     SincronizarHora INTEGER,
     DataUltimaRecolha DATETIME,
     GrupoHorarioAcesso INTEGER,

@@ -85,7 +85,7 @@ Partial Public Class frmRelogiosZK
                 ' The firmware string read here chooses the template-reading path further down.
                 RetornoOK = CZKEM1.GetFirmwareVersion(Num_Relogio, StrFirmware)
                 If intIdRelogio <> 0 Then
-                    FuncoesWeb.AlteraCampoTabela("sisConfiguracaoRelogios", "VersaoFirmware", StrFirmware, "TipoRelogio=" & intIdRelogio)
+                    FuncoesWeb.AlteraCampoTabela("sisConfiguracaoRelogios", "VersaoFirmware", "'" & StrFirmware & "'", "TipoRelogio=" & intIdRelogio)
                 End If
 
                 Ok = False
