@@ -1329,7 +1329,7 @@ SQLBaseCronos:
                         End If
                         If FicheiroWebOk Then
                             On Error GoTo LerPontoServCom_Net_Err2
-                            ligacao = objCronosWeb.InserirPonto(lngCodigoCartaoPassado, Format(dtDataHora, "yyyy-MM-dd HH:mm"), intEmissor, lngNumeroRelogio)
+                            ligacao = objCronosWeb.InserirPonto(lngCodigoCartaoAnt, Format(dtDataHoraAnterior, "yyyy-MM-dd HH:mm"), intEmissorAnterior, lngNumeroRelogio)
                             On Error GoTo LerPontoServCom_Net_Err
                         End If
 

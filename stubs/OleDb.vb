@@ -90,6 +90,7 @@ Namespace Global.System.Data.OleDb
         Friend PastaTexto As String          ' Jet text driver: the folder of the files
         Private _Aberta As Boolean
         Private Shared _Registadas As Boolean
+        Private _Colunas As Dictionary(Of String, Boolean)   ' column name -> declared date/time in some table
 
         Public Sub New()
         End Sub
@@ -136,8 +137,28 @@ Namespace Global.System.Data.OleDb
             If Sqlite IsNot Nothing Then Sqlite.Dispose()
             Sqlite = Nothing
             PastaTexto = Nothing
+            _Colunas = Nothing
             _Aberta = False
         End Sub
+
+        ' True for a column that the file declares, in every table that has it, as not date/time.
+        Friend Function ColunaTexto(ByVal nome As String) As Boolean
+            If _Colunas Is Nothing Then
+                _Colunas = New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
+                Using c As SqliteCommand = Sqlite.CreateCommand()
+                    c.CommandText = "SELECT p.name, p.type FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type = 'table'"
+                    Using rd As SqliteDataReader = c.ExecuteReader()
+                        While rd.Read()
+                            Dim data As Boolean = False
+                            _Colunas.TryGetValue(rd.GetString(0), data)
+                            _Colunas(rd.GetString(0)) = data OrElse SqlJet.Categoria(rd.GetString(1)) = "D"c
+                        End While
+                    End Using
+                End Using
+            End If
+            Dim eData As Boolean
+            Return _Colunas.TryGetValue(nome.Trim("["c, "]"c, """"c), eData) AndAlso Not eData
+        End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Close()
@@ -191,7 +212,7 @@ Namespace Global.System.Data.OleDb
         Private Function Comando() As SqliteCommand
             If Connection Is Nothing OrElse Connection.Sqlite Is Nothing Then Throw New InvalidOperationException("O comando precisa de uma ligação aberta.")
             Dim c As SqliteCommand = Connection.Sqlite.CreateCommand()
-            c.CommandText = SqlJet.Traduzir(CommandText)
+            c.CommandText = SqlJet.Traduzir(CommandText, AddressOf Connection.ColunaTexto)
             For i As Integer = 0 To Parameters.Count - 1
                 c.Parameters.AddWithValue("@p" & (i + 1), SqlJet.ValorParametro(Parameters(i).Value))
             Next
@@ -324,8 +345,9 @@ Namespace Global.System.Data.OleDb
         End Function
 
 
-        Friend Shared Function Traduzir(ByVal sql As String) As String
+        Friend Shared Function Traduzir(ByVal sql As String, ByVal texto As Func(Of String, Boolean)) As String
             Dim t As List(Of String) = Separar(If(sql, ""))
+            Literais(t, texto)
             Declaracoes(t)
             ChamadasFuncoes(t)
             Somas(t)
@@ -344,9 +366,7 @@ Namespace Global.System.Data.OleDb
             For Each m As Match In Fichas.Matches(sql)
                 Dim s As String = m.Value
                 If Char.IsWhiteSpace(s(0)) Then Continue For
-                If s(0) = "'"c Then
-                    s = LiteralNormalizado(s)
-                ElseIf s(0) = "#"c AndAlso s.Length > 2 AndAlso LerData(s.Substring(1, s.Length - 2), True).HasValue Then
+                If s(0) = "#"c AndAlso s.Length > 2 AndAlso LerData(s.Substring(1, s.Length - 2), True).HasValue Then
                     s = "'" & TextoData(LerData(s.Substring(1, s.Length - 2), True).Value) & "'"
                 ElseIf s = "?" Then
                     nParam += 1
@@ -356,6 +376,34 @@ Namespace Global.System.Data.OleDb
             Next
             Return t
         End Function
+
+        ' Each 'text' that reads as a date in the stored form, except where it goes into (INSERT ... (a, b)
+        ' VALUES (...)) or is compared with a column for which texto is True: that text stays as written.
+        Private Shared Sub Literais(ByVal t As List(Of String), ByVal texto As Func(Of String, Boolean))
+            Dim colunas As New List(Of String), nivel As Integer = -1, posicao As Integer = 0
+            For i As Integer = 0 To t.Count - 1
+                If Igual(t, i, "values") AndAlso i > 0 AndAlso t(i - 1) = ")" Then
+                    Dim ini As Integer = Par(t, i - 1, -1)
+                    colunas = t.GetRange(ini + 1, i - ini - 2).Where(Function(x) x <> ",").ToList()
+                    nivel = 0
+                ElseIf nivel >= 0 AndAlso t(i) = "(" Then
+                    nivel += 1
+                    If nivel = 1 Then posicao = 0
+                ElseIf nivel >= 0 AndAlso t(i) = ")" Then
+                    nivel -= 1
+                ElseIf nivel = 1 AndAlso t(i) = "," Then
+                    posicao += 1
+                ElseIf nivel = 0 AndAlso t(i) <> "," Then
+                    nivel = -1
+                End If
+                If t(i)(0) <> "'"c Then Continue For
+                Dim coluna As String = ""
+                If nivel = 1 AndAlso posicao < colunas.Count Then coluna = colunas(posicao)
+                If i >= 2 AndAlso (Comparacoes.Contains(t(i - 1)) OrElse Igual(t, i - 1, "like")) AndAlso EhNome(t(i - 2)) Then coluna = t(i - 2)
+                If i + 2 < t.Count AndAlso Comparacoes.Contains(t(i + 1)) AndAlso EhNome(t(i + 2)) Then coluna = t(i + 2)
+                If coluna = "" OrElse Not texto(UltimaParte(coluna)) Then t(i) = LiteralNormalizado(t(i))
+            Next
+        End Sub
 
         Private Shared Function EhNome(ByVal s As String) As Boolean
             Return s.Length > 0 AndAlso (Char.IsLetter(s(0)) OrElse s(0) = "_"c OrElse s(0) = "["c OrElse s(0) = """"c)
@@ -582,7 +630,7 @@ Namespace Global.System.Data.OleDb
             Return linhas.Count
         End Function
 
-        Private Shared Function Categoria(ByVal declarado As String) As Char
+        Friend Shared Function Categoria(ByVal declarado As String) As Char
             Dim d As String = If(declarado, "").ToUpperInvariant()
             If d.Contains("DATE") OrElse d.Contains("TIME") Then Return "D"c
             If d.Contains("BOOL") OrElse d = "BIT" OrElse d = "YESNO" Then Return "B"c

@@ -88,7 +88,7 @@ Public Class ImportacaoPontoTestes
     End Sub
 
     <Fact>
-    Public Sub TabelaColetaDaBaseSqlParaPontoDaBaseAccessDesdeAUltimaRecolha()
+    Public Sub TabelaColetaDaBaseSqlParaPontoDaBaseAccessEDoServicoWebDesdeAUltimaRecolha()
         Dim strPasta As String = NovaPasta()
         Dim strBase As String = NovaBaseDados(strPasta,
             "INSERT INTO sisConfiguracaoGeral (Codigo, Aplicacao, DataUltimaRecolha) VALUES (1, 'Cronos', '2026-03-01')",
@@ -109,6 +109,22 @@ Public Class ImportacaoPontoTestes
         Assert.Equal({"5|2026-03-02 08:00:00|3", "7|2026-03-02 08:05:00|3", "5|2026-03-02 17:10:00|4"},
                      Consultar(strBase, "SELECT NumeroEmpregado, DataHora, Relogio FROM Ponto ORDER BY DataHora"))
         Assert.Equal({"2026-03-02 00:00:00"}, Consultar(strBase, "SELECT DataUltimaRecolha FROM sisConfiguracaoGeral"))
+
+        ' Pelo serviço web: cada registo chega uma vez
+        Dim strWeb As String = NovaBaseDados(NovaPasta(),
+            "INSERT INTO sisConfiguracaoGeral (Codigo, Aplicacao, DataUltimaRecolha) VALUES (1, 'Cronos', '2026-03-01')",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (5, 'Ana'), (7, 'Rui')",
+            "INSERT INTO ConversaoNumCartaoNumEmp (NumeroCartaoPonto, NumeroEmpregado) VALUES (1007, 7)")
+        Dim Servico As Process = Nothing
+        Dim strServico As String = IniciarServico(strWeb, Servico) & "/cw"
+        Try
+            Abrir(strPasta, 20, "/CRONOSWEB=" & strServico, "/BASESQL=Servidor/Cronos.db", "/SERVIDOR=localhost", "/IDRELOGIO=3")
+        Finally
+            Servico.Kill()
+        End Try
+
+        Assert.Equal({"5|2026-03-02 08:00:00|3", "7|2026-03-02 08:05:00|3", "5|2026-03-02 17:10:00|4"},
+                     Consultar(strWeb, "SELECT NumeroEmpregado, DataHora, Relogio FROM Ponto ORDER BY DataHora"))
     End Sub
 
 End Class

@@ -76,16 +76,21 @@ Public Class RelogiosZKTestes
     End Sub
 
     <Fact>
-    Public Sub EnviarUtilizadoresDaBaseComCartoes()
+    Public Sub UtilizadoresLidosParaABaseComHorariosDeAcessoEEnviadosComCartoes()
         Dim strBase As String = ""
         Dim strPasta As String = Preparar(strBase, {"DEVICE|SN0001"},
             "INSERT INTO Objectos VALUES (1, 40, 'Ana'), (2, 40, 'Rui')",
             "INSERT INTO Pessoal (NumeroEmpregado, Nome, IdObjecto, Processar) VALUES (5, 'Ana Silva', 1, -1), (7, 'Rui Costa', 2, -1)",
             "INSERT INTO ConversaoNumCartaoNumEmp (NumeroCartaoPonto, NumeroEmpregado, CodigoCartao, SenhaRelogio, TipoUtilizador, Activo, GrupoHorarioAcesso, HorariosAcesso) VALUES (105, 5, '123456', '99', 0, -1, 2, '1:2'), (7, 7, NULL, NULL, 14, 0, NULL, NULL)")
+        File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.2.txt"), {"DEVICE|SN0002", "USER|9|Eva||0|1||3|2:4"})
 
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=16 /RELOGIO=ZK /IP=127.0.0.2 /NUMRELOGIO=1" & Opcoes(strPasta, strBase)))
+        Assert.Equal({"9|3|2:4"}, Consultar(strBase, "SELECT NumeroEmpregado, GrupoHorarioAcesso, HorariosAcesso FROM ConversaoNumCartaoNumEmp WHERE NumeroEmpregado = 9"))
+
+        Consultar(strBase, "UPDATE Pessoal SET Processar = -1")
         Assert.Equal(0, Executar(strPasta, "/OPERACAO=17 /RELOGIO=ZK /IP=127.0.0.1 /NUMRELOGIO=1" & Opcoes(strPasta, strBase)))
 
-        Assert.Equal({"DEVICE|SN0001", "USER|105|Ana|99|0|1|123456|2|1:2", "USER|7|Rui||14|0||1|"}, File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt")))
+        Assert.Equal({"DEVICE|SN0001", "USER|105|Ana|99|0|1|123456|2|1:2", "USER|7|Rui||14|0||1|", "USER|9|Eva||0|1||3|2:4"}, File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt")))
     End Sub
 
     <Fact>
