@@ -377,7 +377,7 @@ Namespace Global.System.Data.OleDb
             Return t
         End Function
 
-        ' Each 'text' that reads as a date in the stored form, except where it goes into (INSERT ... (a, b)
+        ' Puts each 'text' that reads as a date in the stored form, except where it goes into (INSERT ... (a, b)
         ' VALUES (...)) or is compared with a column for which texto is True: that text stays as written.
         Private Shared Sub Literais(ByVal t As List(Of String), ByVal texto As Func(Of String, Boolean))
             Dim colunas As New List(Of String), nivel As Integer = -1, posicao As Integer = 0
