@@ -140,7 +140,7 @@ Erro2:
         Resume Next
     End Sub
 	
-    Function LerPontoFicheiroTxt(ByVal strFicheiroTXT As String, ByVal lngNumeroEmpregadoIni As Long, ByVal lngNumeroEmpregadoFim As Long, ByVal dtDataIni As Date, ByVal dtDataFim As Date, ByVal LerNumerosNaoIdentificados As Boolean, ByVal LerSemFiltrarData As Boolean, ByVal dtDataUltimaRecolha As Date, ByVal BaseCronosLigada As Boolean, ByVal LigacaoWebOk As Boolean, ByVal ModuloObras As Boolean) As String
+    Function LerPontoFicheiroTxt(ByVal strFicheiroTXT As String, ByRef lngNumeroEmpregadoIni As Long, ByRef lngNumeroEmpregadoFim As Long, ByRef dtDataIni As Date, ByRef dtDataFim As Date, ByVal LerNumerosNaoIdentificados As Boolean, ByVal LerSemFiltrarData As Boolean, ByVal dtDataUltimaRecolha As Date, ByVal BaseCronosLigada As Boolean, ByVal LigacaoWebOk As Boolean, ByVal ModuloObras As Boolean) As String
         On Error GoTo Erro
         Dim strRet As String
         Dim Linha() As String
@@ -342,6 +342,7 @@ Erro2:
                     End If
                     If LigacaoWebOk = True And lngNumeroEmpregado > 0 And dtDataHora >= dtDataUltimaRecolha Then
                         Z = 10
+                        RetWS = ""
                         If ModuloObras = True And lngEmpregadoAnterior > 0 And ((Val(strNumeroTransaccao) > 0) And lngNumeroEmpregado = Val(strNumeroTransaccao)) And RetornoObras <> "" Then
                             If lngNumeroEmpregado = Val(strNumeroTransaccao) Then
                                 lngNumeroEmpregado = lngEmpregadoAnterior
@@ -543,7 +544,7 @@ Erro2:
                     strSqlUpdate = "Update " & strTabelaDestino & " Set " & strCamposUpdate & " Where " & strCamposPesquisa
                 End If
 
-                If UCase(fileName.Split(".")(1)) = "CSV" Then
+                If UCase(System.IO.Path.GetExtension(fileName)) = ".CSV" Then
                     registos = ImportarficheiroCSV(fileName, strSqlInsert, strSqlPesquisa, strSqlUpdate, strTabelaDestino, strCamposInsert, strCamposValores)
                 End If
             End If
@@ -695,6 +696,7 @@ errors:
                 End If
                 If Msg = "" Then
                     'Grava TabelaDestino
+                    Resultado = 0
                     Resultado1 = Funcoes.GravarDadosTabelaWeb(strTabelaDestino, strCampos, strValoresfinal, CronosWeb)
                     If Resultado1 = "Ok" Then
                         Resultado = 1
@@ -708,7 +710,10 @@ errors:
         ImportarficheiroCSV = numeroTabelasgravadas
         Exit Function
 Erro:
+        ErroImp = Err.Description
         On Error Resume Next
+        GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " ImportarficheiroCSV " & strNomeFicheiro & " " & ErroImp)
+        ImportarficheiroCSV = numeroTabelasgravadas
     End Function
 	
     Function LerLinhaTxt1(ByVal strLinha As String, ByVal strConfiguracaoLinha1 As String, ByVal FichSeparador As String)
@@ -742,6 +747,7 @@ Erro:
             LerLinhaTxt1 = Config
         ElseIf FichSeparador <> "" Then
             LerLinhaTxt1 = Split(strLinha, ",")
+            If UBound(LerLinhaTxt1) = 0 Then LerLinhaTxt1 = Split(strLinha, FichSeparador)
             Dim lngUBound As Integer = UBound(LerLinhaTxt1)
             If lngUBound = 0 Then
                 'Separador , ou ;
@@ -982,7 +988,7 @@ proximo_evento:
                 End If
                 If terminar_registo = True Then
                     AlteraCampoTabela("FixaTiposEventos", "UltimaExecucao", "'" & Format(Now, "yyyy-MM-dd HH:mm") & "'", "TipoEvento=" & Res.Rows(i)("TipoEvento")) 'actualiza a ultima execução
-                    Res = LigacaoFastOLEDB.FastExecReader("Delete From sisEventos Where Contador=" & Res.Rows(i)("Evento"))
+                    LigacaoFastOLEDB.FastExecNonQuery("Delete From sisEventos Where Contador=" & Res.Rows(i)("Evento"))
                 End If
                 i = i + 1
             Loop
@@ -1023,7 +1029,7 @@ Error_Handler:
             If Dir(DirectoriaAplicacao & "\WelnoLia.Ini") = "WelnoLia.Ini" Then
                 Kill(DirectoriaAplicacao & "\WelnoLia.Ini")
             End If
-            Call Form_Unload(0)
+            System.Windows.Forms.Application.Exit()
         End If
         Exit Sub
 Erro:
