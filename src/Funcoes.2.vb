@@ -383,7 +383,7 @@ Err_Renamed:
 
     End Sub
 
-    Public Function verHorarioEmpregadoData(ByVal lngNumeroEmpregado As Long, ByVal dtData As Date, ByVal dtProximaDataVigor As Date, ByRef intHorarioDiaTrabalho As Integer, ByRef intDiaSemana As Integer, ByVal blnVariosHorariosporDia As Boolean, ByRef intHorario2 As Integer, ByRef intHorario3 As Integer) As Integer
+    Public Function verHorarioEmpregadoData(ByVal lngNumeroEmpregado As Long, ByVal dtData As Date, ByRef dtProximaDataVigor As Date, ByRef intHorarioDiaTrabalho As Integer, ByRef intDiaSemana As Integer, ByVal blnVariosHorariosporDia As Boolean, ByRef intHorario2 As Integer, ByRef intHorario3 As Integer) As Integer
 
         Dim intRet, i As Integer
         Dim RsHExec As DataTable
@@ -672,7 +672,8 @@ ErrHandler:
         On Error GoTo ErrHandler
 
         ' The result is True when that day holds any punch marked Manual -1 or -6.
-        tsql = " SELECT Ponto.NumeroEmpregado, Ponto.DataHoraHorario FROM Ponto WHERE (Ponto.Manual = -1 Or Ponto.Manual = -6) And Ponto.NumeroEmpregado = " & lngNumeroEmpregado & " And Ponto.Data = '" & Format(dtData, "yyyy-MM-dd") & "'"
+        Dim strPlica As String = IIf(BaseSqlCronos <> "", "'", "#")
+        tsql = " SELECT Ponto.NumeroEmpregado, Ponto.DataHoraHorario FROM Ponto WHERE (Ponto.Manual = -1 Or Ponto.Manual = -6) And Ponto.NumeroEmpregado = " & lngNumeroEmpregado & " And Ponto.Data = " & strPlica & Format(dtData, "yyyy-MM-dd") & strPlica
 
         rstPnt = DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(tsql)
 
