@@ -22,7 +22,7 @@ Module Funcoes
         lngNumeroEmpregado = strCodigoCartao
         If LordaVex.FuncoesWeb.NumeroCartaoEmpregado(lngNumeroEmpregado, False) = True Then
             strCampos(0, 0) = "ID"
-            strCampos(0, 1) = LordaVex.FuncoesWeb.ProximoNumero("ID", "Picagem", 1, "", 0, 1)
+            strCampos(0, 1) = LordaVex.FuncoesWeb.ProximoNumero("ID", "PessoalLogin", 1, "", 0, 1)
             strCampos(1, 0) = "NumeroEmpregado"
             strCampos(1, 1) = lngNumeroEmpregado
             strCampos(2, 0) = "ComputadorOrigem"
@@ -401,7 +401,7 @@ TrataErro:
     ''' period that contains dtData. The return value is the schedule number, or 0 when none is
     ''' found.
     ''' </summary>
-    Public Function verHorarioEmpregadoData(ByVal lngNumeroEmpregado As Long, ByVal dtData As Date, ByVal dtProximaDataVigor As Date, ByRef intHorarioDiaTrabalho As Integer, ByRef intDiaSemana As Integer, ByVal blnVariosHorariosporDia As Boolean, ByRef intHorario2 As Integer, ByRef intHorario3 As Integer) As Integer
+    Public Function verHorarioEmpregadoData(ByVal lngNumeroEmpregado As Long, ByVal dtData As Date, ByRef dtProximaDataVigor As Date, ByRef intHorarioDiaTrabalho As Integer, ByRef intDiaSemana As Integer, ByVal blnVariosHorariosporDia As Boolean, ByRef intHorario2 As Integer, ByRef intHorario3 As Integer) As Integer
         Dim Tabela As New DataTable
         Dim dtDataOriginal As Date
         Dim Tabela2 As New DataTable
@@ -671,7 +671,7 @@ TrataErro:
         strSql = " SELECT Ponto.NumeroEmpregado, Ponto.DataHoraHorario" & _
                  " FROM Ponto" & _
                  " WHERE (Ponto.Manual = -1 Or Ponto.Manual = -6) And Ponto.NumeroEmpregado = " & lngNumeroEmpregado & _
-                 " And Ponto.Data = '" & Format(dtData, "yyyy-MM-dd") & "'"
+                 " And Ponto.Data = " & IIf(BaseSqlCronos <> "", "'", "#") & Format(dtData, "yyyy-MM-dd") & IIf(BaseSqlCronos <> "", "'", "#")
         Tabela = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(strSql)
         If Tabela.Rows.Count <> 0 Then
             TemPontoManual = True
