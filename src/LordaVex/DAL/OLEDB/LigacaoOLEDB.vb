@@ -114,7 +114,7 @@ Namespace LordaVex.DAL.OLEDB
 
             Exit Sub
 ErrorHandler:
-
+            Throw Err.GetException()
         End Sub
 
 
