@@ -106,8 +106,8 @@ Namespace LordaVex.DAL.OLEDB
 #Region "Construtor"
 
         Public Sub New()
-            ' Any error in the constructor jumps to EHConstructor and returns normally, so members
-            ' after the failing step stay Nothing.
+            ' Any error in the constructor jumps to EHConstructor, which passes it on to the
+            ' caller.
             On Error GoTo EHConstructor
 
             ' If the server or database is empty, ConnectionString keeps its current value and the
@@ -152,7 +152,7 @@ Namespace LordaVex.DAL.OLEDB
             Exit Sub
 
 EHConstructor:
-
+            Throw Err.GetException()
         End Sub
 
 #End Region
