@@ -97,6 +97,7 @@ ErrorHandler:
         Dim IncHoras As Date
         IncHoras = Horas
         Dim Negativo As Date
+        If Horas < dttp Then IncHoras = dttp.Add(dttp - Horas) : Negativo = IncHoras
         Dim Mnt As String
         Dim Hr As String
         Mnt = ""
@@ -107,7 +108,7 @@ ErrorHandler:
             Mnt = ""
         End If
 
-        If Horas < CDate(#12:00:00 AM#) Then
+        If Horas < dttp Then
             strSomaHoras = (DateDiff("h", dttp, Negativo) & ":" & Mnt & CStr(DateAndTime.Minute(IncHoras)))
             strSomaHoras = "-" & strSomaHoras
         ElseIf Horas <> CDate(#12:00:00 AM#) Then
@@ -260,7 +261,7 @@ ErrorHandler:
             InserirRegistoPonto = "Ok"
 
         Catch ex As Exception
-            InserirRegistoPonto = ErrorToString(1)
+            InserirRegistoPonto = ex.Message
         End Try
     End Function
 
@@ -358,7 +359,7 @@ ErrorHandler:
                     Case 0 'char
                         If Left(strValorAnt, 1) <> "'" Then strValorAnt = "'" & strValorAnt & "'"
                     Case 1 '*
-                        If InStr(strValorAnt, "*") > 0 Then strValorAnt = "'" & strValorAnt & "'"
+                        If InStr(strValorAnt, "*") > 0 Or InStr(strValorAnt, "%") > 0 Then strValorAnt = "'" & strValorAnt & "'"
                     Case 2 'date
                         If Left(strValorAnt, 1) = "=" Then
                             strValorAnt = calcularValor(strValorAnt)
@@ -371,7 +372,7 @@ ErrorHandler:
                     strWhere = strWhere & strAux & rs.Rows(Numero - 1)("Parenteses1") & " " & rs.Rows(Numero - 1)("Campo") & " "
                     If strValorAnt = "Null" And rs.Rows(Numero - 1)("Operador") = "=" Then
                         strWhere = strWhere & " Is " & strValorAnt
-                    ElseIf InStr(strValorAnt, "*") <> 0 And rs.Rows(Numero - 1)("Operador") = "<>" Then
+                    ElseIf (InStr(strValorAnt, "*") <> 0 Or InStr(strValorAnt, "%") <> 0) And rs.Rows(Numero - 1)("Operador") = "<>" Then
                         strWhere = strWhere & " Not Like  (" & strValorAnt & ")"
                     Else
                         strWhere = strWhere & rs.Rows(Numero - 1)("Operador") & " (" & strValorAnt & ")"
@@ -483,6 +484,7 @@ ErrorHandler:
         Return lngIdObjecto
 
 ErrorHandler:
+        GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", CStr(Now) & " CriaObjecto(), Erro: " & Err.Description)
     End Function
     '-----------------------------------------------------------------------------------
     Public Function RegistaDataObjecto(ByVal IdObjecto As Long, ByVal TipoData As Integer, ByVal dtData As Date, ByVal strDescricao As String, ByVal lngCriadoPor As Long, ByVal NovoRegisto As Boolean) As Boolean
@@ -653,6 +655,7 @@ ErrorHandler:
         AlteraCampoTabela = False
         strSQL = "Update " & Tabela & " Set " & NomeCampo & "=" & valorCampo & " WHERE " & Condicao
         AffectedRows = LigacaoFastOLEDB.FastExecNonQuery(strSQL)
+        AlteraCampoTabela = True
         Exit Function
 ErrorHandler:
         'Violação de Primary Key
@@ -800,9 +803,9 @@ ErrorHandler:
             Dim strSQL As String
             strSQL = "INSERT INTO Ponto (NumeroEmpregado, Data, DataHora, DataHoraHorario, Relogio, Funcao, Manual) VALUES (" _
                        & lngTmtp & ", '" & Microsoft.VisualBasic.Left(strHora, 10) & "', " _
-                        & "'" & strHora & "', '" & strHora & "', " & numRelogio & ", " _
+                        & "'" & strHora & "', '" & strHora & "', " & Num_Relogio & ", " _
                          & lngFuncao & ", " & lntTipoPonto & ")"
-            Dim tmp = LigacaoFastOLEDB.FastExecScalar("Select NumeroEmpregado From Ponto Where NumeroEmpregado = " & lngTmtp & " And DataHora = " & strAux & Format(dtDatahora, "yyyy-MM-dd HH:mm:ss") & strAux)
+            Dim tmp = LigacaoFastOLEDB.FastExecScalar("Select NumeroEmpregado From Ponto Where NumeroEmpregado = " & lngTmtp & " And DataHora = " & strAux & strHora & strAux)
             If tmp = Nothing Then
                 LigacaoFastOLEDB.FastExecNonQuery(strSQL)
             End If
@@ -839,6 +842,7 @@ ErrorHandler:
         intNumOperacao = 1
         For intI = 0 To UBound(strCampos)
             If strCampos(intI, 0) <> "" And strCampos(intI, 1) <> "" Then
+                If strCampos(intI, 0) = "NumeroEmpregado" Then strNumeroEmpregado = strCampos(intI, 1)
                 strFrIns = strFrIns & IIf(strFrIns <> "", ", ", "") & strCampos(intI, 0)
                 strVrIns = strVrIns & IIf(strVrIns <> "", ",", "") & strCampos(intI, 1)
                 strCampos(intI, 0) = ""
@@ -865,21 +869,21 @@ ErrorHandler:
                 Resume Next
             End If
         ElseIf Err.Number = 3146 Then
-            Call GravaLinha(".\Backup.txt", strCampos & " Falta registo relacionado.")
+            Call GravaLinha(".\Backup.txt", strSQL & " Falta registo relacionado.")
             Exit Function
         ElseIf Err.Number = 3201 Then
             If LerNumerosNaoIdentificados And InStr(1, Err.Description, "'Pessoal'") <> 0 Then
                 Nome(0, 0) = "NumeroEmpregado" : Nome(0, 1) = strNumeroEmpregado
-                Nome(1, 0) = "Nome" : Nome(1, 1) = LTrim(strNumeroEmpregado) & " N/Definido"
+                Nome(1, 0) = "Nome" : Nome(1, 1) = "'" & LTrim(strNumeroEmpregado) & " N/Definido'"
                 fn = InserirNovoRegisto("Pessoal", Nome, LerNumerosNaoIdentificados, False)
-                If fn <> 0 Then
+                If fn = "1" Then
                     Resume
                 End If
             Else
                 Resume Next
             End If
         Else
-            Call GravaLinha(".\Backup.txt", strCampos & " " & Err.Description)
+            Call GravaLinha(".\Backup.txt", strSQL & " " & Err.Description)
         End If
     End Function
 
@@ -1065,7 +1069,7 @@ ErrorHandler:
         dtTmp1 = CDate(Nothing)
         dtTmp2 = CDate(Nothing)
         For i = 0 To rs.Rows.Count - 1
-            If lgnTmpEmp = rs.Rows(i)("NumeroEmpregado") And (DateAndTime.DateDiff(DateInterval.Minute, dtTmp1, CDate(rs.Rows(i)("DataHora"))) < Minute(IntervaloPontosRepetidos) Or DateAndTime.DateDiff(DateInterval.Minute, dtTmp2, CDate(rs.Rows(i)("DataHoraHorario"))) < Minute(IntervaloPontosRepetidos)) Then
+            If lgnTmpEmp = rs.Rows(i)("NumeroEmpregado") And (DateAndTime.DateDiff(DateInterval.Minute, dtTmp1, CDate(rs.Rows(i)("DataHora"))) < Hour(IntervaloPontosRepetidos) * 60 + Minute(IntervaloPontosRepetidos) Or DateAndTime.DateDiff(DateInterval.Minute, dtTmp2, CDate(rs.Rows(i)("DataHoraHorario"))) < Hour(IntervaloPontosRepetidos) * 60 + Minute(IntervaloPontosRepetidos)) Then
                 lngNemp = LigacaoFastOLEDB.FastExecNonQuery("Update Ponto Set Ponto.Anulado=-1 " & _
                     "WHERE Ponto.NumeroEmpregado = " & rs.Rows(i)("NumeroEmpregado") & _
                     " And Ponto.DataHora = " & StrAspas & Format(rs.Rows(i)("DataHora"), "yyyy-MM-dd HH:mm:ss") & StrAspas)
@@ -1081,8 +1085,7 @@ ErrorHandler:
         rs.Clear()
 
         Call RegistaAccao("WelnoLia, Fim eliminação pontos repetidos efectuado por (" & lngUtilizadorActual _
-            & ")  Duração = " & TimeSerial(DateDiff(DateInterval.Hour, dtIni, Now), DateDiff(DateInterval.Minute, dtIni, Now) _
-            , DateDiff(DateInterval.Second, dtIni, Now)))
+            & ")  Duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtIni, Now)))
 
         Exit Sub
 ErrorHandler:
@@ -1329,6 +1332,7 @@ ErrorHandler:
                 End If
 
             End If
+            If blnResultado Then Exit While
             I = I + 1
         End While
 
