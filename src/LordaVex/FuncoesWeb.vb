@@ -78,12 +78,13 @@ Erro:
         Dim STotalTrabalhado As String = ""
         Dim SMinutos As String
 
+        If Horas < ddData2 Then DTotal1 = ddData2.Add(ddData2 - Horas) : DTotal = DTotal1
         If Minute(DTotal) < 10 Then
             SMinutos = "0"
         Else
             SMinutos = ""
         End If
-        If Horas < CDate("00:00:00") Then
+        If Horas < ddData2 Then
             STotalTrabalhado = DateDiff("h", ddData2, DTotal1) & ":" & SMinutos & Minute(DTotal)
             STotalTrabalhado = "-" & STotalTrabalhado
         ElseIf Horas <> CDate("00:00:00") Then
@@ -105,7 +106,7 @@ Erro:
         Else
             sinalHorarioNoturno = 1
         End If
-        strHoras = StrTran(strHoras, "-", "", 1, 0)
+        strHoras = StrTran(strHoras, "-", "", 0, 0)
         If InStr(strHoras, ".") <> 0 Then
             dat = DateTime.FromOADate(Val(strHoras.Split(".")(0).trim) / 24)
             dat = DateAdd(DateInterval.Minute, Val(strHoras.Split(".")(1).trim), dat)
@@ -116,6 +117,7 @@ Erro:
             dat = DateTime.FromOADate(Val(strHoras.trim) / 24)
         End If
         data = CDate(Format(dat, "yyyy-MM-dd HH:mm"))
+        If sinalHorarioNoturno = -1 Then data = DateAdd(DateInterval.Minute, -2 * DateDiff(DateInterval.Minute, DateTime.FromOADate(0), data), data)
         diferencaMinutos = DatePart(DateInterval.Day, data) * 24 + Minute(data) * 60
 Erro:
         Return data
@@ -301,7 +303,7 @@ TrataErro:
                     End If
                 Else
                     If strTipo = 1 Then
-                        If InStr(strValor, "*") > 0 Then
+                        If InStr(strValor, "*") > 0 Or InStr(strValor, "%") > 0 Then
                             strValor = "'" & strValor & "'"
                         End If
                     Else
@@ -320,7 +322,7 @@ TrataErro:
                     strFiltro = strFiltro & strParenteses1 & rs.Rows(i - 1)("Parenteses1") & " " & rs.Rows(i - 1)("Campo") & " "
                     If strValor = "Null" And rs.Rows(i - 1)("Operador") = "=" Then
                         strFiltro = strFiltro & " Is " & strValor
-                    ElseIf InStr(strValor, "*") <> 0 And rs.Rows(i - 1)("Operador") = "<>" Then
+                    ElseIf (InStr(strValor, "*") <> 0 Or InStr(strValor, "%") <> 0) And rs.Rows(i - 1)("Operador") = "<>" Then
                         strFiltro = strFiltro & " Not Like  " & "(" & strValor & ")"
                     Else
                         strFiltro = strFiltro & rs.Rows(i - 1)("Operador") & " " & "(" & strValor & ")"
@@ -404,6 +406,7 @@ Erro:
         End If
         Return lngIdObjecto
 TrataErro:
+        GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", CStr(Now) & " CriaObjecto() " & Err.Description)
         Return Nothing
     End Function
 
@@ -701,6 +704,7 @@ TrataErro:
 
         strSql = "Update " & Tabela & " Set " & NomeCampo & "=" & valorCampo & " WHERE " & Condicao
         lngRegistosAfectados = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(strSql)
+        blnOk = True
 
         Return blnOk
 TrataErro:
@@ -863,6 +867,7 @@ TrataErro:
         tabelaAux = New String(4, 4) {}
         For i = 0 To UBound(strCampos)
             If strCampos(i, 0) <> "" And strCampos(i, 1) <> "" Then
+                If strCampos(i, 0) = "NumeroEmpregado" Then strCampoNome = CStr(strCampos(i, 1))
                 strRef = strRef & IIf(strRef <> "", ", ", "") & strCampos(i, 0)
                 strValores = strValores & IIf(strValores <> "", ",", "") & CStr(strCampos(i, 1))
                 strCampos(i, 0) = ""
@@ -886,16 +891,16 @@ TrataErro:
             Resume Next
         ElseIf Err.Number = 3146 Then
             ' Registo em tabela relacionada E.MP.-> Pessoal
-            GravaLinha(".\Backup.txt", strCampos & " Falta registo relacionado.")
+            GravaLinha(".\Backup.txt", strSqlAccess & " Falta registo relacionado.")
         ElseIf Err.Number = 3201 Then
             If LerNumerosNaoIdentificados = True And (InStr(1, Err.Description, "'Pessoal'") <> 0) Then
                 ' Numero não existente
                 tabelaAux(0, 0) = "NumeroEmpregado"
                 tabelaAux(0, 1) = strCampoNome
                 tabelaAux(1, 0) = "Nome"
-                tabelaAux(1, 1) = LTrim(strCampoNome) & " N/Definido"
+                tabelaAux(1, 1) = "'" & LTrim(strCampoNome) & " N/Definido'"
 
-                If InserirNovoRegisto("Pessoal", tabelaAux, LerNumerosNaoIdentificados, False) Then
+                If strCampoNome <> "" AndAlso InserirNovoRegisto("Pessoal", tabelaAux, LerNumerosNaoIdentificados, False) = 1 Then
                     ' Repete instrução inicial.
                     Resume
                 End If
@@ -903,7 +908,7 @@ TrataErro:
                 Resume Next
             End If
         Else
-            GravaLinha(".\Backup.txt", strCampos & " " & Err.Description)
+            GravaLinha(".\Backup.txt", strSqlAccess & " " & Err.Description)
         End If
     End Function
 
@@ -1083,7 +1088,7 @@ TrataErro:
         DataHoraAnterior = Nothing
         DataANHoraHorarioAnterior = Nothing
         For intPonto = 0 To rs.Rows.Count - 1
-            If NEmp = rs.Rows(intPonto)("NumeroEmpregado") And (DateDiff(DateInterval.Minute, DataHoraAnterior, CDate(rs.Rows(intPonto)("DataHora"))) < Minute(IntervaloPontosRepetidos) Or DateDiff(DateInterval.Minute, DataANHoraHorarioAnterior, CDate(rs.Rows(intPonto)("DataHoraHorario"))) < Minute(IntervaloPontosRepetidos)) Then
+            If NEmp = rs.Rows(intPonto)("NumeroEmpregado") And (DateDiff(DateInterval.Minute, DataHoraAnterior, CDate(rs.Rows(intPonto)("DataHora"))) < (Hour(IntervaloPontosRepetidos) * 60 + Minute(IntervaloPontosRepetidos)) Or DateDiff(DateInterval.Minute, DataANHoraHorarioAnterior, CDate(rs.Rows(intPonto)("DataHoraHorario"))) < (Hour(IntervaloPontosRepetidos) * 60 + Minute(IntervaloPontosRepetidos))) Then
                 SQLStatus = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Update Ponto Set Ponto.Anulado=-1 WHERE Ponto.NumeroEmpregado = " & rs.Rows(intPonto)("NumeroEmpregado") & " And Ponto.DataHora = " & strAuxData & Format(rs.Rows(intPonto)("DataHora"), "yyyy-MM-dd HH:mm:ss") & strAuxData)
                 Anulado = True
             End If
@@ -1096,7 +1101,7 @@ TrataErro:
         Next
         rs.Clear()
 
-        RegistaAccao("WelnoLia, Fim eliminação pontos repetidos efectuado por (" & Principal.lngUtilizadorActual & ")  Duração = " & TimeSerial(DateDiff(DateInterval.Hour, HInicio, Now), DateDiff(DateInterval.Minute, HInicio, Now), DateDiff(DateInterval.Second, HInicio, Now)))
+        RegistaAccao("WelnoLia, Fim eliminação pontos repetidos efectuado por (" & Principal.lngUtilizadorActual & ")  Duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, HInicio, Now)))
         Exit Sub
 TrataErro:
         GravaLinha(".\Backup.txt", NEmp & " " & DataANHoraHorarioAnterior & " Erro ao eliminar pontos repetidos: " & Err.Description)
@@ -1337,6 +1342,7 @@ Erro:
                     End If
                 End If
             End If
+            If temFalta Then Exit While
             i += 1
         End While
         rs.Clear()
@@ -1388,7 +1394,7 @@ TrataErro:
                     & "', " & CStr(Num_Relogio) & ", " & CStr(lngFuncao) & ", " & CStr(lntTipoPonto) & ")"
             If LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar("Select NumeroEmpregado" _
                 & " From Ponto Where NumeroEmpregado = " & lngNumeroCartao & " And DataHora = " _
-                & strAuxData & Format(dtDatahora, "yyyy-MM-dd HH:mm:ss") & strAuxData) = Nothing Then
+                & strAuxData & dataaux1 & strAuxData) = Nothing Then
                 lngRegistosAfectados = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(strSql)
             End If
             If Leitura_Online = True Then
@@ -1484,14 +1490,15 @@ Erro:
             End If
             If lngOrdemTrabalho = 0 Then
                 InserirRegistoPontoObra = "Erro na linha: " & Str(intPasso) & " OrdemTrabalho=0"
+                Exit Function
             End If
             If InStr(strOficinaSub, ",") <> 0 Then
                 strOficina = Mid(strOT, CInt(strOficinaSub.Split(New Char() {","c})(0)), CInt(strOficinaSub.Split(New Char() {","c})(1)))
             End If
             If strOficina <> "" Then
-                If LerCampoTabela("Oficinas", "Oficina", "Oficina='" & strOficina & "'", "0") <> strOficina Then
+                If LerCampoTabela("Oficinas", "Oficina", "Oficina='" & Replace(strOficina, "'", "''") & "'", "0") <> strOficina Then
                     'insere registo em oficinas
-                    ErrorSqlDescriptionEvent = "Insert Into Oficinas(Oficina, Descricao) values('" & strOficina & "', '" & strOficina & " N/Definida')"
+                    ErrorSqlDescriptionEvent = "Insert Into Oficinas(Oficina, Descricao) values('" & Replace(strOficina, "'", "''") & "', '" & Replace(strOficina, "'", "''") & " N/Definida')"
                     SQLStatus = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(ErrorSqlDescriptionEvent)
 
                 End If
@@ -1526,15 +1533,15 @@ Erro:
                 End If
             ElseIf intEmissor = 0 And strOficina <> "0" And lngOrdemTrabalho > 0 Then
                 'novo registo na tabela obras
-                If LerCampoTabela("Obras", "OrdemTrabalho", "OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & strOficina & "'", 0) = 0 Then
+                If LerCampoTabela("Obras", "OrdemTrabalho", "OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & Replace(strOficina, "'", "''") & "'", 0) = 0 Then
                     ' Insere também Oficina e Descrição
                     ' Inserir na tabela de obras
                     ErrorSqlDescriptionEvent = "Insert Into Obras(Emissor, OrdemTrabalho, Oficina, Descricao) values(" _
-                        & intEmissor & ", " & lngOrdemTrabalho & ", '" & strOficina & "', '" & lngOrdemTrabalho _
+                        & intEmissor & ", " & lngOrdemTrabalho & ", '" & Replace(strOficina, "'", "''") & "', '" & lngOrdemTrabalho _
                         & "  N/Definida')"
                     SQLStatus = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(ErrorSqlDescriptionEvent)
                 Else
-                    intEmissor = Val(LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar("Select Obras.Emissor From Obras Where OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & strOficina & "'") & "")
+                    intEmissor = Val(LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar("Select Obras.Emissor From Obras Where OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & Replace(strOficina, "'", "''") & "'") & "")
                 End If
             ElseIf intEmissor <> 0 And strOficina = "0" And lngOrdemTrabalho > 0 Then
                 ' novo registo na tabela obras
@@ -1551,13 +1558,13 @@ Erro:
 
             If intEmissor = -1 Then
                 'mudar o rs para obter os valores para o emmissor
-                intEmissor = CInt(Val(LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar("Select Obras.Emissor From Obras Where Obras.Emissor > 0 And OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & strOficina & "'") & ""))
+                intEmissor = CInt(Val(LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar("Select Obras.Emissor From Obras Where Obras.Emissor > 0 And OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & Replace(strOficina, "'", "''") & "'") & ""))
             End If
 
-            If LerCampoTabela("Obras", "OrdemTrabalho", "Emissor=" & intEmissor & " And OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & strOficina & "'", 0) = 0 Then
+            If LerCampoTabela("Obras", "OrdemTrabalho", "Emissor=" & intEmissor & " And OrdemTrabalho=" & lngOrdemTrabalho & " And Oficina='" & Replace(strOficina, "'", "''") & "'", 0) = 0 Then
                 'inserir na tabela de obras
                 ErrorSqlDescriptionEvent = "Insert Into Obras(Emissor, OrdemTrabalho, Oficina, Descricao) values(" _
-                    & intEmissor & ", " & lngOrdemTrabalho & ", '" & strOficina & "', '" & lngOrdemTrabalho _
+                    & intEmissor & ", " & lngOrdemTrabalho & ", '" & Replace(strOficina, "'", "''") & "', '" & lngOrdemTrabalho _
                     & "  N/Definida')"
                 SQLStatus = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(ErrorSqlDescriptionEvent)
             End If
@@ -1581,7 +1588,7 @@ Erro:
                 End If
                 strCondicao = "Insert Into PontoObras(NumeroEmpregado, Emissor, OrdemTrabalho, Oficina, Fase, Data, DataHoraInicio, Manual)" _
                     & " values(" & lngNumeroEmpregado & "," & intEmissor & "," & lngOrdemTrabalho _
-                    & ",'" & strOficina & "'," & intFase & ", " & strSimboloData & Left(strDataHoraInicio, 10) & strSimboloData _
+                    & ",'" & Replace(strOficina, "'", "''") & "'," & intFase & ", " & strSimboloData & Left(strDataHoraInicio, 10) & strSimboloData _
                     & ", " & strSimboloData & strDataHoraInicio & strSimboloData & ", 1)"
                 If LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar("Select PontoObras.NumeroEmpregado From PontoObras Where PontoObras.NumeroEmpregado=" & lngNumeroEmpregado & " And PontoObras.DataHoraInicio=" & strSimboloData & strDataHoraInicio & strSimboloData) & "" = "" Then
                     SQLStatus = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(strCondicao)
@@ -1611,7 +1618,7 @@ Erro:
                         intContadorLinhas = CInt(Val(LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar("Select Max(PontoObrasLinhas.Contador) As Contador From PontoObrasLinhas Where PontoObrasLinhas.NumeroEmpregado=" & lngNumeroEmpregado & " And PontoObrasLinhas.DataHoraInicio=" & strSimboloData & Format(dtDataHoraInFim, "yyyy-MM-dd HH:mm") & strSimboloData) & "") + 1)
                         strCondicao = "Insert Into PontoObrasLinhas(NumeroEmpregado, Emissor, OrdemTrabalho," _
                             & " Oficina, Data, DataHoraInicio, Contador) values(" & lngNumeroEmpregado _
-                            & "," & intEmissor & "," & lngOrdemTrabalho & ",'" & strOficina & "', '" & Format(dtDataHoraInicio, "yyyy-MM-dd") _
+                            & "," & intEmissor & "," & lngOrdemTrabalho & ",'" & Replace(strOficina, "'", "''") & "', '" & Format(dtDataHoraInicio, "yyyy-MM-dd") _
                             & "', '" & Format(dtDataHoraInFim, "yyyy-MM-dd HH:mm:ss") & "', " & intContadorLinhas & ")"
                         intPasso = 10
                         SQLStatus = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(strCondicao)
@@ -1739,9 +1746,9 @@ Erro:
 
         DataHoraVerao = False
         On Error GoTo Erro
-        dtDateStart = CDate(CDate(Year(Now) & "-03-30") & " 01:00:00")
+        dtDateStart = CDate(CDate(Year(dtDataHora) & "-03-30") & " 01:00:00")
         dtDateStart = InicioFimHoraInverno(dtDateStart)
-        dtDateStop = CDate(CDate(Year(Now) & "-10-31") & " 02:00:00")
+        dtDateStop = CDate(CDate(Year(dtDataHora) & "-10-31") & " 02:00:00")
         dtDateStop = InicioFimHoraInverno(dtDateStop)
         If dtDataHora >= dtDateStart And dtDataHora <= dtDateStop Then Return True
         Exit Function
