@@ -166,7 +166,7 @@ Module Principal
             End If
             ' When there is a password, it follows the identifier after ";" in the Identificador
             ' value, and the computer name goes in Localizacao.
-            msg2 = CronosWeb & IIf(Left(CronosWeb, 1) = "/", "", "/") & "loginpage.aspx?Identificador=" & strIdentificador & IIf(strPalavraPasse = "", "", ";") & strPalavraPasse & "&Localizacao=" & strLocalizacao
+            msg2 = CronosWeb & IIf(Right(CronosWeb, 1) = "/", "", "/") & "loginpage.aspx?Identificador=" & strIdentificador & IIf(strPalavraPasse = "", "", ";") & strPalavraPasse & "&Localizacao=" & strLocalizacao
             objShell = CreateObject("wscript.shell")
             objShell.run(msg2)
         ElseIf IntOperacao = 30 Then
@@ -211,7 +211,7 @@ Module Principal
             Exit Function
 
         ElseIf IntOperacao = 54 Then
-            MsgBox("Utilizador: " & lerUtilizador(numRegistos, CronosWeb))
+            MsgBox("Utilizador: " & lerUtilizador(lngNumeroEmpregado, CronosWeb))
 
 
         End If
@@ -280,11 +280,11 @@ Erro_Principal:
     End Function
 
     ''' <summary>
-    ''' Entries are read in order up to index 20, stopping at the first empty one. Each is matched
+    ''' Entries are read in order up to the last index, stopping at the first empty one. Each is matched
     ''' by its prefix without regard to case. The first matching branch wins, and unknown entries
     ''' are ignored. The return value is always "".
     ''' </summary>
-    Function lerParametros(ByVal parametros() As String, strTxtIni As String, ByRef Operacoes() As String) As String
+    Function lerParametros(ByVal parametros() As String, ByRef strTxtIni As String, ByRef Operacoes() As String) As String
         Dim strArray(50) As String, Cont As Integer, strDiv As String, Cont2 As Integer
         Cont = 0
         strDiv = ""
@@ -293,7 +293,7 @@ Erro_Principal:
             LordaVex.FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", "WelnoLia, " & Now & " lerParametros(" & Cont & ")" & OcultarPalavraPasse(parametros(Cont)) & ")")
         End If
 
-        Do While parametros(Cont) <> "" And Cont <= 20
+        Do While Cont <= UBound(parametros) AndAlso parametros(Cont) <> ""
             ' "/OPERACAO=1;52" sets IntOperacao to 1, Operacoes(0) to "1" and Operacoes(1) to
             ' "52". Copying stops at the first empty value, and slots past it keep what an earlier
             ' call stored.
@@ -312,7 +312,7 @@ Erro_Principal:
             ElseIf UCase(Mid(parametros(Cont), 1, 5)) = "/COM=" Then
                 nCom = Val(Mid(parametros(Cont), 6))
 
-            ElseIf Val(parametros(Cont)) > 0 Then
+            ElseIf Val(parametros(Cont)) > 0 And parametros(Cont) <> "2010" Then
                 nCom = Val(parametros(Cont))
 
             ElseIf UCase(Mid(parametros(Cont), 1, 15)) = "/NUMERODIGITOS=" Then
@@ -539,14 +539,15 @@ Erro_Principal:
 
         Dim strPassword As String = "<ACCESS_WORKGROUP_PASSWORD>"
         Dim strMSAccessPath2 As String = strMSAccessPath
-        ' This fixed directory is used when no Access directory was given, or for the "2010"
-        ' marker.
-        If strMSAccessPath2 = "" Or strMSAccessPath2 = "2010" Then strMSAccessPath2 = "C:\Program Files (x86)\Microsoft Office\Office10\"
+        ' These fixed directories are used for the "2010" marker (Office 2010) and when no Access
+        ' directory was given.
+        If strMSAccessPath2 = "2010" Then strMSAccessPath2 = "C:\Program Files (x86)\Microsoft Office\Office14\"
+        If strMSAccessPath2 = "" Then strMSAccessPath2 = "C:\Program Files (x86)\Microsoft Office\Office10\"
 
         strMSAccessPath2 = strMSAccessPath2 & "MSACCESS.EXE"
 
-        strAccessFile = DirectoriaAplicacao & "\Cronos.mde"
-        strWorkGroup = DirectoriaAplicacao & "\Cronos.mdw"
+        strAccessFile = Chr(34) & DirectoriaAplicacao & "\Cronos.mde" & Chr(34)
+        strWorkGroup = Chr(34) & DirectoriaAplicacao & "\Cronos.mdw" & Chr(34)
 
         If MsgOk > 0 And DirectoriaAplicacao <> "" Then
             LordaVex.FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", "WelnoLia, " & Now & " RunCronosMde(" & strParametros & ")")
@@ -571,7 +572,7 @@ Erro_Principal:
 
             End If
         End If
-        RunCronosMde = Shell(strMSAccessPath2 & " /user CronosInterno /pwd " & strPassword & " /Wrkgrp " & strWorkGroup & " /Runtime " & strAccessFile, AppWinStyle.MinimizedFocus, WaitOnReturn:=False, Timeout:=-1)
+        RunCronosMde = Shell(Chr(34) & strMSAccessPath2 & Chr(34) & " /user CronosInterno /pwd " & strPassword & " /Wrkgrp " & strWorkGroup & " /Runtime " & strAccessFile, AppWinStyle.MinimizedFocus, WaitOnReturn:=False, Timeout:=-1)
         If MsgOk > 0 And DirectoriaAplicacao <> "" Then
             LordaVex.FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", "WelnoLia, " & Now & " RunCronosMde(" & strMSAccessPath2 & ", " & strAccessFile & ")")
         End If
@@ -613,7 +614,7 @@ Erro_RunCronos:
         End If
         If Not EOF(Num) Then
             Indice = 0
-            Do While xarray(Indice) <> ""
+            Do While Indice <= UBound(xarray) AndAlso xarray(Indice) <> ""
                 Indice += 1
             Loop
         End If
@@ -643,6 +644,7 @@ Erro_RunCronos:
                 ' A parameter with nothing after "=" is skipped, so an empty INI value does not
                 ' clear a setting.
                 If Right(strParametro, 1) <> "=" Then
+                    If Indice > UBound(xarray) Then ReDim Preserve xarray(Indice)
                     xarray(Indice) = "/" & strParametro ' As ocorrencias do caracter "/" podem ser removidas. A rotina lerParametros() verifica qual a ocorrencia da "/" (Slash).
                     If MsgOk > 0 And DirectoriaAplicacao <> "" Then
                         LordaVex.FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", "WelnoLia, " & Now & " LerFicheiroParametros(" & Indice & ")(" & OcultarPalavraPasse(xarray(Indice)) & ")")
@@ -652,9 +654,11 @@ Erro_RunCronos:
             End If
         Loop
 
+        FileClose(Num)
         Exit Function
 
 Erro_LerFich:
+        If Num > 0 Then FileClose(Num)
         If DirectoriaAplicacao <> "" Then LordaVex.FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Erros.txt", "WelnoLia, " & Now & " LerFicheiroParametros(" & Err.Description & ")")
 
         If MsgOk = 2 Then MsgBox("Erro imprevisto na leitura do ficheiro: " & strFicheiroINI & " - " & Err.Description, MsgBoxStyle.Critical, "Erro")
