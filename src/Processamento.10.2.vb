@@ -100,6 +100,9 @@ Partial Module Processamento
                             TotalDia(Indice, 2) = Hora
                             TotalDia(Indice, 3) = Format(dtNumHoras, "HH:mm")
                             intTotaldiaFaltas(Indice, 4) = intFuncao
+                            If intCodigoFalta > 0 Then
+                                intTotaldiaFaltas(Indice, 10) = intCodigoFalta
+                            End If
                             If dt_Tipo = "H" Then
                                 intTotaldiaFaltas(Indice, 5) = 1
                             End If
@@ -197,7 +200,7 @@ err_:
                     And ((strUnidadeTempo <> "2") Or (strUnidadeTempo = "2" And NumHorasF < dtLimite)) Then
 
                     TotalDia(Indice, 2) = Hora
-                    TotalDia(Indice, 3) = Format(SomaHoras(TotalDia(indiceExtras, 3), NumHoras, 1), "HH:mm")
+                    TotalDia(Indice, 3) = Format(SomaHoras(TotalDia(Indice, 3), NumHoras, 1), "HH:mm")
                     TotalDia(Indice, 5) = LimiteInferiorTempoExtra_Codigo(Codigo, dtTolerancia, ArrExtras2)
                     TotalDia(Indice, 6) = ArrExtras(1).dtMaximoHoras
                 Else
