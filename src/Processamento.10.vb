@@ -83,6 +83,7 @@ Partial Module Processamento
                 TotalDia(Indice, 2) = Hora
                 TotalDia(Indice, 3) = Format(dtNumHoras, "HH:mm")
                 intTotaldiaFaltas(Indice, 4) = intFuncao
+                If Not IsDBNull(intCodigoFalta) AndAlso intCodigoFalta > 0 Then intTotaldiaFaltas(Indice, 10) = intCodigoFalta
                 If dt_Tipo = "H" Then intTotaldiaFaltas(Indice, 5) = 1
                 intTotaldiaFaltas(Indice, 6) = IIf(Codigo = 6, 1, IIf(Codigo = 7, 2, 0))
                 If lngHorario <> 0 Then intTotaldiaFaltas(Indice, 9) = lngHorario
@@ -166,7 +167,7 @@ TrataErro:
             ((strUnidadeTempo = "2") And (dtNumHoras < dtMaximoHoras))) Then
 
                     TotalDia(Indice, 2) = Hora
-                    TotalDia(Indice, 3) = Format(SomaHoras(TotalDia(indiceExtras, 3), NumHoras, 1), "HH:mm")
+                    TotalDia(Indice, 3) = Format(SomaHoras(TotalDia(Indice, 3), NumHoras, 1), "HH:mm")
                     TotalDia(Indice, 5) = LimiteInferiorTempoExtra_Codigo(Codigo, dtTolerancia, ArrExtras2)
                     TotalDia(Indice, 6) = ArrExtras(1).dtMaximoHoras
                 Else
