@@ -26,7 +26,7 @@ Partial Module Processamento
                 If dt_Tipo = "H" Then
                     intTotaldiaEfectivo(Indice, 5) = 1
                 End If
-            ElseIf TotalDia(Indice, 3) <> #12:00:00 AM# Then
+            ElseIf TotalDia(Indice, 3) <> #12:00:00 AM# And Indice < UBound(TotalDia) Then
 
                 ' Indice is ByRef, so the caller keeps the advanced slot for the next interval.
                 Indice = Indice + 1
