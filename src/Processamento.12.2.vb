@@ -59,7 +59,7 @@ Partial Module Processamento
         Dim intEscalao As Integer
         Dim intOpcao As Integer
 
-        Dim Campos0(10, 2) As String
+        Dim Campos0(12, 2) As String
 
         On Error GoTo ERROR_Renamed
 
@@ -91,7 +91,7 @@ Partial Module Processamento
 
                     ' The tier's own rounding values for this extra code take precedence, and the
                     ' global values are the fallback.
-                    If rsEscaloes.Rows.Count <> 0 And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarPara")) And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarDepoisDe")) Then
+                    If rsEscaloes.Rows.Count <> 0 AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarPara")) AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarDepoisDe")) Then
 
                         Horas = Arredonda(CDate(Format(dtHoras, "HH:mm")), rsEscaloes.Rows(0)("ArredondarPara"), rsEscaloes.Rows(0)("ArredondarDepoisDe"))
 
@@ -105,7 +105,7 @@ Partial Module Processamento
 
                 'Arredondamento Inicio 
                 If (blnArredondarInicioFimExtras) Then
-                    If rsEscaloes.Rows.Count > 0 And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioPara")) And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioDepoisDe")) Then
+                    If rsEscaloes.Rows.Count > 0 AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioPara")) AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioDepoisDe")) Then
 
                         If (Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioSe"))) Then
                             intOpcao = CType(rsEscaloes.Rows(0)("ArredondarInicioSe"), Integer)
@@ -115,7 +115,7 @@ Partial Module Processamento
                     End If
 
                     'Arredondamento Fim
-                    If rsEscaloes.Rows.Count > 0 And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimPara")) And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimDepoisDe")) Then
+                    If rsEscaloes.Rows.Count > 0 AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimPara")) AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimDepoisDe")) Then
 
                         If (Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimSe"))) Then
                             ' If ArredondarFimSe is null, intOpcao still holds the value read for
@@ -144,7 +144,7 @@ Partial Module Processamento
                         rsEscaloes = LigacaoFastOLEDB.FastExecReader("SELECT EspecialidadesEscaloes.ArredondarPara, EspecialidadesEscaloes.ArredondarDepoisDe, EspecialidadesEscaloes.ArredondarInicioPara, EspecialidadesEscaloes.ArredondarInicioDepoisDe, EspecialidadesEscaloes.ArredondarInicioSe, EspecialidadesEscaloes.ArredondarFimPara, EspecialidadesEscaloes.ArredondarFimDepoisDe, EspecialidadesEscaloes.ArredondarFimSe FROM EspecialidadesEscaloes WHERE EspecialidadesEscaloes.Escalao = " & varCodigoExtra)
 
                         'Arredondamento Inicio 
-                        If rsEscaloes.Rows.Count > 0 And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioPara")) And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioDepoisDe")) Then
+                        If rsEscaloes.Rows.Count > 0 AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioPara")) AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioDepoisDe")) Then
 
                             If (Not IsDBNull(rsEscaloes.Rows(0)("ArredondarInicioSe"))) Then
                                 intOpcao = CType(rsEscaloes.Rows(0)("ArredondarInicioSe"), Integer)
@@ -154,7 +154,7 @@ Partial Module Processamento
                         End If
 
                         'Arredondamento Fim
-                        If rsEscaloes.Rows.Count > 0 And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimPara")) And Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimDepoisDe")) Then
+                        If rsEscaloes.Rows.Count > 0 AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimPara")) AndAlso Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimDepoisDe")) Then
 
                             If (Not IsDBNull(rsEscaloes.Rows(0)("ArredondarFimSe"))) Then
                                 intOpcao = CType(rsEscaloes.Rows(0)("ArredondarFimSe"), Integer)
@@ -239,6 +239,10 @@ Partial Module Processamento
                             Campos0(0, 0) = "DataInicio"
                             Campos0(0, 1) = "'" & Format(rs.Rows(0)("DataInicio"), "yyyy-MM-dd HH:mm") & "'"
 
+                        Else
+                            dtDataInicio = rs.Rows(0)("DataInicio")
+                            Campos0(0, 0) = "DataInicio"
+                            Campos0(0, 1) = "'" & Format(rs.Rows(0)("DataInicio"), "yyyy-MM-dd HH:mm") & "'"
                         End If
                     Else
                         ' An overtime update keeps the stored start, which is also the key in the
@@ -258,14 +262,14 @@ Partial Module Processamento
                 End If
             End If
 
-            ' Over the maximum, the value keeps only its minutes when it has any. For example,
-            ' 09:20 against a maximum of 08:00 becomes 00:20, while 09:00 becomes 08:00. With any
-            ' other intExtraPeriodoDescanso, no cap is applied.
+            ' Over the maximum, the value is cut to the maximum. For example, 09:20 or 09:00
+            ' against a maximum of 08:00 becomes 08:00. With any other intExtraPeriodoDescanso,
+            ' no cap is applied.
             If dtMaximoHoras <> Nothing Then
                 If Horas > dtMaximoHoras Then
                     If (intExtraPeriodoDescanso = 0 Or intExtraPeriodoDescanso = 1) Then
                         If Minute(Horas) > 0 Then
-                            Horas = TimeSerial(0, Minute(Horas), 0)
+                            Horas = dtMaximoHoras
                         Else
                             Horas = dtMaximoHoras
                         End If
@@ -278,7 +282,7 @@ Partial Module Processamento
             ' update never changes TipoHora, Data, DataFim or Sinal through this block.
             If Inserir Or intNovo Then
 
-                ' Campos0 has rows 0 to 10, so a statement can hold at most 11 fields.
+                ' Campos0 has rows 0 to 12, so a statement can hold at most 13 fields.
                 UltimoCampo = UltimoCampo + 1
                 Campos0(UltimoCampo, 0) = "TipoHora"
                 Campos0(UltimoCampo, 1) = varTipoHora
@@ -406,7 +410,7 @@ Partial Module Processamento
                     For v = 1 To UltimoCampo
                         strUpdate = strUpdate & "," & Campos0(v, 0) & "=" & Campos0(v, 1)
                     Next v
-                    strUpdate = strUpdate & " WHERE HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.TipoHora = " & varTipoHora & " And HorasEmpregado.DataInicio = " & StringPlicas & Format(dtDataInicio, "yyyy-MM-dd HH:mm") & StringPlicas
+                    strUpdate = strUpdate & " WHERE HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.TipoHora = " & rs.Rows(0)("TipoHora") & " And HorasEmpregado.DataInicio = " & StringPlicas & Format(dtDataInicio, "yyyy-MM-dd HH:mm") & StringPlicas
 
                     lngRegistosAfectados = LigacaoFastOLEDB.FastExecNonQuery(strUpdate)
 
