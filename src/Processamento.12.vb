@@ -39,9 +39,9 @@ Partial Module Processamento
         Dim SQLAux As String
 
 
-        ' Each row is a column name (0) and its SQL literal (1). Rows 0 to 10 allow at most eleven
+        ' Each row is a column name (0) and its SQL literal (1). Rows 0 to 12 allow at most thirteen
         ' pairs, and insert and update read them in this order.
-        Dim datas(10, 2) As String
+        Dim datas(12, 2) As String
 
         'Verificar o uso de Barras ou Parentesis retos
         If Principal.BaseSqlCronos <> "" Then
@@ -65,7 +65,7 @@ Partial Module Processamento
             rsArredonda = LigacaoFastOLEDB.FastExecReader("SELECT EspecialidadesEscaloes.ArredondarPara, EspecialidadesEscaloes.ArredondarDepoisDe, EspecialidadesEscaloes.ArredondarInicioPara, EspecialidadesEscaloes.ArredondarInicioDepoisDe, EspecialidadesEscaloes.ArredondarInicioSe, EspecialidadesEscaloes.ArredondarFimPara, EspecialidadesEscaloes.ArredondarFimDepoisDe, EspecialidadesEscaloes.ArredondarFimSe FROM EspecialidadesEscaloes WHERE EspecialidadesEscaloes.Escalao = " & varCodigoExtra)
 
             If ArredondarPara > Nothing And Format(dtHoras, "HH:mm") >= Limite And blnArredondamentoParcial Then
-                If rsArredonda.Rows.Count <> 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarPara")) And Not IsDBNull(rsArredonda.Rows(0)("ArredondarDepoisDe")) Then
+                If rsArredonda.Rows.Count <> 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarPara")) AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarDepoisDe")) Then
                     varArredondaHoras = Arredonda(Format(dtHoras, "HH:mm"), rsArredonda.Rows(0)("ArredondarPara"), rsArredonda.Rows(0)("ArredondarDepoisDe"))
                 Else
                     varArredondaHoras = Arredonda(Format(dtHoras, "HH:mm"), ArredondarPara, ArredondarDepoisDe)
@@ -74,13 +74,13 @@ Partial Module Processamento
 
             'Arredonda se estiver nas extras ou complementares the extras
             If blnArredondarInicioFimExtras Then
-                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioPara")) And Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioDepoisDe")) Then
+                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioPara")) AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioDepoisDe")) Then
                     If Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioSe")) Then
                         intSeInicio = rsArredonda.Rows(0)("ArredondarInicioSe")
                     End If
                     ArredondaHoraEntrada(dtDataInicio, varArredondaHoras, rsArredonda.Rows(0)("ArredondarInicioPara"), rsArredonda.Rows(0)("ArredondarInicioDepoisDe"), True, intSeInicio)
                 End If
-                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimPara")) And Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimDepoisDe")) Then
+                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimPara")) AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimDepoisDe")) Then
                     If Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimSe")) Then
                         ' If ArredondarFimSe is null, the value read from ArredondarInicioSe (or
                         ' 0) is passed on to the end rounding.
@@ -99,13 +99,13 @@ Partial Module Processamento
             'Arredonda se estiver nas extras ou complementares the extras
             If blnArredondarInicioFimExtras Then
                 rsArredonda = LigacaoFastOLEDB.FastExecReader("SELECT EspecialidadesEscaloes.ArredondarPara, EspecialidadesEscaloes.ArredondarDepoisDe, EspecialidadesEscaloes.ArredondarInicioPara, EspecialidadesEscaloes.ArredondarInicioDepoisDe, EspecialidadesEscaloes.ArredondarInicioSe, EspecialidadesEscaloes.ArredondarFimPara, EspecialidadesEscaloes.ArredondarFimDepoisDe, EspecialidadesEscaloes.ArredondarFimSe FROM EspecialidadesEscaloes WHERE EspecialidadesEscaloes.Escalao = " & varCodigoExtra)
-                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioPara")) And Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioDepoisDe")) Then
+                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioPara")) AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioDepoisDe")) Then
                     If Not IsDBNull(rsArredonda.Rows(0)("ArredondarInicioSe")) Then
                         intSeInicio = rsArredonda.Rows(0)("ArredondarInicioSe")
                     End If
                     ArredondaHoraEntrada(dtDataInicio, varArredondaHoras, rsArredonda.Rows(0)("ArredondarInicioPara"), rsArredonda.Rows(0)("ArredondarInicioDepoisDe"), True, intSeInicio)
                 End If
-                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimPara")) And Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimDepoisDe")) Then
+                If rsArredonda.Rows.Count > 0 AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimPara")) AndAlso Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimDepoisDe")) Then
                     If Not IsDBNull(rsArredonda.Rows(0)("ArredondarFimSe")) Then
                         intSeInicio = rsArredonda.Rows(0)("ArredondarFimSe")
                     End If
@@ -182,6 +182,10 @@ Partial Module Processamento
                         datas(0, 0) = "DataInicio"
                         datas(0, 1) = "'" & Format(rs2.Rows(0)("DataInicio"), "yyyy-MM-dd HH:mm") & "'"
 
+                    Else
+                        dtDataInicio = rs2.Rows(0)("DataInicio")
+                        datas(0, 0) = "DataInicio"
+                        datas(0, 1) = "'" & Format(rs2.Rows(0)("DataInicio"), "yyyy-MM-dd HH:mm") & "'"
                     End If
                 Else
 
@@ -213,7 +217,7 @@ Partial Module Processamento
             If Not dtMaximoHoras = Nothing Then
                 If varArredondaHoras > dtMaximoHoras And (intExtraPeriodoDescanso = 0 Or intExtraPeriodoDescanso = 1) Then
                     If Minute(varArredondaHoras) > 0 Then
-                        varArredondaHoras = TimeSerial(0, Minute(varArredondaHoras), 0)
+                        varArredondaHoras = dtMaximoHoras
                     Else
                         varArredondaHoras = dtMaximoHoras
                     End If
@@ -347,7 +351,7 @@ Partial Module Processamento
                     ' dtDataInicio here is the start read from the existing row, as set in the
                     ' update branch above.
                     strSqlD = strSqlD & " WHERE HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado _
-                    & " And HorasEmpregado.TipoHora = " & varTipoHora _
+                    & " And HorasEmpregado.TipoHora = " & rs2.Rows(0)("TipoHora") _
                     & " And HorasEmpregado.DataInicio = " & strSqlDT & Format(dtDataInicio, "yyyy-MM-dd HH:mm") & strSqlDT
 
                     LigacaoFastOLEDB.FastExecNonQuery(strSqlD)
