@@ -80,7 +80,7 @@ Partial Module Processamento
             End If
             ' On SQL Server the minutes are turned back into a time, so 150 becomes 02:30 on
             ' 1899-12-30.
-            FaltasCodificadas = IIf(BaseSqlCronos <> "", DateAdd(DateInterval.Minute, tabelaHorasFalta.Rows(0).Item("HorasFalta"), "1899-12-30"), tabelaHorasFalta.Rows(0).Item("HorasFalta"))
+            FaltasCodificadas = If(BaseSqlCronos <> "", DateAdd(DateInterval.Minute, tabelaHorasFalta.Rows(0).Item("HorasFalta"), "1899-12-30"), tabelaHorasFalta.Rows(0).Item("HorasFalta"))
             intcont = intcont + 1
         End While
 
