@@ -55,12 +55,12 @@ Partial Module Processamento
             ' and the look-ahead and span logic depend on that order.
             sql = "SELECT EspecialidadesEscaloes.Escalao, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasNormais" & _
             " FROM EspecialidadesEscaloes" & _
-            " WHERE EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM'" & _
+            " WHERE EspecialidadesEscaloes.NumeroHorasEscalao > " & chavedata & "1899-12-30 12:00:00 AM" & chavedata & _
             " ORDER BY EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Escalao"
         Else
-            sql = "SELECT EspecialidadesEscaloes.Escalao, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Grupo, Cast('1899-12-30 12:00:00 AM' As DateTime) As NumeroHorasNormais" & _
+            sql = "SELECT EspecialidadesEscaloes.Escalao, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Grupo, " & If(BaseSqlCronos <> "", "Cast('1899-12-30 12:00:00 AM' As DateTime)", "#1899-12-30 12:00:00 AM#") & " As NumeroHorasNormais" & _
             " FROM EspecialidadesEscaloes" & _
-            " WHERE EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM'" & _
+            " WHERE EspecialidadesEscaloes.NumeroHorasEscalao > " & chavedata & "1899-12-30 12:00:00 AM" & chavedata & _
             " ORDER BY EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Escalao"
         End If
 
@@ -131,7 +131,7 @@ Partial Module Processamento
                     horasNormais = saldos(lngNumeroEmpregado, intTipoHorario, lngHorario, CDate(Format(dataMarcacao, "yyyy-MM-dd")), resultadoHorasNormais, totaldiaEfectivo, False, Nothing, 0, 0, intIndiceUnico, #12:00:00 AM#)
                     dtFoneFimEfectivo = SomaHoras(SomaHoras(rsDadosEscaloes.Rows(i).Item("NumeroHorasNormais"), horasNormais, 1), rsDadosEscaloes.Rows(i).Item("NumeroHorasNormais"), -1)
                     If dtFoneFimEfectivo = #12:00:00 AM# And (dtRegistoExiste = #12:00:00 AM# Or dtRegistoExiste <> DateTimeDif(rsDadosHE.Rows(y2).Item("DataInicio"), rsDadosHE.Rows(y2).Item("DataFim"))) Then
-                        TabelaNormais = LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado Set CodigoExtra=" & intEscalao & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(dtData, "yyyy-MM-dd HH:mm") & chavedata)
+                        TabelaNormais = LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado Set CodigoExtra=" & intEscalao & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(rsDadosHE.Rows(y2).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & chavedata)
                     End If
                 End If
 
@@ -161,13 +161,13 @@ Partial Module Processamento
 
                     ' The existing row is cut to end at the split point and to hold exactly the
                     ' span.
-                    sql = "Update HorasEmpregado Set DataFim=" & chavedata & Format(inicioTroca, "yyyy-MM-dd HH:mm") & chavedata & "," & " Horas=" & chavedata & "1899-12-30 " & Format(dtTotal, "HH:mm") & chavedata & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(rsDadosHE.Rows(y2).Item("DataInicio"), "yyyy-MM-dd HH:mm") & chavedata
+                    sql = "Update HorasEmpregado Set DataFim=" & chavedata & Format(inicioTroca, "yyyy-MM-dd HH:mm") & chavedata & "," & " Horas=" & chavedata & "1899-12-30 " & Format(dtTotal, "HH:mm") & chavedata & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(rsDadosHE.Rows(y2).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & chavedata
 
                     lngResultado = LigacaoFastOLEDB.FastExecNonQuery(sql)
 
                     ' If a TipoHora 2 row with another code already starts at the split point, the
-                    ' new row starts one second later. The insert keeps seconds while the other
-                    ' statements format to the minute, so the offset survives.
+                    ' new row starts one second later. The insert keeps seconds, as do the
+                    ' statements that match a record's own start, so the offset survives.
                     sqlExtra = "Select HorasEmpregado.NumeroEmpregado From HorasEmpregado Where HorasEmpregado.TipoHora=2 And HorasEmpregado.CodigoExtra<>" & intEscalao & " And HorasEmpregado.NumeroEmpregado=" & lngNumeroEmpregado & " And HorasEmpregado.DataInicio=" & chavedata & Format(inicioTroca, "yyyy-MM-dd HH:mm") & chavedata
 
                     If LigacaoFastOLEDB.FastExecScalar(sqlExtra) & "" <> "" Then
@@ -191,13 +191,13 @@ Partial Module Processamento
                 Else
                     If ctc And inicioTroca <> #12:00:00 AM# And Hour(inicioTroca) <> Hour(CDate(rsDadosHE.Rows(y2).Item("DataInicio"))) And dtRegistoExiste = #12:00:00 AM# And rsDadosHE.Rows(y2).Item("CodigoExtra") <> intEscalao Then
 
-                        sql = "Update HorasEmpregado Set CodigoExtra=" & intEscalao & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(dtData, "yyyy-MM-dd HH:mm") & chavedata
+                        sql = "Update HorasEmpregado Set CodigoExtra=" & intEscalao & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(rsDadosHE.Rows(y2).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & chavedata
                         LigacaoFastOLEDB.FastExecNonQuery(sql)
                     Else
 
                         If ctc = False And y > 0 And Format(dtFoneFimEfectivo, "HH:mm") = Format(dtInevitavel, "HH:mm") And Hour(inicioTroca) <> Hour(CDate(rsDadosHE.Rows(y2).Item("DataInicio"))) And dtRegistoExiste = #12:00:00 AM# And rsDadosHE.Rows(y2).Item("CodigoExtra") = intEscalao Then
 
-                            sql = "Update HorasEmpregado Set CodigoExtra=" & intEscalao & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(dtData, "yyyy-MM-dd HH:mm") & chavedata
+                            sql = "Update HorasEmpregado Set CodigoExtra=" & intEscalao & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(rsDadosHE.Rows(y2).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & chavedata
                             LigacaoFastOLEDB.FastExecNonQuery(sql)
                         End If
 
@@ -275,7 +275,13 @@ TrataErro:
             ' Minutes are added back onto 1899-12-30 so the result is a time value. If every Horas
             ' is null the Sum is null, the conversion raises, and 00:00 is returned after the
             ' error is reported.
-            FaltasServico = CDate(IIf(BaseSqlCronos <> "", DateAdd(DateInterval.Minute, CDbl(rsFaltas.Rows(0).Item("HorasFalta")), CDate("1899-12-30")), rsFaltas.Rows(0).Item("HorasFalta")))
+            If BaseSqlCronos <> "" Then
+                FaltasServico = DateAdd(DateInterval.Minute, CDbl(rsFaltas.Rows(0).Item("HorasFalta")), CDate("1899-12-30"))
+            ElseIf TypeOf rsFaltas.Rows(0).Item("HorasFalta") Is Date Then
+                FaltasServico = CDate(rsFaltas.Rows(0).Item("HorasFalta"))
+            Else
+                FaltasServico = Date.FromOADate(CDbl(rsFaltas.Rows(0).Item("HorasFalta")))
+            End If
 
         End If
         rsFaltas.Clear()
