@@ -63,15 +63,15 @@ Partial Module Processamento
                   "EspecialidadesEscaloes.Grupo, " & _
                   "EspecialidadesEscaloes.NumeroHorasNormais " & _
                   "FROM EspecialidadesEscaloes " & _
-                  "WHERE EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM' " & _
+                  "WHERE EspecialidadesEscaloes.NumeroHorasEscalao > " & carEsp & "1899-12-30 12:00:00 AM" & carEsp & " " & _
                   "ORDER BY EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Escalao"
         Else
             StrSqlEscaloes = "SELECT EspecialidadesEscaloes.Escalao, " & _
                   "EspecialidadesEscaloes.NumeroHorasEscalao, " & _
                   "EspecialidadesEscaloes.Grupo, " & _
-                  "Cast('1899-12-30 12:00:00 AM' As DateTime) As NumeroHorasNormais " & _
+                  If(BaseSqlCronos <> "", "Cast('1899-12-30 12:00:00 AM' As DateTime)", "#1899-12-30#") & " As NumeroHorasNormais " & _
                   "FROM EspecialidadesEscaloes " & _
-                  "WHERE EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM' " & _
+                  "WHERE EspecialidadesEscaloes.NumeroHorasEscalao > " & carEsp & "1899-12-30 12:00:00 AM" & carEsp & " " & _
                   "ORDER BY EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Escalao"
         End If
 
@@ -162,7 +162,7 @@ Partial Module Processamento
                         rsAuxEsc = LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado Set CodigoExtra=" & GrupoEscaloes & _
                             " Where HorasEmpregado.TipoHora = " & rsHoras.Rows(varContador1)("TipoHora") & _
                            " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & _
-                            carEsp & Format(dtData, "yyyy-MM-dd HH:mm") & carEsp)
+                            carEsp & Format(rsHoras.Rows(varContador1)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & carEsp)
                     End If
                 End If
 
@@ -193,7 +193,7 @@ Partial Module Processamento
                         " Horas=" & carEsp & "1899-12-30 " & Format(difEscalao, "HH:mm") & carEsp & _
                             " Where HorasEmpregado.TipoHora = " & rsHoras.Rows(varContador1)("TipoHora") & _
                             " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & _
-                            carEsp & Format(rsHoras.Rows(varContador1)("DataInicio"), "yyyy-MM-dd HH:mm") & carEsp
+                            carEsp & Format(rsHoras.Rows(varContador1)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & carEsp
 
                     lngRecordsAffected = LigacaoFastOLEDB.FastExecNonQuery(StrSql)
 
@@ -235,7 +235,7 @@ Partial Module Processamento
                     StrSql = "Update HorasEmpregado Set CodigoExtra=" & GrupoEscaloes & _
                     " Where HorasEmpregado.TipoHora = " & rsHoras.Rows(varContador1)("TipoHora") & _
                      " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & _
-                    carEsp & Format(dtData, "yyyy-MM-dd HH:mm") & carEsp
+                    carEsp & Format(rsHoras.Rows(varContador1)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & carEsp
 
                     LigacaoFastOLEDB.FastExecNonQuery(StrSql)
                 Else
@@ -245,7 +245,7 @@ Partial Module Processamento
                         StrSql = "Update HorasEmpregado Set CodigoExtra=" & GrupoEscaloes & _
                                " Where HorasEmpregado.TipoHora = " & rsHoras.Rows(varContador1)("TipoHora") & _
                                 " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & _
-                               carEsp & Format(dtData, "yyyy-MM-dd HH:mm") & carEsp
+                               carEsp & Format(rsHoras.Rows(varContador1)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & carEsp
 
                         LigacaoFastOLEDB.FastExecNonQuery(StrSql)
                     End If
@@ -337,7 +337,13 @@ TrataErros:
             ' The BaseSqlCronos branch sums minutes, which are turned back into a Date from
             ' 1899-12-30, so 90 minutes gives 01:30. A null sum makes the conversion fail, and the
             ' handler then returns Nothing.
-            FaltasServico = IIf(BaseSqlCronos <> "", DateAdd(DateInterval.Minute, CDbl(rss.Rows(0)("HorasFalta")), CDate("1899-12-30")), rss.Rows(0)("HorasFalta"))
+            If BaseSqlCronos <> "" Then
+                FaltasServico = DateAdd(DateInterval.Minute, CDbl(rss.Rows(0)("HorasFalta")), CDate("1899-12-30"))
+            ElseIf TypeOf rss.Rows(0)("HorasFalta") Is Date Then
+                FaltasServico = CDate(rss.Rows(0)("HorasFalta"))
+            Else
+                FaltasServico = Date.FromOADate(CDbl(rss.Rows(0)("HorasFalta")))
+            End If
         End If
         rss.Clear()
 
