@@ -71,10 +71,11 @@ Partial Module Processamento
         dayCounter -= 1
 
         While totaldiaEfectivo(p, 3) <> #12:00:00 AM# And p < 15
-            ' A row flagged 1:00 in column 5 is passed over, and the next row is used without
-            ' rechecking the end or the cap.
+            ' A row flagged 1:00 in column 5 is passed over, and the next row is used only if it
+            ' is filled.
             If totaldiaEfectivo(p, 5) = #1:00:00 AM# Then
                 p += 1
+                If totaldiaEfectivo(p, 3) = #12:00:00 AM# Then Exit While
             End If
 
             'ANALISE DO INICIO DO ALMOCO
@@ -121,7 +122,7 @@ Partial Module Processamento
                     Format(totaldiaEfectivo(p, 1), "yyyy-MM-dd") = Format(totaldiaEfectivo(p, 2), "yyyy-MM-dd") Then
 
                 tempoIntervalo = SomaHoras(tempoIntervalo, SomaHoras(totaldiaEfectivo(p, 1), horaultimotrabal, -1), 1)
-                tempoTotalAlmoco = SomaHoras(SomaHoras(totaldiaEfectivo(p, 1), totaldiaEfectivo(p, 2), -1), tempoTotalAlmoco, 1)
+                tempoTotalAlmoco = SomaHoras(SomaHoras(totaldiaEfectivo(p, 2), totaldiaEfectivo(p, 1), -1), tempoTotalAlmoco, 1)
 
             End If
 
@@ -149,7 +150,7 @@ Partial Module Processamento
             horamed = SomaHoras(horaultimotrabal, horaini, -1)
 
             horadif = Format(SomaHoras(horamed, tempoTotalAlmoco, -1), "HH:mm")
-            If (Hour(horadif) > 0 Or Minute(horadif) > 0) And (Hour(dtMinimoHoras) > Hour(horadif) Or Minute(dtMinimoHoras) > Minute(horadif)) Then
+            If (Hour(horadif) > 0 Or Minute(horadif) > 0) And TimeSerial(Hour(dtMinimoHoras), Minute(dtMinimoHoras), 0) > TimeSerial(Hour(horadif), Minute(horadif), 0) Then
                 ' No deduction when TemFaltaServicoEntre returns True for the lunch window.
                 If Not TemFaltaServicoEntre(lngNumeroEmpregado, TinicioAlmoco, TFimAlmoco, dtFaltasEmServicoAlmoco) Then
                     ' The shortfall, dtMinimoHoras less horadif, comes from the last pair's total,
