@@ -72,9 +72,12 @@ Partial Module Processamento
         Loop
         Ind = Ind - 1
         Do While totaldiaEfectivo(registos, 3) <> #12:00:00 AM# And registos < 15
-            ' A row flagged 1:00 in column 5 is passed over, and the next row is handled without
-            ' rechecking the loop condition.
-            If totaldiaEfectivo(registos, 5) = #1:00:00 AM# Then registos = registos + 1
+            ' A row flagged 1:00 in column 5 is passed over, and the next row is handled only if
+            ' it is filled.
+            If totaldiaEfectivo(registos, 5) = #1:00:00 AM# Then
+                registos = registos + 1
+                If totaldiaEfectivo(registos, 3) = #12:00:00 AM# Then Exit Do
+            End If
             ' Handles a period spanning the whole lunch window, including one whose end is before
             ' its start, which is read as crossing midnight.
             If totaldiaEfectivo(registos, 1) <> totaldiaEfectivo(registos, 2) And _
@@ -121,7 +124,7 @@ Partial Module Processamento
                             Format(totaldiaEfectivo(registos, 1), "yyyy-MM-dd") = Format(totaldiaEfectivo(registos, 2), "yyyy-MM-dd") Then
                                 tempoTotaldiaEfectivo = SomaHoras(tempoTotaldiaEfectivo, _
                                 FuncoesWeb.SomaHoras(totaldiaEfectivo(registos, 1), Fim1, -1), 1)
-                                tempoTotal2 = SomaHoras(SomaHoras(totaldiaEfectivo(registos, 1), totaldiaEfectivo(registos, 2), -1), tempoTotal2, 1)
+                                tempoTotal2 = SomaHoras(SomaHoras(totaldiaEfectivo(registos, 2), totaldiaEfectivo(registos, 1), -1), tempoTotal2, 1)
                             End If
                         End If
                     End If
@@ -144,7 +147,7 @@ Partial Module Processamento
             ' gives 0:30 of break taken.
             Intervalof1 = SomaHoras(Fim1, Inicio1, -1)
             Intervalof2 = CStr(Format(SomaHoras(Intervalof1, tempoTotal2, -1), "HH:mm"))
-            If (Hour(Intervalof2) > 0 Or Minute(Intervalof2) > 0) And (Hour(dtMinimoHoras) > Hour(Intervalof2) Or Minute(dtMinimoHoras) > Minute(Intervalof2)) Then
+            If (Hour(Intervalof2) > 0 Or Minute(Intervalof2) > 0) And DateTime.Compare(dtMinimoHoras, Intervalof2) > 0 Then
                 If TemFaltaServicoEntre(lngNumeroEmpregado, Inicio, Fim, dtFaltasEmServicoAlmoco) = False Then
                     If bolHorarioRotativo = True Then
                         ' Deducts the shortfall, minimum minus break taken, from the last period
