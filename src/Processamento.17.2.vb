@@ -69,8 +69,9 @@ TrataErro:
         Else
             MsgBox("Erro imprevisto: " & Err.Description, vbCritical, "Erro")
         End If
-        ' Execution continues after the error, and the function still returns True.
-        Resume Next
+        ' Execution stops after the error, and the function returns False.
+        OrdemEntrada = False
+        Exit Function
 
     End Function
 
