@@ -101,6 +101,7 @@ Partial Module Processamento
         Exit Function
 
 TrataErro:
+        OrdemEntrada = False
         ' MsgOk = 0 writes the error to ErrosWS.txt in the application folder instead of showing a
         ' dialog.
         If Principal.MsgOk = 0 Then
