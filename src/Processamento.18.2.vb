@@ -197,10 +197,12 @@ Partial Module Processamento
                 i = 17
             End If
 
-            ' Both bounds must be positive. Otherwise every employee numbered 1 or higher is
-            ' processed.
+            ' Both bounds must be positive to filter by range. Otherwise the event's employee list
+            ' is used, and without one every employee numbered 1 or higher is processed.
             If lngEmpregadoIni > 0 And lngEmpregadoFim > 0 Then
                 strFiltroEmp = "Pessoal.NumeroEmpregado >= " & lngEmpregadoIni & " And Pessoal.NumeroEmpregado <= " & lngEmpregadoFim
+            ElseIf lngEvento <> 0 And Val(strFiltroEmpregados) <> 0 Then
+                strFiltroEmp = "Pessoal.NumeroEmpregado In (" & strFiltroEmpregados & ")"
             Else
                 strFiltroEmp = " Pessoal.NumeroEmpregado >= 1"
             End If
