@@ -232,10 +232,12 @@ Partial Module Processamento
                 intContador = 17
             End If
 
-            ' Both bounds must be positive to filter by range; otherwise every employee numbered 1
-            ' or more is read.
+            ' Both bounds must be positive to filter by range; otherwise the event's employee list
+            ' is used, and without one every employee numbered 1 or more is read.
             If lngEmpregadoIni > 0 And lngEmpregadoFim > 0 Then
                 strFiltroNumeroEmp = "Pessoal.NumeroEmpregado >= " & lngEmpregadoIni & " And Pessoal.NumeroEmpregado <= " & lngEmpregadoFim
+            ElseIf lngEvento <> 0 And Val(strFiltroEmpregados) <> 0 Then
+                strFiltroNumeroEmp = "Pessoal.NumeroEmpregado In (" & strFiltroEmpregados & ")"
             Else
                 strFiltroNumeroEmp = " Pessoal.NumeroEmpregado >= 1" 'filtro apenas para inserir e obter o parametro data de demissao
             End If
