@@ -147,10 +147,9 @@ TrataErro:
                 ' A null subshift start becomes midnight, so its hour is 0 and the test below can
                 ' never pass; such records are left unchanged.
                 HoraInicio = IIf(IsDBNull(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("HoraInicioSubTurno")), #12:00:00 AM#, rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("HoraInicioSubTurno"))
-                ' Only whole hours are compared, so minutes are ignored. A record starting at
-                ' 07:45 with a subshift start of 07:30 gives 7 < 7, which is false, and the record
-                ' is not moved.
-                If Hour(CDate(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("DataInicio"))) < Hour(HoraInicio) Then
+                ' The time of day is compared including minutes, so a record starting at 07:15
+                ' with a subshift start of 07:30 is moved.
+                If CDate(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("DataInicio")).TimeOfDay < HoraInicio.TimeOfDay Then
                     If rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("DataFim") <= LordaVex.FuncoesWeb.SomaHoras(CDate(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("DataInicio")), HoraInicio, 1) Then
                         'Eliminar
                         rsSubturnoData = LigacaoFastOLEDB.FastExecReader("Delete From HorasEmpregado " & _
@@ -160,7 +159,7 @@ TrataErro:
 
                     Else
                         ' HoraInicioSubTurno is read directly here, which works because a null
-                        ' value never passes the hour test above.
+                        ' value never passes the time test above.
                         HorasADescontar = LordaVex.FuncoesWeb.SomaHoras(CDate(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("DataInicio")), LordaVex.FuncoesWeb.SomaHoras(CDate(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("DataInicio")), CDate(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("HoraInicioSubTurno")), 1), -1)
                         If rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("Horas") > HorasADescontar Then
                             HorasSubturno = LordaVex.FuncoesWeb.DateTimeDif(HorasADescontar, CDate(rsHorasEmpregadoEspecialidade.Rows(lngIndiceHorasEmpregadoEspecialidade).Item("Horas")))
@@ -210,7 +209,7 @@ TrataErro:
         Dim strSQL As String
 
         On Error GoTo TrataErro
-        ' The result is True on every path, because nothing below ever sets it to False.
+        ' The result is True unless an error other than 3022 or 3146 ends the function.
         atrasos = True
 
         'Os que estão definidos e que foram usados em situação de Atraso
@@ -262,8 +261,9 @@ TrataErro:
             Resume Next
         End If
 
+        atrasos = False
         If Principal.MsgOk = False Then
-            LordaVex.FuncoesWeb.GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now & " Atrasos(). ")
+            LordaVex.FuncoesWeb.GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now & " Atrasos(). " & Err.Description)
         Else
             MsgBox(Err.Description)
         End If
