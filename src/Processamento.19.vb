@@ -77,8 +77,8 @@ TrataErro:
     End Function
 
     ''' <summary>
-    ''' For each Escalao flagged with SubTurno = -1, finds entries in the range that start in an
-    ''' earlier hour than the employee's sub-shift start. Entries that end within the first
+    ''' For each Escalao flagged with SubTurno = -1, finds entries in the range that start at an
+    ''' earlier time of day than the employee's sub-shift start. Entries that end within the first
     ''' sub-shift interval are deleted, and the rest are moved to start at the sub-shift start.
     ''' </summary>
     Public Sub ValidarHoraInicioSubturno(ByVal lngNumeroEmpregadoIni As Long, ByVal lngNumeroEmpregadoFim As Long, ByVal DataIni As Date, ByVal DataFim As Date)
@@ -115,18 +115,18 @@ TrataErro:
             StrSql &= " ORDER BY HorasEmpregado.NumeroEmpregado, HorasEmpregado.Data"
             objDsHorasEmpregado = WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(StrSql)
             For intHoraEmpregadoIndex = 0 To objDsHorasEmpregado.Rows.Count - 1
-                ' A null sub-shift start becomes midnight, whose hour 0 no entry can be below, so
+                ' A null sub-shift start becomes midnight, which no entry can start before, so
                 ' those employees are left unchanged.
                 hora1Valida = IIf(IsDBNull(objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("HoraInicioSubTurno")), #12:00:00 AM#, objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("HoraInicioSubTurno"))
-                ' Only the hours are compared. With a sub-shift start of 08:30, an entry starting
-                ' at 08:10 is not moved, but one at 07:50 is.
-                If Hour(objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("DataInicio")) < Hour(hora1Valida) Then
+                ' Hours and minutes are compared. With a sub-shift start of 08:30, entries starting
+                ' at 08:10 or 07:50 are moved.
+                If CDate(objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("DataInicio")).TimeOfDay < hora1Valida.TimeOfDay Then
                     'A data fim tem que ser dia seguinte nas horas de subturno.
                     If objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("DataFim") <= SomaHoras(objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("DataInicio"), hora1Valida, 1) Then
                         'apagar o registo se a data fim é menor aou igual do primeiro intervalo subturno.
                         objDsHoras = WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Delete From HorasEmpregado Where HorasEmpregado.NumeroEmpregado=" & objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("NumeroEmpregado") & " And TipoHora=" & objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("TipoHora") & " And DataInicio=" & StrBound & Format(objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("DataInicio"), "yyyy-MM-dd HH:mm") & StrBound)
                     Else
-                        ' This branch runs only when the sub-shift hour is above 0, so
+                        ' This branch runs only when the sub-shift time is above 00:00, so
                         ' HoraInicioSubTurno is not null here even though it is read directly.
                         Hora2Valida = SomaHoras(objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("DataInicio"), SomaHoras(objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("DataInicio"), objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("HoraInicioSubTurno"), 1), -1)
                         If objDsHorasEmpregado.Rows(intHoraEmpregadoIndex)("Horas") > Hora2Valida Then
@@ -175,7 +175,7 @@ TrataErro:
 
         On Error GoTo TrataErro
 
-        ' No path sets this to False, and errors leave it True as well.
+        ' Only an error that ends the function sets this to False.
         atrasos = True
 
         ' Cria tabelas temporarias
@@ -234,6 +234,7 @@ TrataErro:
 
             intGrupo = DsAtrGrupos.Rows(intGruposIndex)("Grupo")
             atrasos = True
+            strNegacao = ""
 
             'Retirar da Query os atrasos que tem faltas associadas
 
@@ -298,8 +299,9 @@ TrataErro:
         If Err.Number = 3022 Or Err.Number = 3146 Then
             Resume Next
         End If
+        atrasos = False
         If MsgOk = 0 Then
-            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " Atrasos(). ")
+            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " Atrasos(). " & Err.Description)
             Exit Function
         End If
         MsgBox(Err.Description)
