@@ -225,8 +225,9 @@ DiasProcessamento_Error:
             MsgBox(Err.Description)
         End If
 
-        ' bReturn is never set to False, so this path also returns True after the error is
+        ' bReturn is set to False, so this path returns False after the error is
         ' reported.
+        bReturn = False
         Return bReturn
 
     End Function
