@@ -263,7 +263,7 @@ Partial Module Processamento
             ' precision only.
             Sql = "Update HorasEmpregado Set DataFim=" & strSqlData & _
                   Format(SomaHoras(dtInicioFalta, dtHorasCompensadas, 1), "yyyy-MM-dd HH:mm") & strSqlData & _
-                  ", Horas='" & Format(dtHorasCompensadas, "HH:mm") & "'" & _
+                  ", Horas=" & strSqlData & IIf(Principal.BaseSqlCronos <> "", "1899-12-30 ", "") & Format(dtHorasCompensadas, "HH:mm") & strSqlData & _
                   " Where TipoHora=1 And NumeroEmpregado=" & lngNumeroEmpregado & _
                   " And DataInicio=" & strSqlData & Format(dtInicioFalta, "yyyy-MM-dd HH:mm") & strSqlData
             LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(Sql)
