@@ -187,7 +187,7 @@ Partial Module Processamento
             strVirgula = IIf(Principal.BaseAccessCronos <> "", "#", "'")
             ' The absence row shrinks to the compensated part. Example: start 09:00 with 02:00
             ' compensated gives DataFim 11:00 and Horas 02:00.
-            sSql = "Update HorasEmpregado Set DataFim=" & strVirgula & Format(FuncoesWeb.SomaHoras(dtInicioFalta, dtAcumula, 1), "yyyy-MM-dd HH:mm") & strVirgula & ", Horas='" & Format(dtAcumula, "HH:mm") & "' Where TipoHora=1 And NumeroEmpregado=" & lngNumeroEmpregado & " And DataInicio=" & strVirgula & Format(dtInicioFalta, "yyyy-MM-dd HH:mm") & strVirgula
+            sSql = "Update HorasEmpregado Set DataFim=" & strVirgula & Format(FuncoesWeb.SomaHoras(dtInicioFalta, dtAcumula, 1), "yyyy-MM-dd HH:mm") & strVirgula & ", Horas='" & IIf(Principal.BaseSqlCronos <> "", "1899-12-30 ", "") & Format(dtAcumula, "HH:mm") & "' Where TipoHora=1 And NumeroEmpregado=" & lngNumeroEmpregado & " And DataInicio=" & strVirgula & Format(dtInicioFalta, "yyyy-MM-dd HH:mm") & strVirgula
             LigacaoFastOLEDB.FastExecNonQuery(sSql)
             ' The uncovered remainder becomes a new row starting where the compensated part now
             ' ends.
