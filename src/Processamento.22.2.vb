@@ -94,6 +94,8 @@ Partial Module Processamento
                 intCodigoFalta = 0
                 bCompensaHoras = False
                 intCodigoFaltaMensal = 0
+                dtHorasFaltaMes = CDate("00:00")
+                dtMaxFaltaMensal = CDate("00:00")
 
                 ' Tipo 2 or 3 with an "after information" code totals hours under that code; Tipo
                 ' 1 with a positive monthly credit totals hours under its own CodigoFalta.
@@ -115,7 +117,7 @@ Partial Module Processamento
                         ' in minutes from the 1899-12-30 base.
                         strQryEventos = "SELECT Sum(Case When not HorasEmpregado.Horas Is Null Then abs(DateDiff(minute ,'1899-12-30',HorasEmpregado.Horas)) end) AS TotHorasFalta FROM HorasEmpregado WHERE CodigoFalta = " & Str$(intCodigoFaltaMensal) & " And NumeroEmpregado = " & Str$(TabelaEventos.Rows(k).Item("NumeroEmpregado")) & " And Year(HorasEmpregado.DataInicio) = " & Str$(Year(dtDataInicio)) & " And Month(HorasEmpregado.DataInicio) = " & Str$(Month(dtDataInicio))
                     Else
-                        strQryEventos = "SELECT Sum(iif(not HorasEmpregado.Horas Is Null ,HorasEmpregado.Horas))) AS TotHorasFalta FROM HorasEmpregado WHERE CodigoFalta = " & Str$(intCodigoFaltaMensal) & " And NumeroEmpregado = " & Str$(TabelaEventos.Rows(k).Item("NumeroEmpregado")) & " And Year(HorasEmpregado.DataInicio) = " & Str$(Year(dtDataInicio)) & " And Month(HorasEmpregado.DataInicio) = " & Str$(Month(dtDataInicio))
+                        strQryEventos = "SELECT Sum(iif(not HorasEmpregado.Horas Is Null ,HorasEmpregado.Horas)) AS TotHorasFalta FROM HorasEmpregado WHERE CodigoFalta = " & Str$(intCodigoFaltaMensal) & " And NumeroEmpregado = " & Str$(TabelaEventos.Rows(k).Item("NumeroEmpregado")) & " And Year(HorasEmpregado.DataInicio) = " & Str$(Year(dtDataInicio)) & " And Month(HorasEmpregado.DataInicio) = " & Str$(Month(dtDataInicio))
                     End If
 
                     TabelaHisto = LigacaoFastOLEDB.FastExecReader(strQryEventos)
@@ -123,7 +125,11 @@ Partial Module Processamento
                     ' An aggregate without GROUP BY always returns one row; its value is null when
                     ' the employee has no hours under this code that month, which counts as 00:00.
                     If Not IsDBNull(TabelaHisto.Rows(0).Item("TotHorasFalta")) Then
-                        dtHorasFaltaMes = TabelaHisto.Rows(0).Item("TotHorasFalta")
+                        If Principal.BaseSqlCronos <> "" Then
+                            dtHorasFaltaMes = DateAdd(DateInterval.Minute, CDbl(TabelaHisto.Rows(0).Item("TotHorasFalta")), CDate("00:00"))
+                        Else
+                            dtHorasFaltaMes = TabelaHisto.Rows(0).Item("TotHorasFalta")
+                        End If
                     Else
                         dtHorasFaltaMes = CDate("00:00")
                     End If
@@ -200,18 +206,20 @@ Partial Module Processamento
                             If rsExtras.Rows.Count > 0 Then
                                 If Tabela.Rows(i).Item("Tipo") = 3 Then
                                     ' For Tipo 3 the stored hours come from the first unstamped
-                                    ' row's Horas and AtrasoAte via Arredonda; other types write
-                                    ' the value dtHoraExtra already holds.
+                                    ' row's Horas and AtrasoAte via Arredonda; other types keep
+                                    ' the first unstamped row's Horas.
                                     dtHoraExtra = Arredonda(CDate(rsExtras.AsEnumerable.ElementAtOrDefault(0).Item("Horas")), Tabela.Rows(i).Item("AtrasoAte"), Nothing)
+                                Else
+                                    dtHoraExtra = CDate(rsExtras.AsEnumerable.ElementAtOrDefault(0).Item("Horas"))
                                 End If
                                 intCodigoFalta = Tabela.Rows(i).Item("CodigoFalta")
                                 ' Rewrites Horas and CodigoFalta on every TipoHora 1 row at this
-                                ' employee's DataInicio, whether or not that row already had a
-                                ' code.
-                                strQryEventos = "Update HorasEmpregado Set HorasEmpregado.Horas=" & dataSeparador & Format(dtHoraExtra, "HH:mm") & dataSeparador & "," &
+                                ' employee's DataInicio that has no code yet.
+                                strQryEventos = "Update HorasEmpregado Set HorasEmpregado.Horas=" & dataSeparador & IIf(Principal.BaseSqlCronos <> "", "1899-12-30 ", "") & Format(dtHoraExtra, "HH:mm") & dataSeparador & "," &
                                     " HorasEmpregado.CodigoFalta=" & CStr(intCodigoFalta) & " Where HorasEmpregado.TipoHora = 1" &
                                     " And HorasEmpregado.NumeroEmpregado = " & TabelaEventos.Rows(k).Item("NumeroEmpregado") &
-                                    " And HorasEmpregado.DataInicio = " & dataSeparador & Format$(TabelaEventos.Rows(k).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & dataSeparador
+                                    " And HorasEmpregado.DataInicio = " & dataSeparador & Format$(TabelaEventos.Rows(k).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & dataSeparador &
+                                    " And HorasEmpregado.CodigoFalta Is Null"
 
                                 LigacaoFastOLEDB.FastExecNonQuery(strQryEventos)
                             End If
@@ -250,6 +258,7 @@ Partial Module Processamento
         Next
         Exit Function
 TrataErro:
+        CalcFaltaFimDia = False
         ' MsgOk = 0 appends a timestamped line to ErrosWS.txt in the application directory;
         ' otherwise a message box is shown. Remaining rows are not processed, and updates already
         ' made stay in the database.
