@@ -121,10 +121,13 @@ TrataErro:
                     datArray(1, 1) = SomaHoras(CDate(RsHoras.Rows(intContador).Item("DataInicio")), CDate(Format(dtHorasFalta, "HH:mm")), 1)
                     datArray(1, 2) = CDate(RsHoras.Rows(intContador).Item("DataFim"))
                     'Insere horas para compensar atrasos
-                    InserirHorasEmpregado(RsHoras.Rows(intContador).Item("NumeroEmpregado"), datArray(1, 1), datArray(1, 1), datArray(1, 2), dtHorasExtra, 2, RsHoras.Rows(intContador).Item("CodigoExtra"), intCodigoFalta, -1, CDate("00:00"), CDate("00:00"), CDate("00:00"), False, 0, "", False, False, CDate("00:00"), 0, False, "0", 0, 0L)
+                    InserirHorasEmpregado(RsHoras.Rows(intContador).Item("NumeroEmpregado"), dtData, datArray(1, 1), datArray(1, 2), dtHorasExtra, 2, RsHoras.Rows(intContador).Item("CodigoExtra"), intCodigoFalta, -1, CDate("00:00"), CDate("00:00"), CDate("00:00"), False, 0, "", False, False, CDate("00:00"), 0, False, "0", 0, 0L)
+                    dtHorasFalta = CDate("00:00")
+                Else
+                    ' Fully used extra keeps its own end.
+                    datArray(1, 1) = CDate(RsHoras.Rows(intContador).Item("DataFim"))
+                    dtHorasFalta = DateTimeDif(CDate(RsHoras.Rows(intContador).Item("Horas")), dtHorasFalta)
                 End If
-
-                dtHorasFalta = DateTimeDif(CDate(RsHoras.Rows(intContador).Item("Horas")), dtHorasFalta)
 
                 'Actualiza horas de forma a ficarem electrões, o resto fica para a próxima
                 strSQL = "Update HorasEmpregado Set DataFim='" & Format(datArray(1, 1), "yyyy-MM-dd HH:mm") & "', " & _
@@ -146,7 +149,7 @@ TrataErro:
 
 TrataErro:
         If MsgOk = 0 Then
-            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " CompensacaoDiaria(). ")
+            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " CompensacaoDiaria(). " & Err.Description)
         Else
             MsgBox(Err.Description)
         End If
