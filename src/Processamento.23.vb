@@ -117,8 +117,8 @@ TrataErro:
                     ' finds its row by the original DataInicio, and the new row starts later
                     ' (DataInicio plus the absence), so only the original row is changed while the
                     ' absence is above zero.
-                    InserirHorasEmpregado(rsCD.Rows(N)("NumeroEmpregado"), vData(1, 1), vData(1, 1), vData(1, 2), VarHorasToRemove, 2, rsCD.Rows(N)("CodigoExtra"), intCodigoFalta, -1, Date.MinValue, Date.MinValue, Date.MinValue, False, 0, "", False, False, Date.MinValue, 0, False, "0", 0, 0)
-                    dtHorasFalta = DateTimeDif(rsCD.Rows(N)("Horas"), dtHorasFalta)
+                    InserirHorasEmpregado(rsCD.Rows(N)("NumeroEmpregado"), dtData, vData(1, 1), vData(1, 2), VarHorasToRemove, 2, rsCD.Rows(N)("CodigoExtra"), intCodigoFalta, -1, Date.MinValue, Date.MinValue, Date.MinValue, False, 0, "", False, False, Date.MinValue, 0, False, "0", 0, 0)
+                    dtHorasFalta = Nothing
                     ' The consumed part ends at the split point and gets the absence code and a
                     ' JustificacaoExtra. That takes it out of the "JustificacaoExtra Is Null"
                     ' selection, so a rerun does not offset it again. The match on DataInicio is
@@ -143,7 +143,7 @@ TrataErro:
         ' When MsgOk is 0 the error is written to ErrosWS.txt in the application folder instead of
         ' being shown.
         If MsgOk = 0 Then
-            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " CompensacaoDiaria(). ")
+            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " CompensacaoDiaria(). " & Err.Description)
         Else
             MsgBox(Err.Description)
         End If
