@@ -23,6 +23,7 @@ Partial Module Processamento
         Dim DtArredondarFaltasPara As Date
         Dim DtArredondarFaltasDepoisDe As Date
         Dim DtLimiteSuperiorTempoFalta As Date
+        Dim DtLimiteGeralTempoFalta As Date
         Dim rsFaltas As New DataTable
         Dim r As Integer
 
@@ -35,7 +36,7 @@ Partial Module Processamento
         ' A missing general setting comes back as Date.MinValue, which compares equal to "0:00",
         ' so an unset limit means no limit.
         DtArredondarFaltasDepoisDe = FuncoesWeb.LerCampoTabela("SisConfiguracaoGeral", "ArredondarFaltasDepoisDe", "Codigo=1", Date.MinValue)
-        DtLimiteSuperiorTempoFalta = FuncoesWeb.LerCampoTabela("SisConfiguracaoGeral", "LimiteSuperiorTempoFalta", "Codigo=1", Date.MinValue)
+        DtLimiteGeralTempoFalta = FuncoesWeb.LerCampoTabela("SisConfiguracaoGeral", "LimiteSuperiorTempoFalta", "Codigo=1", Date.MinValue)
 
         Dim sSQl As String
         sSQl = "SELECT HorasEmpregado.*, Faltas.ArredondarPara, Faltas.ArredondarDepoisDe, Faltas.LimiteSuperiorTempoFalta"
@@ -70,7 +71,7 @@ Partial Module Processamento
             dtDataIni = rsFaltas.Rows.Item(r)("DataInicio")
             dtDataFim = rsFaltas.Rows.Item(r)("DataFim")
 
-            If Not IsDBNull(rsFaltas.Rows.Item(r)("LimiteSuperiorTempoFalta")) Then DtLimiteSuperiorTempoFalta = rsFaltas.Rows.Item(r)("LimiteSuperiorTempoFalta")
+            If Not IsDBNull(rsFaltas.Rows.Item(r)("LimiteSuperiorTempoFalta")) Then DtLimiteSuperiorTempoFalta = rsFaltas.Rows.Item(r)("LimiteSuperiorTempoFalta") Else DtLimiteSuperiorTempoFalta = DtLimiteGeralTempoFalta
 
             ' Rounding applies only below the limit, or always when the limit is zero.
             If DtLimiteSuperiorTempoFalta = "0:00" Or dtHoras < DtLimiteSuperiorTempoFalta Then
