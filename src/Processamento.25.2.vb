@@ -68,8 +68,8 @@ Partial Module Processamento
             Passou = (MaxHoras = Date.MinValue) Or (Data = MaxHoras)
 
 
-            If Not IsDBNull(TabEsc.Rows(0)("Grupo")) Then
-                Grupo = TabEsc.Rows(0)("Grupo")
+            If Not IsDBNull(TabEsc.Rows(iEsc)("Grupo")) Then
+                Grupo = TabEsc.Rows(iEsc)("Grupo")
             End If
 
             NumReg = 0
@@ -107,7 +107,7 @@ Partial Module Processamento
 
                     ' The excess goes into a new type 2 record that starts at the cut point and
                     ' carries this tier's code.
-                    TabOk = FastExecReader("Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(" & 2 & ", " & NumEmp & ", " & sqlDelim & Format(DF, "yyyy-MM-dd") & sqlDelim & ", " & sqlDelim & Format(DF, "yyyy-MM-dd HH:mm:ss") & sqlDelim & "," & sqlDelim & Format(dtDataFim, "yyyy-MM-dd HH:mm:ss") & sqlDelim & ", " & sqlDelim & Format(NovaDIni, "HH:mm") & sqlDelim & ", " & Escalao & ")")
+                    TabOk = FastExecReader("Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(" & 2 & ", " & TabHoras.Rows(i)("NumeroEmpregado") & ", " & sqlDelim & Format(DF, "yyyy-MM-dd") & sqlDelim & ", " & sqlDelim & Format(DF, "yyyy-MM-dd HH:mm:ss") & sqlDelim & "," & sqlDelim & Format(sdataf, "yyyy-MM-dd HH:mm:ss") & sqlDelim & ", " & sqlDelim & Format(NovaDIni, "HH:mm") & sqlDelim & ", " & Escalao & ")")
                 ElseIf punhou And TabHoras.Rows(i)("CodigoExtra") <> Escalao Then
 
                     ' Once the limit has been passed, every later record of the same employee
@@ -191,9 +191,9 @@ Erro:
 
         iEsc = 0
         While iEsc < TabEsc.Rows.Count
-            If Not IsDBNull(TabEsc.Rows(0)("MaximoEscalaoAno")) Then
-                MaxHoras = DateAdd(DateInterval.Day, Int(TabEsc.Rows(0)("MaximoEscalaoAno") / 24), CDate("1899-12-30"))
-                MaxHoras = DateAdd(DateInterval.Hour, (TabEsc.Rows(0)("MaximoEscalaoAno") Mod 24), MaxHoras)
+            If Not IsDBNull(TabEsc.Rows(iEsc)("MaximoEscalaoAno")) Then
+                MaxHoras = DateAdd(DateInterval.Day, Int(TabEsc.Rows(iEsc)("MaximoEscalaoAno") / 24), CDate("1899-12-30"))
+                MaxHoras = DateAdd(DateInterval.Hour, (TabEsc.Rows(iEsc)("MaximoEscalaoAno") Mod 24), MaxHoras)
             End If
             sSql = "SELECT HorasEmpregado.NumeroEmpregado, HorasEmpregado.Data, HorasEmpregado.DataInicio, HorasEmpregado.DataFim, HorasEmpregado.Horas, HorasEmpregado.CodigoExtra, HorasEmpregado.TipoHora FROM HorasEmpregado WHERE HorasEmpregado.JustificacaoExtra Is Null And HorasEmpregado.TipoHora In (2,3) AND HorasEmpregado.NumeroEmpregado >= " & EmpregadoIni
             sSql = sSql & " AND HorasEmpregado.NumeroEmpregado <= " & EmpregadoFim
@@ -246,7 +246,7 @@ Erro:
                     DF = SomaHoras(TabHoras.Rows(i)("DataFim"), DI, -1)
                     sdataf = TabHoras.Rows(i)("DataFim")
 
-                    sSql = "Update HorasEmpregado Set DataFim=" & sqlDelim & Format(DF, "yyyy-MM-dd HH:mm:ss") & sqlDelim & ", Horas=" & sqlDelim & "1899-12-30 " & Format(DI, "HH:mm") & sqlDelim & " Where HorasEmpregado.TipoHora=" & TabHoras.Rows(i)("TipoHora") & " AND HorasEmpregado.NumeroEmpregado = " & TabHoras.Rows(i)("NumeroEmpregado") & " AND HorasEmpregado.DataInicio = " & sqlDelim & Format(TabHoras.Rows(i)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & sqlDelim
+                    sSql = "Update HorasEmpregado Set DataFim=" & sqlDelim & Format(DF, "yyyy-MM-dd HH:mm:ss") & sqlDelim & ", Horas=" & sqlDelim & "1899-12-30 " & Format(DateTimeDif(DI, TabHoras.Rows(i)("Horas")), "HH:mm") & sqlDelim & " Where HorasEmpregado.TipoHora=" & TabHoras.Rows(i)("TipoHora") & " AND HorasEmpregado.NumeroEmpregado = " & TabHoras.Rows(i)("NumeroEmpregado") & " AND HorasEmpregado.DataInicio = " & sqlDelim & Format(TabHoras.Rows(i)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & sqlDelim
                     iRetorno = FastExecNonQuery(sSql)
 
                     'Proteção datada inserção
@@ -255,13 +255,13 @@ Erro:
 
                     ' The remainder runs from the cut point to the record's old end, under this
                     ' tier's code.
-                    sSql = "Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(" & 2 & ", " & NumEmp & ", " & sqlDelim & Format(DF, "yyyy-MM-dd") & sqlDelim & ", " & sqlDelim & Format(DF, "yyyy-MM-dd HH:mm") & sqlDelim & "," & sqlDelim & Format(sdataf, "yyyy-MM-dd HH:mm") & sqlDelim & ", " & sqlDelim & Format(DI, "HH:mm") & sqlDelim & ", " & Escalao & ")"
+                    sSql = "Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(" & 2 & ", " & TabHoras.Rows(i)("NumeroEmpregado") & ", " & sqlDelim & Format(DF, "yyyy-MM-dd") & sqlDelim & ", " & sqlDelim & Format(DF, "yyyy-MM-dd HH:mm") & sqlDelim & "," & sqlDelim & Format(sdataf, "yyyy-MM-dd HH:mm") & sqlDelim & ", " & sqlDelim & Format(DI, "HH:mm") & sqlDelim & ", " & Escalao & ")"
                     iRetorno = FastExecNonQuery(sSql)
 
                 ElseIf punhou And TabHoras.Rows(i)("CodigoExtra") <> Escalao And DI > Date.MinValue Then
 
-                    ' Recoded records also get their hours rewritten to DI.
-                    sSql = "Update HorasEmpregado Set CodigoExtra=" & Escalao & ", Horas=" & sqlDelim & "1899-12-30 " & Format(DI, "HH:mm") & sqlDelim & " Where HorasEmpregado.TipoHora=" & TabHoras.Rows(i)("TipoHora") & " AND HorasEmpregado.NumeroEmpregado = " & TabHoras.Rows(i)("NumeroEmpregado") & " AND HorasEmpregado.DataInicio = " & sqlDelim & Format(TabHoras.Rows(i)("DataInicio"), "yyyy-MM-dd HH:mm") & sqlDelim
+                    ' Recoded records keep their own hours and only change code.
+                    sSql = "Update HorasEmpregado Set CodigoExtra=" & Escalao & " Where HorasEmpregado.TipoHora=" & TabHoras.Rows(i)("TipoHora") & " AND HorasEmpregado.NumeroEmpregado = " & TabHoras.Rows(i)("NumeroEmpregado") & " AND HorasEmpregado.DataInicio = " & sqlDelim & Format(TabHoras.Rows(i)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & sqlDelim
                     iRetorno = FastExecNonQuery(sSql)
                 End If
 
