@@ -68,8 +68,8 @@ Partial Module Processamento
                 ' The cap in hours becomes a Date counted from 30/12/1899, the OLE Automation zero
                 ' date, so it compares directly with Horas values. For 50 hours: Int(50/24) = 2
                 ' days and 50 Mod 24 = 2 hours, giving 01/01/1900 02:00.
-                dataHoraEscalao = DateAdd(DateInterval.Day, Int(DtTEscaloes.Rows(0)("MaximoEscalaoMes") / 24), #12/30/1899#)
-                dataHoraEscalao = DateAdd(DateInterval.Hour, DtTEscaloes.Rows(0)("MaximoEscalaoMes") Mod 24, dataHoraEscalao)
+                dataHoraEscalao = DateAdd(DateInterval.Day, Int(DtTEscaloes.Rows(j)("MaximoEscalaoMes") / 24), #12/30/1899#)
+                dataHoraEscalao = DateAdd(DateInterval.Hour, DtTEscaloes.Rows(j)("MaximoEscalaoMes") Mod 24, dataHoraEscalao)
             End If
             'se o TipoHora não for 3, está a ALTER um escalão de horas diurnas ou suplementares
             DtTSQL = "SELECT HorasEmpregado.NumeroEmpregado, HorasEmpregado.Data, " &
@@ -95,8 +95,8 @@ Partial Module Processamento
                 GrupoFixo = 0
             End If
             DataNaoPode = dataHoraEscalao = #12:00:00 AM# Or EscalaoANTES = dataHoraEscalao
-            If Not IsDBNull(DtTEscaloes.Rows(0)("Grupo")) Then
-                Grupo = DtTEscaloes.Rows(0)("Grupo")
+            If Not IsDBNull(DtTEscaloes.Rows(j)("Grupo")) Then
+                Grupo = DtTEscaloes.Rows(j)("Grupo")
             End If
 
 
@@ -139,7 +139,7 @@ Partial Module Processamento
                         DataFim = SomaHoras(DataInicio, EscalaoDEPOIS, 1)
                     End If
                     'insere uma nova parcela de horas suplementares
-                    DtT = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(2, " & NumeroEmpregado & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql & "," & SeparadorFieldSql & Format(DataFim, "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(EscalaoDEPOIS, "HH:mm") & SeparadorFieldSql & ", " & EscalaoINT & ")")
+                    DtT = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(2, " & DtTHorasEscalao.Rows(z)("NumeroEmpregado") & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql & "," & SeparadorFieldSql & Format(DataFim, "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(EscalaoDEPOIS, "HH:mm") & SeparadorFieldSql & ", " & EscalaoINT & ")")
                 ElseIf Continua And DtTHorasEscalao.Rows(z)("CodigoExtra") <> EscalaoINT Then
                     'se já excedeu o maximo vai alterar 
                     DtT = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado Set CodigoExtra=" & EscalaoINT & " Where HorasEmpregado.TipoHora=" & DtTHorasEscalao.Rows(z)("TipoHora") & " AND HorasEmpregado.NumeroEmpregado=" & DtTHorasEscalao.Rows(z)("NumeroEmpregado") & " AND HorasEmpregado.DataInicio = " & SeparadorFieldSql & Format(DtTHorasEscalao.Rows(z)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql)
@@ -236,8 +236,8 @@ escaloesMaximoMes_Error:
 
 
             If Not IsDBNull(DtTEscaloes.Rows(0)("MaximoEscalaoAno")) Then
-                dataHoraEscalao = DateAdd(DateInterval.Day, Int(DtTEscaloes.Rows(0)("MaximoEscalaoAno") / 24), #12/30/1899#)
-                dataHoraEscalao = DateAdd(DateInterval.Hour, DtTEscaloes.Rows(0)("MaximoEscalaoAno") Mod 24, dataHoraEscalao)
+                dataHoraEscalao = DateAdd(DateInterval.Day, Int(DtTEscaloes.Rows(j)("MaximoEscalaoAno") / 24), #12/30/1899#)
+                dataHoraEscalao = DateAdd(DateInterval.Hour, DtTEscaloes.Rows(j)("MaximoEscalaoAno") Mod 24, dataHoraEscalao)
             End If
 
             DtTSQL = "SELECT HorasEmpregado.NumeroEmpregado, HorasEmpregado.Data, " &
@@ -293,7 +293,7 @@ escaloesMaximoMes_Error:
                     DataInicio = SomaHoras(DtTHorasEscalao.Rows(z)("DataFim"), EscalaoDEPOIS, -1)
                     DataFim = DtTHorasEscalao.Rows(z)("DataFim")
                     'actualiza o final da primeira parcela de horas suplementares com o sobrante
-                    cmdString = "Update HorasEmpregado Set DataFim=" & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql & ", Horas=" & SeparadorFieldSql & "1899-12-30 " & Format(EscalaoDEPOIS, "HH:mm") & SeparadorFieldSql _
+                    cmdString = "Update HorasEmpregado Set DataFim=" & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql & ", Horas=" & SeparadorFieldSql & "1899-12-30 " & Format(DateTimeDif(EscalaoDEPOIS, DtTHorasEscalao.Rows(z)("Horas")), "HH:mm") & SeparadorFieldSql _
                               & " Where HorasEmpregado.TipoHora=" & DtTHorasEscalao.Rows(z)("TipoHora") & " AND HorasEmpregado.NumeroEmpregado = " & DtTHorasEscalao.Rows(z)("NumeroEmpregado") _
                               & " AND HorasEmpregado.DataInicio = " & SeparadorFieldSql & Format(DtTHorasEscalao.Rows(z)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql
                     DtS = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(cmdString)
@@ -301,13 +301,13 @@ escaloesMaximoMes_Error:
                         dtDataFim = SomaHoras(DataInicio, EscalaoDEPOIS, 1)
                     End If
                     'insere uma nova parcela de horas suplementares
-                    cmdString = "Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(2, " & NumeroEmpregado & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd HH:mm") & SeparadorFieldSql & "," & SeparadorFieldSql & Format(DataFim, "yyyy-MM-dd HH:mm") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(EscalaoDEPOIS, "HH:mm") & SeparadorFieldSql & ", " & EscalaoINT & ")"
+                    cmdString = "Insert Into HorasEmpregado(TipoHora, NumeroEmpregado, Data, DataInicio, DataFim, Horas, CodigoExtra) Values(2, " & DtTHorasEscalao.Rows(z)("NumeroEmpregado") & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(DataInicio, "yyyy-MM-dd HH:mm") & SeparadorFieldSql & "," & SeparadorFieldSql & Format(DataFim, "yyyy-MM-dd HH:mm") & SeparadorFieldSql & ", " & SeparadorFieldSql & Format(EscalaoDEPOIS, "HH:mm") & SeparadorFieldSql & ", " & EscalaoINT & ")"
                     DtS = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(cmdString)
                 ElseIf Continua And DtTHorasEscalao.Rows(z)("CodigoExtra") <> EscalaoINT And EscalaoDEPOIS > #12:00:00 AM# Then
                     'se já excedeu o maximo vai alterar 
-                    cmdString = "Update HorasEmpregado Set CodigoExtra=" & EscalaoINT & ", Horas=" & SeparadorFieldSql & "1899-12-30 " & Format(EscalaoDEPOIS, "HH:mm") & SeparadorFieldSql _
+                    cmdString = "Update HorasEmpregado Set CodigoExtra=" & EscalaoINT _
                         & " Where HorasEmpregado.TipoHora=" & DtTHorasEscalao.Rows(z)("TipoHora") & " AND HorasEmpregado.NumeroEmpregado = " & DtTHorasEscalao.Rows(z)("NumeroEmpregado") _
-                        & " AND HorasEmpregado.DataInicio = " & SeparadorFieldSql & Format(DtTHorasEscalao.Rows(z)("DataInicio"), "yyyy-MM-dd HH:mm") & SeparadorFieldSql
+                        & " AND HorasEmpregado.DataInicio = " & SeparadorFieldSql & Format(DtTHorasEscalao.Rows(z)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & SeparadorFieldSql
                     DtS = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(cmdString)
                 End If
                 NumeroEmpregado = DtTHorasEscalao.Rows(z)("NumeroEmpregado")
