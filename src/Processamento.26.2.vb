@@ -88,7 +88,7 @@ Partial Module Processamento
 
                             ' Horas is written as a time on 1899-12-30, the zero date of OLE
                             ' date-times, so it is stored as a pure duration.
-                            RsH = WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado Set DataFim=" & Carac & Afeta(1, 1) & Carac & "," & " Horas=" & Carac & "1899-12-30 " & WelnoLia.LordaVex.FuncoesWeb.DateTimeDif(Dt, TotDiasHora.Rows(i).Item("Horas")) & Carac & ", CodigoFalta=" & CodigoFaltaCredito & " Where HorasEmpregado.TipoHora = 1 And HorasEmpregado.NumeroEmpregado = " & TotDiasHora.Rows(i).Item("NumeroEmpregado") & " And HorasEmpregado.DataInicio = " & Carac & Format(TotDiasHora.Rows(i).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & Carac)
+                            RsH = WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado Set DataFim=" & Carac & Format(Afeta(1, 1), "yyyy-MM-dd HH:mm:ss") & Carac & "," & " Horas=" & Carac & "1899-12-30 " & WelnoLia.LordaVex.FuncoesWeb.DateTimeDif(Dt, TotDiasHora.Rows(i).Item("Horas")) & Carac & ", CodigoFalta=" & CodigoFaltaCredito & " Where HorasEmpregado.TipoHora = 1 And HorasEmpregado.NumeroEmpregado = " & TotDiasHora.Rows(i).Item("NumeroEmpregado") & " And HorasEmpregado.DataInicio = " & Carac & Format(TotDiasHora.Rows(i).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & Carac)
                             InserirHorasEmpregado(TotDiasHora.Rows(i).Item("NumeroEmpregado"), Afeta(1, 1), Afeta(1, 1), Afeta(1, 2), Dt, 1, 0, 0, 1, #00:00:00#, #00:00:00#, #00:00:00#, False, 0, "", False, False, #00:00:00#, 0, False, "0", 0, 0)
                         Else
                             RsH = WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update HorasEmpregado Set CodigoFalta=" & CodigoFaltaCredito & " Where HorasEmpregado.TipoHora = 1 And HorasEmpregado.NumeroEmpregado = " & TotDiasHora.Rows(i).Item("NumeroEmpregado") & " And HorasEmpregado.DataInicio = " & Carac & Format(TotDiasHora.Rows(i).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & Carac)
@@ -210,7 +210,8 @@ erro:
               "((DiasProcEmpregado.Horario)<>0 Or DiasProcEmpregado.Horario Is Null) AND (Horarios.TipoHorario=4 Or Horarios.TipoHorario " & _
               "Is Null) AND (HorariosPeriodos.TipoPeriodo=1 Or HorariosPeriodos.TipoPeriodo IS Null)" & IIf(UltimoDiaNMes <> #00:00:00#, " And Horarios.CodigoFalta=" & CodigoFaltaHorario, "") & " And " & Joker & " " & "GROUP BY DiasProcEmpregado.NumeroEmpregado, " &
               "DiasProcEmpregado.Inicio, HorasEmpregado.DataInicio, HorasEmpregado.DataFim, iif(HorasEmpregado.TipoHora = 0,HorasEmpregado.Horas,0)," &
-              " DiasProcEmpregado.Horario, Horarios.HorasSemanais, Horarios.CodigoFalta, Horarios.CodigoExtra"
+              " DiasProcEmpregado.Horario, Horarios.HorasSemanais, Horarios.CodigoFalta, Horarios.CodigoExtra" &
+              " ORDER BY DiasProcEmpregado.NumeroEmpregado, DiasProcEmpregado.Inicio"
 
         Rs = WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(Sql)
         DataSemana = hr2
@@ -259,8 +260,12 @@ erro:
 
             If Rs.Rows(Row).Item("Inicio") = DataSemana Then 'É um dia de trabalho
                 ' Only hours and minutes of the day's value are added; seconds are dropped.
-                Hora_efetiva = DateAdd("h", Hour(CDate(Rs.Rows(Row).Item("Horas"))), Hora_efetiva)
-                Hora_efetiva = DateAdd("n", Minute(CDate(Rs.Rows(Row).Item("Horas"))), Hora_efetiva)
+                Do
+                    Hora_efetiva = DateAdd("h", Hour(CDate(Rs.Rows(Row).Item("Horas"))), Hora_efetiva)
+                    Hora_efetiva = DateAdd("n", Minute(CDate(Rs.Rows(Row).Item("Horas"))), Hora_efetiva)
+                    If Row + 1 >= Rs.Rows.Count OrElse Rs.Rows(Row + 1).Item("NumeroEmpregado") <> Rs.Rows(Row).Item("NumeroEmpregado") OrElse Rs.Rows(Row + 1).Item("Inicio") <> DataSemana Then Exit Do
+                    Row = Row + 1
+                Loop
             End If
 
             ' In monthly mode DiaDaSemana is 0, which Weekday never returns, so only the DataFim
@@ -278,7 +283,7 @@ erro:
 
             Else
 
-                If DataSemana = DataFim Then 'Verifica se é último dia de semana
+                If DataSemana = DataFim And UltimoDiaNMes <> #00:00:00# Then 'Verifica se é último dia de semana
 
                     ' A shortfall is recorded as an absence with the schedule code plus a type 4
                     ' record with -1. A surplus becomes exempt overtime plus a type 4 record with
@@ -307,6 +312,9 @@ erro:
             End If
 
             DataSemana = DateAdd(DateInterval.Day, 1, DataSemana)
+            If Row < Rs.Rows.Count AndAlso Rs.Rows(Row).Item("NumeroEmpregado") <> Control1 Then
+                DataSemana = hr2
+            End If
         End While
 
         Rs.Clear()
