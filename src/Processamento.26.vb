@@ -68,11 +68,13 @@ Partial Module Processamento
                 Sql = "SELECT Top 1 Horarios.CreditoMensal"
                 Sql += " FROM Horarios INNER JOIN HorarioEmpregado ON Horarios.Horario = HorarioEmpregado.Horario"
                 Sql += " Where HorarioEmpregado.NumeroEmpregado=" & NumeroEmpregado & " ORDER By HorarioEmpregado.DataVigor Desc"
-                ' Appending "" turns a missing result into an empty string; dataFimOm is then left
-                ' unchanged.
+                ' Appending "" turns a missing result into an empty string; dataFimOm is then
+                ' cleared.
                 Sql4 = DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar(Sql) & ""
                 If Sql4 <> "" Then
                     dataFimOm = Sql4
+                Else
+                    dataFimOm = Nothing
                 End If
                 '   Agregar Horas somente se o credito for inferior a data de fim do Horario
                 If Format(dataCredito, "HH:mm") < Format(dataFimOm, "HH:mm") Then
@@ -97,7 +99,7 @@ Partial Module Processamento
                             ' The original row is cut to end at the split point and takes the
                             ' credit code. Horas is written on the 1899-12-30 base that the
                             ' monthly sum reads.
-                            lgNumRegUp = DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Update HorasEmpregado Set DataFim=" & sFormat & DataTabela1(1, 1) & sFormat & "," &
+                            lgNumRegUp = DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Update HorasEmpregado Set DataFim=" & sFormat & Format(DataTabela1(1, 1), "yyyy-MM-dd HH:mm:ss") & sFormat & "," &
                                                                         " Horas=" & sFormat & "1899-12-30 " & FuncoesWeb.DateTimeDif(dataDiferenca, dtTabela1.Rows(linha).Item("Horas")) & sFormat & ", CodigoFalta=" & codigoFaltaCred &
                                                                         " Where HorasEmpregado.TipoHora = 1 And HorasEmpregado.NumeroEmpregado = " & dtTabela1.Rows(linha).Item("NumeroEmpregado") &
                                                                         " And HorasEmpregado.DataInicio = " & sFormat & Format(dtTabela1.Rows(linha).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & sFormat)
