@@ -286,17 +286,16 @@ TrataErro:
 
 
         For i = 0 To tabela.Rows.Count - 1
-            dtData = DateAdd(DateInterval.Day, tabela.Rows(i)("AjudasCustoDias") + 1, dtDataFim)
+            dtData = DateAdd(DateInterval.Day, -tabela.Rows(i)("AjudasCustoDias") + 1, dtDataFim)
             ' The date window never starts before dtDataIni.
             If dtData < dtDataIni Then dtData = dtDataIni
-            StrSql = "SELECT Update HorasEmpregado Set CodigoExtra=" & tabela.Rows(i)("AjudasCusto") & " WHERE HorasEmpregado.JustificacaoExtra Is Null And HorasEmpregado.TipoHora In (2,3)" & _
+            StrSql = "Update HorasEmpregado Set CodigoExtra=" & tabela.Rows(i)("AjudasCusto") & " WHERE HorasEmpregado.JustificacaoExtra Is Null And HorasEmpregado.TipoHora In (2,3)" & _
                 " AND HorasEmpregado.NumeroEmpregado >= " & EmpregadoIni & " AND HorasEmpregado.NumeroEmpregado <= " & EmpregadoFim & _
                 " AND HorasEmpregado.CodigoExtra = " & tabela.Rows(i)("Escalao") & _
                  " AND HorasEmpregado.Data >= " & aspa & Format(dtData, "yyyy-MM-dd") & _
                             aspa & " AND HorasEmpregado.Data <= " & aspa & Format(dtDataFim, "yyyy-MM-dd") & _
-                            aspa & _
-                        " ORDER BY HorasEmpregado.NumeroEmpregado, HorasEmpregado.DataInicio"
-            TabEscaloes = cronosDal.LigacaoFastOLEDB.FastExecReader(StrSql)
+                            aspa
+            cronosDal.LigacaoFastOLEDB.FastExecNonQuery(StrSql)
         Next
 
         tabela.Clear()
@@ -415,7 +414,7 @@ TrataErro:
         End If
         ' The minimum comes from the active subsidy of type 0. When none exists, the default
         ' Date.MinValue is returned.
-        minMinimoHoras = CDate(FuncoesWeb.LerCampoTabela("FixaSubsidios", "MinimoHoras", "Activo=-1 And TipoSubsidio=0", _
+        minMinimoHoras = CDate(FuncoesWeb.LerCampoTabela("FixaSubsidios", "MinimoHoras", "Activo<>0 And TipoSubsidio=0", _
                                                          Date.MinValue))
         ' Whole minutes from midnight of the minimum. For example, a MinimoHoras of 04:30 gives
         ' 270.
