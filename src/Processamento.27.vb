@@ -30,6 +30,7 @@ Partial Module Processamento
         Dim DiasSemanas As Integer
         Dim HorasDia As Double
         Dim AuxDiaSemana As Integer
+        Dim DiaSemanaHorario As Integer
         Dim Ultimo_Dia_Mes_Semana As Date
         Dim DataIniAux, CentroCusto As String
         Dim DataInicio_Aux2 As Date
@@ -56,11 +57,13 @@ Partial Module Processamento
             CodigoFaltaSql = CodigoFaltaSql & IIf(CodigoFaltaSql = "", "", ", ") & RsFaltaSemanal.Rows(Colun)("CodigoFalta")
             Colun += 1
         End While
+        If CodigoFaltaSql = "" Then CodigoFaltaSql = "Null"
 
         CodigoFaltaHorario = LerCampoTabela("Faltas", "CodigoFalta", "TipoFalta = " & 9, 0)
         ' DiaSemana 0 selects monthly mode. Any other value is the weekday on which a week is
         ' closed and booked.
         DiaSemana = LerCampoTabela("HorariosPeriodos", "DiaDeSemana", "CodigoFalta = " & CodigoFaltaHorario, 0)
+        DiaSemanaHorario = DiaSemana
         Sql = "Select HorariosPeriodos.Horario From HorariosPeriodos Where HorariosPeriodos.CodigoFalta=" & CodigoFaltaHorario
         ' Appending "" turns a null scalar into an empty string, so Val gives 0.
         Horario = Val(FastExecScalar(Sql) & "")
@@ -117,7 +120,7 @@ Partial Module Processamento
         If BaseSqlCronos <> "" And TemCampo("DiasProcEmpregado", "Horario1") Then
             Sql = "SELECT DiasProcEmpregado.CentroCusto, DiasProcEmpregado.NumeroEmpregado, DiasProcEmpregado.Inicio, HorasEmpregado.DataInicio, " & _
             "HorasEmpregado.DataFim, Case When HorasEmpregado.TipoHora in(0,1) Then HorasEmpregado.Horas Else 0 End As Horas"
-            Sql = Sql & " , DiasProcEmpregado.Horario1, Horarios.HorasSemanais, Horarios.CodigoFalta, Horarios.CodigoExtra"
+            Sql = Sql & " , DiasProcEmpregado.Horario1 As Horario, Horarios.HorasSemanais, Horarios.CodigoFalta, Horarios.CodigoExtra"
             ' The RIGHT JOIN keeps processed days with no hours. That is why TipoHora and
             ' CodigoFalta also accept Null.
             Sql = Sql & " FROM (Horarios INNER JOIN (HorasEmpregado RIGHT JOIN DiasProcEmpregado ON " & _
@@ -133,6 +136,7 @@ Partial Module Processamento
             Sql = Sql & " GROUP BY DiasProcEmpregado.CentroCusto, DiasProcEmpregado.NumeroEmpregado, " & _
             "DiasProcEmpregado.Inicio, HorasEmpregado.DataInicio, HorasEmpregado.DataFim, Case When HorasEmpregado.TipoHora in(0,1) Then HorasEmpregado.Horas Else 0 End,"
             Sql = Sql & " DiasProcEmpregado.Horario1, Horarios.HorasSemanais, Horarios.CodigoFalta, Horarios.CodigoExtra"
+            Sql = Sql & " ORDER BY DiasProcEmpregado.NumeroEmpregado, DiasProcEmpregado.Inicio"
         Else
             Sql = "SELECT DiasProcEmpregado.CentroCusto, DiasProcEmpregado.NumeroEmpregado, DiasProcEmpregado.Inicio, HorasEmpregado.DataInicio, " & _
             "HorasEmpregado.DataFim,  Case When HorasEmpregado.TipoHora in(0,1) Then HorasEmpregado.Horas Else 0 End As Horas"
@@ -149,6 +153,7 @@ Partial Module Processamento
             Sql = Sql & " GROUP BY DiasProcEmpregado.CentroCusto, DiasProcEmpregado.NumeroEmpregado, " & _
             "DiasProcEmpregado.Inicio, HorasEmpregado.DataInicio, HorasEmpregado.DataFim, Case When HorasEmpregado.TipoHora in(0,1) Then HorasEmpregado.Horas Else 0 End,"
             Sql = Sql & " DiasProcEmpregado.Horario, Horarios.HorasSemanais, Horarios.CodigoFalta, Horarios.CodigoExtra"
+            Sql = Sql & " ORDER BY DiasProcEmpregado.NumeroEmpregado, DiasProcEmpregado.Inicio"
         End If
         RsFaltaSemanal = FastExecReader(Sql)
 
@@ -189,9 +194,10 @@ Partial Module Processamento
                     HorasDia = RsFaltaSemanal.Rows(Colun)("HorasSemanais")
                     HF = DateAdd(DateInterval.Hour, HorasDia, DataMin)
                     DiaSemana = LerCampoTabela("HorariosPeriodos", "DiaDeSemana", "CodigoFalta = " & CodigoFaltaHorario & " And HorariosPeriodos.Horario=" & RsFaltaSemanal.Rows(Colun)("Horario"), 0)
+                    DiaSemanaHorario = DiaSemana
                 End If
 
-                Data_Aux = Data_Ini
+                Data_Aux = RsFaltaSemanal.Rows(Colun)("Inicio")
                 CentroCusto = ""
                 ZonaTerritorial = "*"
 
@@ -230,6 +236,7 @@ Partial Module Processamento
                     Ultimo_Dia_Mes_Semana = DateAdd(DateInterval.Day, 1, Ultimo_Dia_Mes_Semana)
                 End While
                 HF = DateAdd(DateInterval.Hour, DiasSemanas * AuxDiaSemana, DataMin)
+                DiaSemana = DiaSemanaHorario
                 ' The loop above stops on Saturday. If the closing weekday is that Saturday and it
                 ' is a holiday, the week closes one day earlier.
                 If Weekday(Ultimo_Dia_Mes_Semana, 1) = DiaSemana Then
@@ -263,6 +270,7 @@ Partial Module Processamento
                         Ultimo_Dia_Mes_Semana = DateAdd(DateInterval.Day, 1, Ultimo_Dia_Mes_Semana)
                     End While
                     HF = DateAdd(DateInterval.Hour, DiasSemanas * AuxDiaSemana, DataMin)
+                    DiaSemana = DiaSemanaHorario
                     If Weekday(Ultimo_Dia_Mes_Semana, 1) = DiaSemana Then
                         If DiaFeriado(Ultimo_Dia_Mes_Semana, ZonaTerritorial) Then
                             DiaSemana -= 1
@@ -282,7 +290,9 @@ Partial Module Processamento
 
             ' A week is booked on its closing weekday, or on the last processed day, so that a
             ' partial final week is still settled.
-            If Weekday(Data_Aux, 1) = DiaSemana Or Data_Aux = DataFim_Aux Then
+            If (Weekday(Data_Aux, 1) = DiaSemana Or Data_Aux = DataFim_Aux) And Not UltimaLinhaDia(RsFaltaSemanal, Colun) Then
+                ' The week is booked on the last row of the closing day.
+            ElseIf Weekday(Data_Aux, 1) = DiaSemana Or Data_Aux = DataFim_Aux Then
                 'processa falta
                 'processa falta de semana caso nao tenha atingido o horário teorico, caso contrario é processada hora extra
 
@@ -311,7 +321,7 @@ Partial Module Processamento
             Else
                 ' In monthly mode the balance is booked once, on DataFim, against the month's last
                 ' working day. The target there is HorasFaltaMes, not the weekly HF.
-                If Data_Aux = DataFim Then
+                If Data_Aux = DataFim And Ultimo_Dia_Mes <> #12:00:00 AM# And UltimaLinhaDia(RsFaltaSemanal, Colun) Then
 
                     If Horas < HorasFaltaMes Then
                         HorasFalta = LordaVex.FuncoesWeb.NumeroHoras(Horas, HorasFaltaMes)
@@ -334,8 +344,8 @@ Partial Module Processamento
             NumeroEmpregado = RsFaltaSemanal.Rows(Colun)("NumeroEmpregado")
 
             ' A row is consumed only once Data_Aux has reached its Inicio. After an employee
-            ' change Data_Aux is reset to Data_Ini, so a first row dated later than Data_Ini is
-            ' read again on the next pass, this time as an ordinary row of the same employee.
+            ' change Data_Aux is set to that row's Inicio, so the row is consumed in the same
+            ' pass.
             If RsFaltaSemanal.Rows(Colun)("Inicio") <= Data_Aux Then
                 Colun += 1
             End If
@@ -361,6 +371,12 @@ Erro_FaltaSemanalMensal:
         End If
         Exit Sub
     End Sub
+
+    Private Function UltimaLinhaDia(ByVal Tabela As DataTable, ByVal Linha As Integer) As Boolean
+        If Linha >= Tabela.Rows.Count - 1 Then Return True
+        Return Not Tabela.Rows(Linha + 1)("NumeroEmpregado").Equals(Tabela.Rows(Linha)("NumeroEmpregado")) _
+            OrElse Not Tabela.Rows(Linha + 1)("Inicio").Equals(Tabela.Rows(Linha)("Inicio"))
+    End Function
 
     ''' <summary>
     ''' Stamps the TipoFalta 11 absence code on type 1 hours that have no code yet. The employee and
