@@ -172,7 +172,7 @@ Erro_CompensacoesManuais:
                                                                               " AND HorasEmpregado.NumeroEmpregado <= " & lngNumeroEmpregadoFim & _
                                                                               " AND HorasEmpregado.Data >= " & Separador & Format(dtdataInicio, "yyyy-MM-dd") & Separador & _
                                                                               " AND HorasEmpregado.Data <= " & Separador & Format(dtDataFim, "yyyy-MM-dd") & Separador & _
-                                                                              " And Horas > " & Separador & Format(limiteSuperior, "HH:mm") & Separador)
+                                                                              " And Horas > " & Separador & "1899-12-30 " & Format(limiteSuperior, "HH:mm") & Separador)
 
 
         For i As Integer = 0 To rsHorasEmpregado.Rows.Count - 1
@@ -278,7 +278,7 @@ Erro_PausaPagaManual:
 
             Cont = Cont + 1
 
-            If Cont < rsPonto.Rows.Count Then
+            If Cont < rsPonto.Rows.Count AndAlso CLng(rsPonto.Rows(Cont)("NumeroEmpregado")) = CLng(rsPonto.Rows(Cont - 1)("NumeroEmpregado")) Then
                 If (rsPonto.Rows(Cont)("EntradaSaida") = 0) Then
                     dtHoraSaida = rsPonto.Rows(Cont)("DataHoraHorario")
                 Else
@@ -287,12 +287,12 @@ Erro_PausaPagaManual:
 
                 ' A gap below the limit inserts a TipoHora 2 record on the second row's Data,
                 ' using code intDescansoCompensatorio and period intExtraPeriodoDescanso.
-                dtTempoFolga = LordaVex.FuncoesWeb.SomaHoras(dtHoraEntrada, dtHoraSaida, 1)
+                dtTempoFolga = DateAdd(DateInterval.Minute, Math.Max(0, DateDiff(DateInterval.Minute, dtHoraEntrada, dtHoraSaida)), DateTime.MinValue)
 
                 'Se a pessoa fez folga de ValTime entradas, então não usou o Descanso Compensatório
                 If dtTempoFolga > DateTime.MinValue And dtTempoFolga < dtLimiteFolga Then
                     'Horas que sobram do tempo de descanso.
-                    dtTempoDescansoCompensatorio = LordaVex.FuncoesWeb.SomaHoras(dtTempoFolga, dtLimiteFolga, -1)
+                    dtTempoDescansoCompensatorio = LordaVex.FuncoesWeb.SomaHoras(dtLimiteFolga, dtTempoFolga, -1)
 
                     'HorasEmpregado.TipoHora = 2
                     'Campanha acrécimo
