@@ -132,9 +132,9 @@ Partial Module Processamento
                 'soma horas para fim aproveita horas
                 intExtra = 0
 
-                ' The search ends at index 4 when no slot matches. The checks before each
+                ' The search ends at index 5 when no slot matches. The checks before each
                 ' substitute insert confirm a real match.
-                While intExtra <= 3 And ArrExtrasTrat(intExtra, 0) <> rs.Rows(i)("CodigoExtra")
+                While intExtra <= 4 And ArrExtrasTrat(intExtra, 0) <> rs.Rows(i)("CodigoExtra")
                     intExtra = intExtra + 1
                 End While
 
@@ -185,7 +185,7 @@ Partial Module Processamento
                 End If
             End If
         Next i
-        LordaVex.FuncoesWeb.RegistaAccao("WelnoLia, fim cálculo Banco Horas,  duração = " & TimeSerial(DateDiff(DateInterval.Hour, tm1, Now), DateDiff(DateInterval.Minute, tm1, Now), DateDiff(DateInterval.Second, tm1, Now)))
+        LordaVex.FuncoesWeb.RegistaAccao("WelnoLia, fim cálculo Banco Horas,  duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, tm1, Now)))
         Return
 TrataErro:
         ' These two error numbers skip the failing statement and carry on with the next one. Any
@@ -248,12 +248,12 @@ TrataErro:
             CaracterData = "#"
         End If
 
-        ' The Ponto.Data searched is the day before DataHoraIni. Matching punches must have
-        ' DataHoraHorario at or after DataHoraFim.
-        DataHoraIni = DateAdd(DateInterval.Day, -1, DataHoraIni)
-
         ' Se data inicio for nula, não devia ser passada...
         If Not DataHoraIni = #12:00:00 AM# And Not DataHoraFim = #12:00:00 AM# Then
+
+            ' The Ponto.Data searched is the day before DataHoraIni. Matching punches must have
+            ' DataHoraHorario at or after DataHoraFim.
+            DataHoraIni = DateAdd(DateInterval.Day, -1, DataHoraIni)
 
             sSql = " SELECT Ponto.NumeroEmpregado, Ponto.DataHoraHorario" &
                     " FROM Ponto" &
