@@ -146,8 +146,8 @@ TrataErro:
         Loop
 
         ' With no matching rows, Faltas keeps the Date default, which equals #12:00:00 AM#. The
-        ' result is then True, so the caller stops trying further escalões.
-        Resultado = Faltas = #12:00:00 AM#
+        ' result is then False, so the caller goes on to further escalões.
+        Resultado = Rst.Rows.Count <> 0 AndAlso Faltas = #12:00:00 AM#
 
 Sair:
         CompensacoesManuais = Resultado
@@ -208,7 +208,7 @@ TrataErro:
                 " AND HorasEmpregado.NumeroEmpregado <= " & lngNumeroEmpregadoFim & _
                 " AND HorasEmpregado.Data >= " & Espaco & Format(dtdataInicio, "yyyy-MM-dd") & Espaco & _
                 " AND HorasEmpregado.Data <= " & Espaco & Format(dtDataFim, "yyyy-MM-dd") & Espaco & _
-                " And Horas > " & Espaco & Format(dtTempoPausaPaga, "HH:mm") & Espaco
+                " And Horas > " & Espaco & "1899-12-30 " & Format(dtTempoPausaPaga, "HH:mm") & Espaco
 
                 Rst = FastExecReader(commandText)
                 i = 0
@@ -365,21 +365,21 @@ TrataErro:
             End If
             i = i + 1
             ' When the last row has no partner, the loop ends without comparing it.
-            If i < Rst.Rows.Count Then
+            If i < Rst.Rows.Count AndAlso CLng(Rst.Rows(i)("NumeroEmpregado")) = CLng(Rst.Rows(i - 1)("NumeroEmpregado")) Then
                 If Rst.Rows(i)("EntradaSaida") = 0 Then
                     dteSaida = Rst.Rows(i)("DataHoraHorario")
                 Else
                     dteSaida = #12:00:00 AM#
                 End If
 
-                dtDescansoCompensatorio = FuncoesWeb.SomaHoras(dteEntrada, dteSaida, 1)
+                dtDescansoCompensatorio = DateAdd(DateInterval.Minute, Math.Max(0, DateDiff(DateInterval.Minute, dteEntrada, dteSaida)), #12:00:00 AM#)
 
                 ' Only gaps above zero and below LimiteDescanso get a record. For example, a limit
                 ' of 11:00, an exit at 22:00 and the next entry at 07:00 give a 9:00 gap, so 2:00
                 ' is recorded.
                 If dtDescansoCompensatorio > #12:00:00 AM# And dtDescansoCompensatorio < LimiteDescanso Then
 
-                    dteDif = FuncoesWeb.SomaHoras(dtDescansoCompensatorio, LimiteDescanso, -1)
+                    dteDif = FuncoesWeb.SomaHoras(LimiteDescanso, dtDescansoCompensatorio, -1)
 
                     ' The record is dated on row i, which is the entry row of the later day, not
                     ' the day of the exit.
