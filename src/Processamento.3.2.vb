@@ -121,7 +121,7 @@ Partial Module Processamento
 
                 If Funcoes.DiaFeriado(DateAdd(DateInterval.Day, 1, dtAuxFeriados), "*") Then
 
-                    DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update DiasProcEmpregado Set Horario = Null Where DiadeSemana <> -3" & IIf(strFiltroEntrada <> "", " And ", "") & strFiltroEntrada & " And DiasProcEmpregado.Inicio=" & strSqlTermino & Format$(dtAuxFeriados, "yyyy-MM-dd") & strSqlTermino)
+                    DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update DiasProcEmpregado Set Horario = Null Where DiadeSemana <> -3" & IIf(strFiltroEntrada <> "", " And ", "") & strFiltroEntrada & IIf(lngEmpregadoIni = 0, "", " And DiasProcEmpregado.NumeroEmpregado>=" & CStr(lngEmpregadoIni) & " And DiasProcEmpregado.NumeroEmpregado<=" & CStr(lngEmpregadoFim)) & " And DiasProcEmpregado.Inicio=" & strSqlTermino & Format$(dtAuxFeriados, "yyyy-MM-dd") & strSqlTermino)
 
                 End If
                 dtAuxFeriados = DateAdd("d", 1, CDate(dtAuxFeriados))
@@ -268,8 +268,8 @@ Partial Module Processamento
 
         strAux2 = "SELECT ObjectosDatas.NumeroEmpregado, Pessoal.Nome, Pessoal.CentroCusto, ObjectosDatas.Data, ObjectosDatas.DiadeSemana, ObjectosDatas.IdObjecto, ObjectosDatas.TipoData " &
             "FROM Pessoal INNER JOIN ObjectosDatas ON (Pessoal.IdObjecto = ObjectosDatas.IdObjecto) AND (Pessoal.NumeroEmpregado = ObjectosDatas.NumeroEmpregado) " &
-            "Where Not ObjectosDatas.DiadeSemana Is Null And ObjectosDatas.Data>='" & Format$(dtIniProcessamento, "yyyy-MM-dd") & "' And ObjectosDatas.Data<='" & Format$(dtFimProcessamento, "yyyy-MM-dd") & "'" &
-            "Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
+            "Where Not ObjectosDatas.DiadeSemana Is Null And ObjectosDatas.Data>=" & strSqlTermino & Format$(dtIniProcessamento, "yyyy-MM-dd") & strSqlTermino & " And ObjectosDatas.Data<=" & strSqlTermino & Format$(dtFimProcessamento, "yyyy-MM-dd") & strSqlTermino &
+            " Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
         rstFeriados = DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(strAux2)
 
         i = 0
@@ -284,14 +284,14 @@ Partial Module Processamento
 
         'Finaliza calculo diasprocempregados
 
-        Call FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & lngUtilizadorActual & " duração = " & TimeSerial(DateDiff(DateInterval.Hour, DataInicioMovimento, Now), DateDiff(DateInterval.Minute, DataInicioMovimento, Now), DateDiff(DateInterval.Second, DataInicioMovimento, Now)))
+        Call FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & lngUtilizadorActual & " duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, DataInicioMovimento, Now)))
 
         Call FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & NomeComputador & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador & "'")
         Call Funcoes.AnulaRegistoComputador(NomeComputador)
 
 ErrTrata:
         If MsgOk = 2 Then
-            MsgBox("Fim cálculo de diaProcEmpregado. Registos processados: " & CStr(lngRegistoActual), MsgBoxStyle.Information, "Informação")
+            MsgBox("Fim cálculo de diaProcEmpregado. Registos processados: " & CStr(IIf(lngRegistoActual > 0, lngRegistoActual - 1, 0)), MsgBoxStyle.Information, "Informação")
         End If
         Exit Sub
 
@@ -302,6 +302,11 @@ ErrTrataSql:
 
         If MsgOk = 2 Then
             MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, MsgBoxStyle.Critical, "Erro")
+        End If
+
+        If NomeComputador <> "" Then
+            Call FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & NomeComputador & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador & "'")
+            Call Funcoes.AnulaRegistoComputador(NomeComputador)
         End If
 
         Resume ErrTrata
