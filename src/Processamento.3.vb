@@ -89,7 +89,7 @@ Partial Module Processamento
 
             Do Until lngDiaActual > dtFimProcessamento
                 If DiaFeriado(DateAdd(DateInterval.Day, 1, lngDiaActual), "*") Then
-                    LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update DiasProcEmpregado Set Horario = Null Where DiadeSemana <> -3" & IIf(Principal.strFiltroEntrada <> "", " And ", "") & Principal.strFiltroEntrada & " And DiasProcEmpregado.Inicio=" & Delimitador & Format$(lngDiaActual, "yyyy-MM-dd") & Delimitador)
+                    LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Update DiasProcEmpregado Set Horario = Null Where DiadeSemana <> -3" & IIf(Principal.strFiltroEntrada <> "", " And ", "") & Principal.strFiltroEntrada & IIf(lngEmpregadoIni = 0, "", " And DiasProcEmpregado.NumeroEmpregado>=" & lngEmpregadoIni & " And DiasProcEmpregado.NumeroEmpregado<=" & lngEmpregadoFim) & " And DiasProcEmpregado.Inicio=" & Delimitador & Format$(lngDiaActual, "yyyy-MM-dd") & Delimitador)
                 End If
                 lngDiaActual = DateAdd("d", 1, lngDiaActual)
             Loop
@@ -200,7 +200,7 @@ Partial Module Processamento
 
         DiasProcEmpregadoRegistosDia(strFiltroEmpregado1, dtIniProcessamento, dtFimProcessamento, lngEvento, strEventosModulos)
 
-        strSQL = "SELECT ObjectosDatas.NumeroEmpregado, Pessoal.Nome, Pessoal.CentroCusto, ObjectosDatas.Data, ObjectosDatas.DiadeSemana, ObjectosDatas.IdObjecto, ObjectosDatas.TipoData FROM Pessoal INNER JOIN ObjectosDatas ON (Pessoal.IdObjecto = ObjectosDatas.IdObjecto) AND (Pessoal.NumeroEmpregado = ObjectosDatas.NumeroEmpregado) Where Not ObjectosDatas.DiadeSemana Is Null And ObjectosDatas.Data>='" & Format$(dtIniProcessamento, "yyyy-MM-dd") & "' And ObjectosDatas.Data<='" & Format$(dtFimProcessamento, "yyyy-MM-dd") & "'Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
+        strSQL = "SELECT ObjectosDatas.NumeroEmpregado, Pessoal.Nome, Pessoal.CentroCusto, ObjectosDatas.Data, ObjectosDatas.DiadeSemana, ObjectosDatas.IdObjecto, ObjectosDatas.TipoData FROM Pessoal INNER JOIN ObjectosDatas ON (Pessoal.IdObjecto = ObjectosDatas.IdObjecto) AND (Pessoal.NumeroEmpregado = ObjectosDatas.NumeroEmpregado) Where Not ObjectosDatas.DiadeSemana Is Null And ObjectosDatas.Data>=" & Delimitador & Format$(dtIniProcessamento, "yyyy-MM-dd") & Delimitador & " And ObjectosDatas.Data<=" & Delimitador & Format$(dtFimProcessamento, "yyyy-MM-dd") & Delimitador & " Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
         rsTemp = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(strSQL)
 
         intIndice = 0
@@ -211,13 +211,13 @@ Partial Module Processamento
         rsTemp.Clear()
 
 
-        LordaVex.FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & Principal.lngUtilizadorActual & " duração = " & TimeSerial(DateDiff(DateInterval.Hour, datInicio, Now), DateDiff(DateInterval.Minute, datInicio, Now), DateDiff(DateInterval.Second, datInicio, Now)))
+        LordaVex.FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & Principal.lngUtilizadorActual & " duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, datInicio, Now)))
 
 
         LordaVex.FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & strNomeRotina & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(Principal.lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & LordaVex.FuncoesWeb.NomeComputador & "'")
         Call Funcoes.AnulaRegistoComputador(strNomeRotina)
 Fim:
-        If Principal.MsgOk = 2 Then MsgBox("Fim cálculo de diaProcEmpregado. Registos processados: " & lngTotalEmpregados, vbInformation, "Informação")
+        If Principal.MsgOk = 2 Then MsgBox("Fim cálculo de diaProcEmpregado. Registos processados: " & IIf(lngTotalEmpregados > 0, lngTotalEmpregados - 1, 0), vbInformation, "Informação")
 
 Exit Sub
 
@@ -226,6 +226,8 @@ TrataErro:
             Resume Next
         End If
         If Principal.MsgOk = 2 Then MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, vbCritical, "Erro")
+        LordaVex.FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & strNomeRotina & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(Principal.lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & LordaVex.FuncoesWeb.NomeComputador & "'")
+        Call Funcoes.AnulaRegistoComputador(strNomeRotina)
         Resume Fim
 
     End Sub
