@@ -98,8 +98,12 @@ Partial Module Processamento
                     ' the day's worked hours and the schedule minimum. For example, 150 minutes
                     ' plus 6:00 worked against an 8:00 minimum leaves 0:30. A record is inserted
                     ' only when the result is above Date.MinValue.
-                    dtHoras = DateAdd(DateInterval.Minute, CDbl(Tab1.Rows(Linha1).Item("Tothoras")), CDate("1899-12-30"))
-                    dtHoras = LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(dtHoras, dtHorasEmp, 1), Tab1.Rows(Linha1).Item("MinimoHoras"), -1)
+                    If Not IsDBNull(Tab1.Rows(Linha1).Item("Tothoras")) Then
+                        dtHoras = DateAdd(DateInterval.Minute, CDbl(Tab1.Rows(Linha1).Item("Tothoras")), CDate("1899-12-30"))
+                        dtHoras = LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(dtHoras, dtHorasEmp, 1), Tab1.Rows(Linha1).Item("MinimoHoras"), -1)
+                    Else
+                        dtHoras = Date.MinValue
+                    End If
                     If dtHoras > Date.MinValue Then
 
                         Horario = CLng(IIf(IsDBNull(Tab1.Rows(Linha1).Item("Horario")), 0, Tab1.Rows(Linha1).Item("Horario")))
