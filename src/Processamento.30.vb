@@ -164,7 +164,7 @@ Partial Module Processamento
                 intSubNocturno = 0
                 ' Finds the escalão's entry among the night pairs. The checks at 168 and 181
                 ' decide whether a night row is written.
-                While intSubNocturno <= 3 And arrNocturnos(intSubNocturno, 0) <> MyTabOrigem.Rows(iEscalao).Item("CodigoExtra")
+                While intSubNocturno <= 4 And arrNocturnos(intSubNocturno, 0) <> MyTabOrigem.Rows(iEscalao).Item("CodigoExtra")
                     intSubNocturno = intSubNocturno + 1
                 End While
                 ' Split case when the extra is longer than what can still be banked. For example,
@@ -229,7 +229,7 @@ Partial Module Processamento
         End While
 
         ''---Trace------------------------------------------------------
-        Call FuncoesWeb.RegistaAccao("WelnoLia, fim cálculo Banco Horas,  duração = " & TimeSerial(DateDiff(DateInterval.Hour, dtInicioProcessamento, Now), DateDiff(DateInterval.Minute, dtInicioProcessamento, Now), DateDiff(DateInterval.Second, dtInicioProcessamento, Now)))
+        Call FuncoesWeb.RegistaAccao("WelnoLia, fim cálculo Banco Horas,  duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtInicioProcessamento, Now)))
 
         ''--------------------------------------------------------------
         Exit Sub
@@ -295,11 +295,11 @@ trataerro:
             aspas = "#"
         End If
 
-        ' Only the date part of this value goes into the query.
-        DataAnterior = DateAdd(DateInterval.Day, -1.0#, DataHoraIni)
-        ' If DataAnterior or DataHoraFim equals #12:00:00 AM#, no query is made and False is
+        ' If DataHoraIni or DataHoraFim equals #12:00:00 AM#, no query is made and False is
         ' returned.
-        If DataAnterior <> #12:00:00 AM# And DataHoraFim <> #12:00:00 AM# Then
+        If DataHoraIni <> #12:00:00 AM# And DataHoraFim <> #12:00:00 AM# Then
+            ' Only the date part of this value goes into the query.
+            DataAnterior = DateAdd(DateInterval.Day, -1.0#, DataHoraIni)
             MySQL = " SELECT Ponto.NumeroEmpregado, Ponto.DataHoraHorario FROM Ponto WHERE Ponto.Anulado <> -1 and Ponto.NumeroEmpregado = " & Str(lngNumeroEmpregado) & " And Ponto.Data = " & aspas & Format(DataAnterior, "yyyy-MM-dd") & aspas & " And Ponto.DataHoraHorario >= " & aspas & Format(DataHoraFim, "yyyy-MM-dd HH:mm:ss") & aspas
             TabPonto = LigacaoFastOLEDB.FastExecReader(MySQL)
             If TabPonto.Rows.Count <> 0 Then
