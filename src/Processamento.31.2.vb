@@ -175,6 +175,7 @@ Partial Module Processamento
             lngNumeroEmpregado = dtTabela.Rows(I).Item("NumeroEmpregado")
 
             dtDataAct = dtTabela.Rows(I).Item("Data")
+            numHorario = dtTabela.Rows(I).Item("Horario")
 
 
             ' The exit punch is rounded first by the schedule's own interval and then by the
@@ -206,7 +207,7 @@ Partial Module Processamento
                 Dim intdiadesemana As Integer
                 intdiadesemana = Weekday(dtDataAct)
 
-                numHorario = Processamento.HorariosDiaTrabalho(" Cast(HoraInicio As Time) = '" & Format(dtPontoActualizar, "HH:mm") & "' AND Cast(IntervaloActualizarHorario As Time) = '" & Format(dtTabela.Rows(I).Item("IntervaloActualizarHorario"), "HH:mm") & "' AND DiaDeSemana = " & intdiadesemana)
+                numHorario = Processamento.HorariosDiaTrabalho(" Cast(HoraFim As Time) = '" & Format(dtPontoActualizar, "HH:mm") & "' AND Cast(IntervaloActualizarHorario As Time) = '" & Format(dtTabela.Rows(I).Item("IntervaloActualizarHorario"), "HH:mm") & "' AND DiaDeSemana = " & intdiadesemana)
 
                 ' The window crosses midnight here too, so HoraFim is matched with OR instead of
                 ' AND.
@@ -239,7 +240,7 @@ Partial Module Processamento
         HorarioEmpregadoEliminarDuplicados(, dtDataInicio)
 
         '25/08/2010
-        strCmd = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0"
+        strCmd = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0" & IIf(lngEmpregadoIni > 0, " And Pessoal.NumeroEmpregado>=" & lngEmpregadoIni & " And Pessoal.NumeroEmpregado<=" & lngEmpregadoFim, "")
         intErro = 8
         dtTabela = FastExecReader(strCmd)
         intErro = 9
