@@ -9,8 +9,8 @@ Partial Module Processamento
         Dim ComandoSql As String = ""
         Dim DelimitadorSql As String
         On Error GoTo Erro
-        ' The result is set once here and never changed, so callers get True even after an error.
-        ' The handler only logs the error or shows it.
+        ' The result is set here and changed to False by the handler when an error stops processing.
+        ' The handler also logs the error or shows it.
         CriarExtraaPartirServicoExterno = True
         ' Only absences of TipoFalta 2 or 14 with at least one substitution code are handled. Each
         ' absence uses only its first non-zero code, checked in the order CodigoExtra,
@@ -82,6 +82,8 @@ Partial Module Processamento
                 If CodigoExtra <> 0 Then
                     ' Turns the summed minutes back into a time on the 1899-12-30 base, so 570
                     ' minutes gives 09:30 on that day.
+                    ' A day whose absence rows have no hours sums to Null and gets no record.
+                    If IsDBNull(DTHorasEmpregado.Rows(x).Item("Tothoras")) Then Continue For
                     DthorasAFim = DateAdd(DateInterval.Minute, CDbl(DTHorasEmpregado.Rows(x).Item("Tothoras")), CDate("1899-12-30"))
                     ' The day's TipoHora 0 hours are combined with the absence total using flag 1,
                     ' and MinimoHoras with flag -1. The result is the amount written under
@@ -144,6 +146,7 @@ Partial Module Processamento
 
         Exit Function
 Erro:
+        CriarExtraaPartirServicoExterno = False
         If Err.Number <> 3167 Then
             ' With MsgOk 0 the error is appended to ErrosWS.txt in the application folder instead
             ' of opening a message box.
@@ -161,7 +164,7 @@ Erro:
     ''' <summary>
     ''' Finds the accounting period containing dtData. BETWEEN includes both ends, and when several
     ''' periods match the first row returned is used. With no match both ByRef dates keep their
-    ''' values, and any error is swallowed with a True result.
+    ''' values, and any error gives a False result.
     ''' </summary>
     Public Function DataIniFimProcessamento(ByVal dtData As Date, ByRef dtDataInicio As Date, _
                                         ByRef dtDataFim As Date, ByVal dtdataInicioProc As Date, ByVal dtDataFimProc As Date) As Boolean
@@ -190,6 +193,7 @@ Erro:
         DOCSQL.Clear()
         Exit Function
 Erro:
+        DataIniFimProcessamento = False
     End Function
     ''' <summary>
     ''' This is the same lookup as DataIniFimProcessamento, but dtDataFim always becomes the period
@@ -218,6 +222,7 @@ Erro:
         DOCSQL.Clear()
         Exit Function
 Erro:
+        DataIniFimMeses = False
     End Function
     ''' <summary>
     ''' Returns the start of the period containing dtData, or dtData itself when that start is null.
