@@ -34,6 +34,7 @@ Partial Module Processamento
                 ' Rows that someone registered are never deleted, even when they repeat the
                 ' previous entry or have neither a schedule nor a rotation.
                 If IsDBNull(TabelaHistorico.Rows(iIndex).Item("RegistadoPor")) Then WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Delete From HorarioEmpregado Where NumeroEmpregado=" & CStr(lngNumeroEmpregado) & " And HorarioEmpregado.DataVigor='" & Format(TabelaHistorico.Rows(iIndex).Item("DataVigor"), "yyyy-MM-dd HH:mm:ss") & "'")
+                If Not IsDBNull(TabelaHistorico.Rows(iIndex).Item("RegistadoPor")) Then iHorarioAnterior = 0 : iRotaçãoAnterior = 0
             Else
                 If Not IsDBNull(TabelaHistorico.Rows(iIndex).Item("Horario")) Then
                     If iHorarioAnterior = TabelaHistorico.Rows(iIndex).Item("Horario") Then
