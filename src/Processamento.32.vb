@@ -116,9 +116,8 @@ Partial Module Processamento
             ' Extrair dados do filtro de tempos
             NumeroEmpregado = RsPont.Rows(i).Item("NumeroEmpregado")
 
-            ' Keeps the punch's calendar day but uses the clock time one hour later, e.g. a punch
-            ' at 07:40 gives 08:40; a punch at 23:30 gives 00:30 on the same day, not the next.
-            HorarioEnt = CDate(Format(RsPont.Rows(i).Item("PontoEntrada"), "yyyy-MM-dd") & " " & Format(DateAdd(DateInterval.Hour, 1, RsPont.Rows(i).Item("PontoEntrada")), "HH:mm"))
+            ' Rounds the entry punch by the schedule's own interval, as the exit pass does.
+            HorarioEnt = Arredonda(RsPont.Rows(i).Item("PontoEntrada"), RsPont.Rows(i).Item("IntervaloActualizarHorario"), RsPont.Rows(i).Item("IntervaloActualizarHorario"))
             ' Actualiza hor?rio? Verifica se difere as horas ou minutos deste evento
             '   ou difere mais de 2 horas?
             If Not (Hour(RsPont.Rows(i).Item("HorarioEntrada")) = Hour(HorarioEnt)) Or _
@@ -198,6 +197,7 @@ Partial Module Processamento
             ' Extrair dados do filtro de tempos
             NumeroEmpregado = RsPont.Rows(i).Item("NumeroEmpregado")
             DataAnt = RsPont.Rows(i).Item("Data")
+            Horario = RsPont.Rows(i).Item("Horario")
             ' The exit punch is rounded twice, first by the schedule's own interval and then by
             ' the overtime settings; this order decides the HH:mm used in the HoraFim lookups.
             HorarioSai = Arredonda(RsPont.Rows(i).Item("PontoSaida"), RsPont.Rows(i).Item("IntervaloActualizarHorario"), RsPont.Rows(i).Item("IntervaloActualizarHorario"))
@@ -222,7 +222,7 @@ Partial Module Processamento
                 If dtFiltroSai < dtFiltroEnt Then dtFiltroSai = DateAdd(DateInterval.Hour, 1, dtFiltroSai) ' hora a seguir
                 dia = Weekday(DataAnt, vbSunday)
                 ' Primeiro vê se existe horário definido
-                Horario = HorariosDiaTrabalho(" Cast(HoraInicio As Time) = '" & Format(HorarioSai, "HH:mm") & _
+                Horario = HorariosDiaTrabalho(" Cast(HoraFim As Time) = '" & Format(HorarioSai, "HH:mm") & _
                                               "' AND Cast(IntervaloActualizarHorario As Time) = '" & _
                                               Format(RsPont.Rows(i).Item("IntervaloActualizarHorario"), "HH:mm") & _
                                               "' AND DiaDeSemana = " & dia, 0)
@@ -265,9 +265,9 @@ Partial Module Processamento
         HorarioEmpregadoEliminarDuplicados(0, dtDataInicio)
 
 
-        ' Every employee flagged for processing is selected here, whatever employee range was
-        ' passed in.
-        Sql = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0"
+        ' Every employee flagged for processing is selected here, within the employee range when
+        ' one was passed in.
+        Sql = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0" & IIf(lngEmpregadoIni > 0, " And Pessoal.NumeroEmpregado>=" & lngEmpregadoIni & " And Pessoal.NumeroEmpregado<=" & lngEmpregadoFim, "")
         tip = 6
 
         RsPont = LigacaoFastOLEDB.FastExecReader(Sql)
