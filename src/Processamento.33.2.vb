@@ -119,9 +119,9 @@ Partial Module Processamento
 
         'Seleciona os turnos do período
         Dim strSqlTurnoData As String
-        ' Only shifts lying wholly inside the range are kept. A shift that starts before
-        ' dtDataInicio or ends after dtDataFim is left out.
-        strSqlTurnoData = "(Select * From TurnoData Where TurnoData.DataInicio>='" + Format(dtDataInicio, "yyyy-MM-dd") + "' And TurnoData.DataFim<='" + Format(dtDataFim, "yyyy-MM-dd") + " ')"
+        ' Only shifts overlapping the range are kept. A shift that starts before
+        ' dtDataInicio or ends after dtDataFim is kept if it covers any day of the range.
+        strSqlTurnoData = "(Select * From TurnoData Where TurnoData.DataInicio<='" + Format(dtDataFim, "yyyy-MM-dd") + "' And TurnoData.DataFim>='" + Format(dtDataInicio, "yyyy-MM-dd") + "')"
 
         'Lista os horários de referência
         strSql3 = "SELECT DiasProcEmpregado.numeroempregado, DiasProcEmpregado.Inicio AS Data, " & _
@@ -184,7 +184,7 @@ Partial Module Processamento
         strSql6b = "SELECT Ponto.NumeroEmpregado, Ponto.Data, Ponto.DataHora, Ponto.DataHoraHorario, Ponto.Manual, qryPontoRegistosImparesHorario.Horario, qryPontoRegistosImparesHorario.TipoHorario, qryPontoRegistosImparesHorario.InserirPontosEmFalta" &
                    " FROM (" & strSql6 & ") As Ponto" &
                    " INNER JOIN (" & strSql8 & ") As qryPontoRegistosImparesHorario" &
-                   " ON Ponto.Data = qryPontoRegistosImparesHorario.Data"
+                   " ON Ponto.Data = qryPontoRegistosImparesHorario.Data AND Ponto.NumeroEmpregado = qryPontoRegistosImparesHorario.NumeroEmpregado"
 
         'Pontos ímpares com os horários de saída e entrada do almoço (fim do almoço)
         strSql18 = "SELECT qryPontosImpares.NumeroEmpregado, qryPontosImpares.Data, qryPontosImpares.DataHoraHorario AS Hora, qryHorarioEntradaAlmoco.Horario, qryHorarioEntradaAlmoco.MinimoHoras, qryHorarioEntradaAlmoco.MaximoHoras, qryHorarioSaidaAlmoco.Horario AS FimAlmoco, qryPontosImpares.InserirPontosEmFalta" &
@@ -267,16 +267,17 @@ Partial Module Processamento
                   " FROM (" & strSql18 & ")" &
                   " As qryPontosImparesSaidaInicioAlmoco" &
                   " WHERE qryPontosImparesSaidaInicioAlmoco.InserirPontosEmFalta<>0 And qryPontosImparesSaidaInicioAlmoco.NumeroEmpregado >= " & lngEmpregadoIni & " And qryPontosImparesSaidaInicioAlmoco.NumeroEmpregado <= " & lngEmpregadoFim & " And qryPontosImparesSaidaInicioAlmoco.Data >= '" + Format(dtDataInicio, "yyyy-MM-dd") + "' And qryPontosImparesSaidaInicioAlmoco.Data <= '" + Format(dtDataFim, "yyyy-MM-dd") + "'"
-            ' strSql6b joins punches to strSql8 on Data alone, so the same row can come back
-            ' several times. Grouping on every selected column collapses those repeats.
+            ' strSql6b joins each punch to every odd punch of the same employee and Data, so the
+            ' same row can come back several times. Grouping on every selected column collapses
+            ' those repeats.
             strSql1 = strSql1 & " Group By qryPontosImparesSaidaInicioAlmoco.NumeroEmpregado, qryPontosImparesSaidaInicioAlmoco.Data, qryPontosImparesSaidaInicioAlmoco.Hora, qryPontosImparesSaidaInicioAlmoco.Horario, qryPontosImparesSaidaInicioAlmoco.MinimoHoras, qryPontosImparesSaidaInicioAlmoco.MaximoHoras, qryPontosImparesSaidaInicioAlmoco.FimAlmoco "
         ElseIf Periodo = 3 Then
             strSql1 = "SELECT qryPontosImparesEntradaFimAlmoco.NumeroEmpregado, qryPontosImparesEntradaFimAlmoco.Data, qryPontosImparesEntradaFimAlmoco.Hora, qryPontosImparesEntradaFimAlmoco.Horario, qryPontosImparesEntradaFimAlmoco.MinimoHoras, qryPontosImparesEntradaFimAlmoco.MaximoHoras, qryPontosImparesEntradaFimAlmoco.InicioAlmoco" &
                   " FROM (" & strSql19 & ")" &
                   " As qryPontosImparesEntradaFimAlmoco" &
                   " WHERE qryPontosImparesEntradaFimAlmoco.InserirPontosEmFalta<>0 And qryPontosImparesEntradaFimAlmoco.NumeroEmpregado >= " & lngEmpregadoIni & " And qryPontosImparesEntradaFimAlmoco.NumeroEmpregado <= " & lngEmpregadoFim & " And qryPontosImparesEntradaFimAlmoco.Data >= '" + Format(dtDataInicio, "yyyy-MM-dd") + "' And qryPontosImparesEntradaFimAlmoco.Data <= '" + Format(dtDataFim, "yyyy-MM-dd") + "'"
-            ' Grouping on every selected column collapses the repeats that the Data-only join in
-            ' strSql6b produces.
+            ' Grouping on every selected column collapses the repeats that the join in strSql6b
+            ' produces.
             strSql1 = strSql1 & " Group By qryPontosImparesEntradaFimAlmoco.NumeroEmpregado, qryPontosImparesEntradaFimAlmoco.Data, qryPontosImparesEntradaFimAlmoco.Hora, qryPontosImparesEntradaFimAlmoco.Horario, qryPontosImparesEntradaFimAlmoco.MinimoHoras, qryPontosImparesEntradaFimAlmoco.MaximoHoras, qryPontosImparesEntradaFimAlmoco.InicioAlmoco"
         ElseIf Periodo = 4 Then
             ' Str puts a leading space before a positive number, which the SQL ignores.
@@ -286,6 +287,7 @@ Partial Module Processamento
                   " WHERE qryPontosImparesSaidaHorario.InserirPontosEmFalta<>0 And qryPontosImparesSaidaHorario.NumeroEmpregado >= " & Str(lngEmpregadoIni) & " AND qryPontosImparesSaidaHorario.NumeroEmpregado <= " & lngEmpregadoFim & " AND qryPontosImparesSaidaHorario.Data >= '" + Format(dtDataInicio, "yyyy-MM-dd") + "' AND qryPontosImparesSaidaHorario.Data <= '" + Format(dtDataFim, "yyyy-MM-dd") + "' And (qryPontosImparesSaidaHorario.TipoHorario=1 OR qryPontosImparesSaidaHorario.TipoHorario=2)"
 
         End If
+        If strSql1 <> "" Then strSql1 = strSql1 & " Order By NumeroEmpregado, Data, Hora"
 
         ' Stages reported on error: 1 running the query, 2 after reading it, 3 row tests, 4
         ' Periodo 1 or 4, 5 Periodo 2, 6 Periodo 3, 7 advancing to the next row.
@@ -310,16 +312,19 @@ Partial Module Processamento
                     Hora2 = Nothing
                     blnInseriu = False
                     If (Periodo = 1) Or (Periodo = 2) Then
-                        ' When this column is null, the boundary keeps the value from the previous
-                        ' group, or Nothing on the first group. Periodo 1 and 2 read FimAlmoco
-                        ' into InicioAlmoco, and Periodo 3 and 4 read InicioAlmoco into FimAlmoco.
-                        ' Each test below uses the variable its Periodo filled.
+                        ' When this column is null, the boundary is Nothing. Periodo 1 and 2 read
+                        ' FimAlmoco into InicioAlmoco, and Periodo 3 and 4 read InicioAlmoco into
+                        ' FimAlmoco. Each test below uses the variable its Periodo filled.
                         If Not IsDBNull(dtPontosB.Rows(iContador).Item("FimAlmoco")) Then
                             InicioAlmoco = CType(dtPontosB.Rows(iContador).Item("FimAlmoco"), DateTime)
+                        Else
+                            InicioAlmoco = Nothing
                         End If
                     ElseIf (Periodo = 3) Or (Periodo = 4) Then
                         If Not IsDBNull(dtPontosB.Rows(iContador).Item("InicioAlmoco")) Then
                             FimAlmoco = CType(dtPontosB.Rows(iContador).Item("InicioAlmoco"), DateTime)
+                        Else
+                            FimAlmoco = Nothing
                         End If
                     End If
                 End If
@@ -412,7 +417,7 @@ Partial Module Processamento
                                 ' The last punch of the day counts only if it falls no later than
                                 ' Horario plus MaximoHoras, e.g. up to 14:00 for Horario 12:00 and
                                 ' MaximoHoras 02:00.
-                                If dtPontosB.Rows(iContador).Item("Hora") <= SomaHoras(dtPontosB.Rows(iContador).Item("Horario"), dtPontosB.Rows(iContador).Item("MaximoHoras"), 1) Then
+                                If Not IsDBNull(dtPontosB.Rows(iContador).Item("MaximoHoras")) AndAlso dtPontosB.Rows(iContador).Item("Hora") <= SomaHoras(dtPontosB.Rows(iContador).Item("Horario"), dtPontosB.Rows(iContador).Item("MaximoHoras"), 1) Then
                                     InicioHorario = SomaHoras(dtPontosB.Rows(iContador).Item("Hora"), dtPontosB.Rows(iContador).Item("MinimoHoras"), -1)
                                     If InicioHorario < dtPontosB.Rows(iContador).Item("Horario") Then InicioHorario = dtPontosB.Rows(iContador).Item("Horario")
                                     If InicioHorario < Now() Then
@@ -436,7 +441,7 @@ Partial Module Processamento
                             iContador = iContador - 1
                             ' Same last-punch test as above, reached when the look-ahead ran past
                             ' the end of the table.
-                            If dtPontosB.Rows(iContador).Item("Hora") <= SomaHoras(dtPontosB.Rows(iContador).Item("Horario"), dtPontosB.Rows(iContador).Item("MaximoHoras"), 1) Then
+                            If Not IsDBNull(dtPontosB.Rows(iContador).Item("MaximoHoras")) AndAlso dtPontosB.Rows(iContador).Item("Hora") <= SomaHoras(dtPontosB.Rows(iContador).Item("Horario"), dtPontosB.Rows(iContador).Item("MaximoHoras"), 1) Then
                                 InicioHorario = SomaHoras(dtPontosB.Rows(iContador).Item("Hora"), dtPontosB.Rows(iContador).Item("MinimoHoras"), -1)
                                 If InicioHorario < dtPontosB.Rows(iContador).Item("Horario") Then InicioHorario = dtPontosB.Rows(iContador).Item("Horario")
                                 If InicioHorario < Now() Then
