@@ -22,6 +22,7 @@ Partial Module Processamento
         Dim dtFinalSemArr As Date
         Dim dtPontoInicial As Date
         Dim dtPontoInicialSaida As Date
+        Dim dtPontoFinal As Date
         Dim dtPonto As Date
         Dim intSemana As Integer
         Dim strSelect As String
@@ -92,9 +93,8 @@ Partial Module Processamento
         If objListaPonto.Rows.Count() > 0 Then dtDataPonto = objListaPonto.Rows(0).Item("Data")
         V = 0
         i = 0
-        ' Entry and exit rows are paired by position only: row i of the exit list is used with row
-        ' V of the entry list, with no check that employee or date match. Exit rows past the
-        ' number of entry rows are never visited.
+        ' Each entry row V is paired with the first exit row i of the same employee and date.
+        ' Exit rows with no entry row for that employee and date are never visited.
         Do While V <= objListaPonto.Rows.Count() - 1
             Dados = False
             lngEmpregado = objListaPonto.Rows(V).Item("NumeroEmpregado")
@@ -102,6 +102,7 @@ Partial Module Processamento
             ' This is the schedule in force on that day: the latest DataVigor not after it.
             ' Appending "" makes a missing row or a null come out as 0 through Val.
             lngHorario = Val(LigacaoFastOLEDB.FastExecScalar("Select Top 1 HorarioEmpregado.Horario From HorarioEmpregado Where HorarioEmpregado.NumeroEmpregado=" & lngEmpregado & " And HorarioEmpregado.DataVigor<='" & Format(dtDataPonto, "yyyy-MM-dd") & "' Order By HorarioEmpregado.DataVigor Desc") & "")
+            lngHorarioNovo = lngHorario
             ' Only the hour and minute of the entry punch are rounded, because Format drops the
             ' date.
             dtPontoInicial = Arredonda(CDate(Format(objListaPonto.Rows(V).Item("PontoEntrada"), "HH:mm")), #1:00:00 AM#, objListaPonto.Rows(V).Item("IntervaloActualizarHorario"))
@@ -159,12 +160,19 @@ Partial Module Processamento
                     Dados = InserirNovoHorarioEmpregado(objListaPonto.Rows(V).Item("NumeroEmpregado"), dtDataPonto, lngHorarioNovo, False, False, Justificacao, 0, 0, "", 0)
                 End If
             End If
-            ' The exit step runs only while an exit row exists at the same index.
+            ' The exit step runs only when an exit row exists for the same employee and date.
+            i = 0
+            Do While i <= objListaPontoSaida.Rows.Count() - 1
+                If CLng(objListaPontoSaida.Rows(i).Item("NumeroEmpregado")) = lngEmpregado And CDate(objListaPontoSaida.Rows(i).Item("Data")) = dtDataPonto Then Exit Do
+                i = i + 1
+            Loop
             If i <= objListaPontoSaida.Rows.Count() - 1 Then
-                ' The scheduled exit is compared with the rounded entry punch. The last clause
-                ' also compares against lngHorarioNovo, which is not reset at the top of each
-                ' pass, so it holds whatever the entry step or an earlier pass left in it.
-                If Hour(CDate(objListaPontoSaida.Rows(i).Item("HorarioSaida"))) <> Hour(dtPontoInicial) Or Minute(CDate(objListaPontoSaida.Rows(i).Item("HorarioSaida"))) <> Minute(dtPontoInicial) Or DateDiff("h", objListaPontoSaida.Rows(i).Item("HorarioSaida"), objListaPontoSaida.Rows(i).Item("PontoSaida")) > 2 Or objListaPontoSaida.Rows(i).Item("horario") <> lngHorarioNovo Then
+                ' The scheduled exit is compared with the rounded exit punch. The last clause
+                ' also compares against lngHorarioNovo, which starts each pass as the schedule in
+                ' force and then holds whatever the entry step found.
+                dtPontoFinal = CDate(Format(objListaPontoSaida.Rows(i).Item("PontoSaida"), "HH:mm"))
+                If Not IsDBNull(objListaPontoSaida.Rows(i).Item("IntervaloActualizarHorario")) Then dtPontoFinal = Arredonda(dtPontoFinal, #1:00:00 AM#, objListaPontoSaida.Rows(i).Item("IntervaloActualizarHorario"))
+                If Hour(CDate(objListaPontoSaida.Rows(i).Item("HorarioSaida"))) <> Hour(dtPontoFinal) Or Minute(CDate(objListaPontoSaida.Rows(i).Item("HorarioSaida"))) <> Minute(dtPontoFinal) Or DateDiff("h", objListaPontoSaida.Rows(i).Item("HorarioSaida"), objListaPontoSaida.Rows(i).Item("PontoSaida")) > 2 Or objListaPontoSaida.Rows(i).Item("horario") <> lngHorarioNovo Then
                     Ind = 5
                     dtPontoInicialSaida = objListaPontoSaida.Rows(i).Item("PontoSaida")
                     dtPonto = objListaPontoSaida.Rows(i).Item("PontoSaida")
@@ -205,7 +213,7 @@ Partial Module Processamento
                         End If
                     End If
                     If lngHorarioNovo = 0 And dtArredondarExtrasPara <> #12:00:00 AM# Then
-                        strCriterio = " Cast(HoraFim As Time) = '" & Format(dtPontoInicial, "HH:mm") & "'"
+                        strCriterio = " Cast(HoraFim As Time) = '" & Format(dtPontoFinal, "HH:mm") & "'"
                         strCriterio = strCriterio & " AND Cast(IntervaloActualizarHorario As Time) = '" & Format(objListaPontoSaida.Rows(i).Item("IntervaloActualizarHorario"), "HH:mm") & "'"
                         strCriterio = strCriterio & " AND DiaDeSemana = " & intDiaSemana
                         lngHorarioNovo = HorariosDiaTrabalho(strCriterio, lngHorario)
@@ -223,13 +231,13 @@ Partial Module Processamento
         ' This runs only after the loop, because one pass can insert a schedule twice for the same
         ' employee and day: once from the entry step and once from the exit step.
         HorarioEmpregadoEliminarDuplicados(0, dtDataInicio)
-        strSelect = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0"
+        strSelect = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0" & IIf(lngEmpregadoIni > 0, " And Pessoal.NumeroEmpregado>=" & lngEmpregadoIni & " And Pessoal.NumeroEmpregado<=" & lngEmpregadoFim, "")
         Ind = 6
         objListaEmpr = LigacaoFastOLEDB.FastExecReader(strSelect)
         Ind = 7
         For intSemana = 0 To objListaEmpr.Rows.Count() - 1
-            ' This clears Horario and CentroCusto for every employee with Processar<>0, not only
-            ' those in lngEmpregadoIni..lngEmpregadoFim or those changed above. Those days are
+            ' This clears Horario and CentroCusto for every employee with Processar<>0 in
+            ' lngEmpregadoIni..lngEmpregadoFim, not only those changed above. Those days are
             ' then recalculated from the schedule assignments.
             LigacaoFastOLEDB.FastExecNonQuery("UPDATE DiasProcEmpregado SET DiasProcEmpregado.Horario = Null, DiasProcEmpregado.CentroCusto = Null Where DiasProcEmpregado.Inicio >= '" & Format(dtDataInicio, "yyyy-MM-dd") & "' And DiasProcEmpregado.Inicio <= '" & Format(dtDataFim, "yyyy-MM-dd") & "'" & " And DiasProcEmpregado.NumeroEmpregado=" & objListaEmpr.Rows(intSemana).Item("NumeroEmpregado"))
         Next
