@@ -83,7 +83,7 @@ Partial Module Processamento
         Dim TurnoData As String
 
         'Período de Fevereiro com horário sem entrada.
-        TurnoData = "(Select * From TurnoData Where TurnoData.DataInicio>='" & Format$(DataInicio, "yyyy-MM-dd") & "' And TurnoData.DataFim<='" & Format$(DataFim, "yyyy-MM-dd") & " ')"
+        TurnoData = "(Select * From TurnoData Where TurnoData.DataInicio<='" & Format$(DataFim, "yyyy-MM-dd") & "' And TurnoData.DataFim>='" & Format$(DataInicio, "yyyy-MM-dd") & " ')"
 
         ' Lunch end per employee and odd day is HoraFim shifted by DiaFim; for example, HoraFim
         ' 14:00 with DiaFim 0 gives 14:00 on Inicio. The second half covers employees whose
@@ -127,7 +127,7 @@ Partial Module Processamento
                             " WHERE DiasProcEmpregado.NumeroEmpregado > 0 And (((Horarios.Horario)=qryHorariosPeriodosRef.[Horario]) AND ((qryHorariosPeriodosRef.Horario)=(select TurnoData.Horario From (" & TurnoData & ") As TurnoData where TurnoData.DataInicio <= DiasProcEmpregado.Inicio and TurnoData.DataFim >= DiasProcEmpregado.Inicio and TurnoData.Turno = HorarioEmpregado.Turno) Or (qryHorariosPeriodosRef.Horario)=0) AND ((qryHorariosPeriodosRef.DiaDeSemana) = DiasProcEmpregado.DiadeSemana) AND ((horarioempregado.NumeroEmpregado)=DiasProcEmpregado.numeroempregado) AND (horarioempregado.Horario) Is Null) AND ((horarioempregado.DataVigor)=(SELECT Max(horarioempregado.DataVigor) AS MaxOfDataVigor FROM horarioempregado where horarioempregado.DataVigor <= DiasProcEmpregado.Inicio And horarioempregado.NumeroEmpregado =  DiasProcEmpregado.NumeroEmpregado ))"
 
         PontosEmParelho3 = "SELECT Ponto.NumeroEmpregado, Ponto.Data, Ponto.DataHora, Ponto.DataHoraHorario, Ponto.Manual, qryPontoRegistosImparesHorario.Horario, qryPontoRegistosImparesHorario.TipoHorario, qryPontoRegistosImparesHorario.InserirPontosEmFalta " & _
-                           "FROM (" & PontosEmParelhoCalculo & ") As Ponto INNER JOIN (" & PontosEmParelho1 & ") As qryPontoRegistosImparesHorario ON Ponto.Data = qryPontoRegistosImparesHorario.Data"
+                           "FROM (" & PontosEmParelhoCalculo & ") As Ponto INNER JOIN (" & PontosEmParelho1 & ") As qryPontoRegistosImparesHorario ON Ponto.Data = qryPontoRegistosImparesHorario.Data AND Ponto.NumeroEmpregado = qryPontoRegistosImparesHorario.NumeroEmpregado"
 
         ' Lunch-out rows (Periodo 2): every punch of the odd day, with lunch start as Horario and
         ' lunch end as FimAlmoco.
@@ -206,6 +206,7 @@ Partial Module Processamento
         End If
 
         If ConsultaPontosEmParelho <> "" Then
+            ConsultaPontosEmParelho = ConsultaPontosEmParelho & " Order By NumeroEmpregado, Data, Hora"
             Tabela = LigacaoFastOLEDB.FastExecReader(ConsultaPontosEmParelho)
         End If
 
@@ -307,7 +308,7 @@ Partial Module Processamento
                                 If Tabela.Rows(i)("Data").day <> HoraPonto.Day Or Empregado <> Tabela.Rows(i)("NumeroEmpregado") Then
 
                                     i = i - 1
-                                    If Tabela.Rows(i)("Hora") <= (FuncoesWeb.SomaHoras(CDate(Tabela.Rows(i)("Horario")), CDate(Tabela.Rows(i)("MaximoHoras")), 1)) Then
+                                    If Not IsDBNull(Tabela.Rows(i)("MaximoHoras")) AndAlso Tabela.Rows(i)("Hora") <= (FuncoesWeb.SomaHoras(CDate(Tabela.Rows(i)("Horario")), CDate(Tabela.Rows(i)("MaximoHoras")), 1)) Then
                                         DataPontoRelogio = FuncoesWeb.SomaHoras(CDate(Tabela.Rows(i)("Hora")), CDate(Tabela.Rows(i)("MinimoHoras")), -1)
                                         If DataPontoRelogio < Tabela.Rows(i)("Horario") Then DataPontoRelogio = Tabela.Rows(i)("Horario")
 
@@ -325,7 +326,7 @@ Partial Module Processamento
                                 ' The end of the table also ends the group, so the same last-row
                                 ' rule applies here.
                                 i = i - 1
-                                If Tabela.Rows(i)("Hora") <= (FuncoesWeb.SomaHoras(CDate(Tabela.Rows(i)("Horario")), CDate(Tabela.Rows(i)("MaximoHoras")), 1)) Then
+                                If Not IsDBNull(Tabela.Rows(i)("MaximoHoras")) AndAlso Tabela.Rows(i)("Hora") <= (FuncoesWeb.SomaHoras(CDate(Tabela.Rows(i)("Horario")), CDate(Tabela.Rows(i)("MaximoHoras")), 1)) Then
                                     DataPontoRelogio = FuncoesWeb.SomaHoras(CDate(Tabela.Rows(i)("Hora")), CDate(Tabela.Rows(i)("MinimoHoras")), -1)
                                     If DataPontoRelogio < Tabela.Rows(i)("Horario") Then DataPontoRelogio = Tabela.Rows(i)("Horario")
 
