@@ -94,8 +94,8 @@ Partial Module Processamento
 
         lngCodHorario2 = 0
 
-        ' The update type is read once, from the last row, and only when that row has an interval.
-        ' That same value then drives every row in the loop.
+        ' An initial update type is read from the last row, when that row has an interval.
+        ' Each row then sets its own type in the loop.
         If rsEmpregados.Rows.Count > 0 Then
             dtT1 = CDate(rsEmpregados.Rows(0).Item("Data"))
             If Not IsDBNull(rsEmpregados.Rows(rsEmpregados.Rows.Count - 1).Item("IntervaloActualizarHorario")) Then
@@ -106,13 +106,15 @@ Partial Module Processamento
 
             NovoEmp = False
 
+            If CLng(rsEmpregados.Rows(i).Item("NumeroEmpregado")) <> lngEmp Then CodHorarioConsumido = 0
             lngEmp = CLng(rsEmpregados.Rows(i).Item("NumeroEmpregado"))
             dtT1 = CDate(rsEmpregados.Rows(i).Item("Data"))
+            TipoActualizacaoHorario = rsEmpregados.Rows(i).Item("TipoActualizacaoHorario")
 
             intDiaSemana = Weekday(dtT1)
 
             ' Once a schedule has been assigned in this run, it stands as the current schedule for
-            ' every later row, whatever the employee.
+            ' the same employee's later rows.
             If CodHorarioConsumido = 0 Then
                 CodHorarioActualP1 = CLng(Val(LigacaoFastOLEDB.FastExecScalar("Select Top 1 HorarioEmpregado.Horario From HorarioEmpregado Where HorarioEmpregado.NumeroEmpregado=" & lngEmp & " And HorarioEmpregado.DataVigor<='" & Format(dtT1, "yyyy-MM-dd") & "' Order By HorarioEmpregado.DataVigor Desc") & ""))
             Else
@@ -160,7 +162,7 @@ Partial Module Processamento
 
 
             'Entrada
-            If Hour(SaidaPeriodoEspecial) <> Hour(PontoEntradaHora) Or Minute(SaidaPeriodoEspecial) <> Minute(PontoEntradaHora) Or DateDiff(DateInterval.Hour, SaidaPeriodoEspecial, CDate(rsEmpregados.Rows(i).Item("PontoEntrada"))) > 2 Then
+            If Hour(SaidaPeriodoEspecial) <> Hour(PontoEntradaHora) Or Minute(SaidaPeriodoEspecial) <> Minute(PontoEntradaHora) Or DateDiff(DateInterval.Hour, CDate(Format(SaidaPeriodoEspecial, "HH:mm")), CDate(Format(rsEmpregados.Rows(i).Item("PontoEntrada"), "HH:mm"))) > 2 Then
 
                 Dim varHorario As String, CodHorarioNew As Long
                 CodHorarioNew = 0
@@ -245,9 +247,9 @@ Partial Module Processamento
         HorarioEmpregadoEliminarDuplicados(0, dtDataInicio)
 
         ' This runs after the assignments because the loop reads DiasProcEmpregado.Horario.
-        ' Clearing schedule and cost centre for every employee flagged Processar leaves those days
-        ' to be reprocessed.
-        sSql = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0"
+        ' Clearing schedule and cost centre for every employee flagged Processar in the employee
+        ' range leaves those days to be reprocessed.
+        sSql = "Select Pessoal.NumeroEmpregado From Pessoal Where Pessoal.Processar<>0" & IIf(lngEmpregadoIni > 0, " And Pessoal.NumeroEmpregado>=" & lngEmpregadoIni & " And Pessoal.NumeroEmpregado<=" & lngEmpregadoFim, "")
         Erro = 6
 
         rsTemp = LigacaoFastOLEDB.FastExecReader(sSql)
