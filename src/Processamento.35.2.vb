@@ -50,7 +50,7 @@ Partial Module Processamento
         If Funcoes.TemCampo("Horarios", "MaximoBHMensal") = False Then Exit Sub
 
         ' This is the date literal delimiter: a quote for SQL Server, # for Access. It wraps the
-        ' dates in the statements below, except the limit lookup, which always uses quotes.
+        ' dates in the statements below.
         If BaseSqlCronos <> "" Then
             strDataFim = "'"
         Else
@@ -106,9 +106,10 @@ Partial Module Processamento
                                              " And HorarioEmpregado.DataVigor=(Select Max(HorarioEmpregado.DataVigor) " & _
                                              "From HorarioEmpregado " & _
                                              "Where HorarioEmpregado.NumeroEmpregado=" & lngNumero & _
-                                             " And HorarioEmpregado.DataVigor<='" & Format(tblHoras.Rows(intRec2).Item("Data"), "yyyy-MM-dd") & "')"
+                                             " And HorarioEmpregado.DataVigor<=" & strDataFim & Format(tblHoras.Rows(intRec2).Item("Data"), "yyyy-MM-dd") & strDataFim & ")"
                     strDataTmp = ((FastExecScalar(strParamHorasEmpregado)) & "")
 
+                    dtLimiteMaximoHorasMensalTotal = Nothing
                     If strDataTmp <> "" Then dtLimiteMaximoHorasMensalTotal = strDataTmp
 
                     ' A limit stored as a bare time becomes a Date on day one of year 1. That
@@ -231,7 +232,7 @@ TrataErro:
     ''' This applies to schedules flagged InterromperPeriodoTrab. A punch taken after midnight but
     ''' filed under the previous day gets a closing punch at 00:00:02 under that previous day and a
     ''' reopening punch at 00:00:03 under its own day. The punch itself is then re-dated to its own
-    ''' day. The function always returns True.
+    ''' day. The function returns False when an error stops it, and True otherwise.
     ''' </summary>
     Public Function InterromperPeriodoTrabalho(ByVal EmpregadoIni As Long, ByVal EmpregadoFim As Long, ByVal DataInicio As Date, ByVal DataFim As Date, ByVal lngUtilizadorActual As Long) As Boolean
 
@@ -295,9 +296,9 @@ TrataErro:
                     dtDataNovoPeriodo = CDate(Format(dtDataAtePonto, "yyyy-MM-dd") & " 00:00:03")
                     strParamPonto = "Select Ponto.Anulado From Ponto Where Ponto.NumeroEmpregado=" & lngNumEmpregado & " And DataHora='" & Format(dtDataAte, "yyyy-MM-dd HH:mm:ss") & "'"
                     strAux = FastExecScalar(strParamPonto) & ""
-                    ' If a closing punch already exists and is not cancelled, this punch was
-                    ' already handled and nothing is done, so reruns over the same range add no
-                    ' duplicates. A cancelled one (-1) is reactivated rather than inserted again.
+                    ' If a closing punch already exists and is not cancelled, no close or reopen
+                    ' is added, so reruns over the same range add no duplicates; the punch is
+                    ' still re-dated. A cancelled one (-1) is reactivated rather than inserted again.
                     If strAux = "" Or strAux = "-1" Then
                         If strAux = "-1" Then
                             strParamPonto = "Update Ponto Set Ponto.Anulado=0, Ponto.Situacao=0, RegistadoPor=" & lngUtilizadorActual & ", RegistadoEm='" & Format(Now(), "yyyy-MM-dd HH:mm") & "' Where Ponto.NumeroEmpregado=" & lngNumEmpregado & " And DataHora='" & Format(dtDataAte, "yyyy-MM-dd HH:mm:ss") & "'"
@@ -311,8 +312,10 @@ TrataErro:
                         ' open.
                         strParamPonto = "INSERT INTO Ponto (NumeroEmpregado, Data, DataHora, DataHoraHorario, Manual, Funcao, RegistadoPor, RegistadoEm, StatusEntradaSaida, Situacao)  VALUES (" & lngNumEmpregado & ", '" & Format(dtDataNovoPeriodo, "yyyy-MM-dd") & "', '" & Format(dtDataNovoPeriodo, "yyyy-MM-dd HH:mm:ss") & "', '" & Format(dtDataNovoPeriodo, "yyyy-MM-dd HH:mm:ss") & "', -3, 0, " & lngUtilizadorActual & ", '" & Format(Now(), "yyyy-MM-dd HH:mm") & "', 0, 0)"
                         lngRegistos = FastExecNonQuery(strParamPonto)
-                        ' The re-date matches on employee and DataHora only, so it moves the punch
-                        ' whatever day it was filed under.
+                    End If
+                    ' The re-date matches on employee and DataHora only, so it moves the punch
+                    ' whatever day it was filed under. The closing punch itself stays on its day.
+                    If dtDataAtePonto <> dtDataAte Then
                         strParamPonto = "Update Ponto Set Ponto.Data='" & Format(dtDataNovoPeriodo, "yyyy-MM-dd") & "' Where NumeroEmpregado=" & lngNumEmpregado & " And DataHora='" & Format(dtDataAtePonto, "yyyy-MM-dd HH:mm:ss") & "'"
                         lngRegistos = FastExecNonQuery(strParamPonto)
                     End If
@@ -328,7 +331,12 @@ TrataErro:
         Exit Function
 
 Trata_Erro:
-        InterromperPeriodoTrabalho = blnOk
+        If MsgOk = 0 Then
+            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now() & " InterromperPeriodoTrabalho() " & Err.Description)
+        Else
+            MsgBox(Err.Description)
+        End If
+        InterromperPeriodoTrabalho = False
     End Function
 
 
