@@ -168,10 +168,10 @@ Partial Module Processamento
                                        "HorariosPeriodos.MinimoHoras, HorariosPeriodos.MaximoHoras, HorariosPeriodos.DiaInicio, HorariosPeriodos.DiaFim, HorariosPeriodos.Oficina " &
                                        "FROM HorariosTiposPeriodos INNER JOIN HorariosPeriodos ON HorariosTiposPeriodos.TipoPeriodo = HorariosPeriodos.TipoPeriodo " &
                                        "WHERE HorariosTiposPeriodos.TipoHoras=-1"
-           ' Only TurnoData rows lying wholly inside the requested range are kept. A shift row
-           ' that starts before dtDataInicio or ends after dtDataFim is not seen by the shift
+           ' Only TurnoData rows that overlap the requested range are kept. A shift row that
+           ' starts before dtDataInicio or ends after dtDataFim is still seen by the shift
            ' branches of the lunch queries.
-           strSqlTurnoData = "(Select * From TurnoData Where TurnoData.DataInicio>='" & Format(dtDataInicio, "yyyy-MM-dd") & "' And TurnoData.DataFim<='" & Format(dtDataFim, "yyyy-MM-dd") & " ')"
+           strSqlTurnoData = "(Select * From TurnoData Where TurnoData.DataInicio<='" & Format(dtDataFim, "yyyy-MM-dd") & "' And TurnoData.DataFim>='" & Format(dtDataInicio, "yyyy-MM-dd") & " ')"
 
            'Horarios---------------------------------------------------------------------------------------
            'qryHorarioSaidaAlmoco
@@ -216,7 +216,7 @@ Partial Module Processamento
 
            'qryPontosImpares
            strSqlPrincipalHorarioPonto = "SELECT Ponto.NumeroEmpregado, Ponto.Data, Ponto.DataHora, Ponto.DataHoraHorario, Ponto.Manual, qryPontoRegistosImparesHorario.Horario, qryPontoRegistosImparesHorario.TipoHorario, qryPontoRegistosImparesHorario.InserirPontosEmFalta " &
-                        "FROM (" & strSqlPontosDia & ") As Ponto INNER JOIN (" & strSqlPontoDia & ") As qryPontoRegistosImparesHorario ON Ponto.Data = qryPontoRegistosImparesHorario.Data"
+                        "FROM (" & strSqlPontosDia & ") As Ponto INNER JOIN (" & strSqlPontoDia & ") As qryPontoRegistosImparesHorario ON Ponto.Data = qryPontoRegistosImparesHorario.Data AND Ponto.NumeroEmpregado = qryPontoRegistosImparesHorario.NumeroEmpregado"
 
            'qryPontosImparesSaidaInicioAlmoco
            strSqlPrincipalPontoImparesEntrada = "SELECT qryPontosImpares.NumeroEmpregado, qryPontosImpares.Data, qryPontosImpares.DataHoraHorario AS Hora, qryHorarioEntradaAlmoco.Horario, qryHorarioEntradaAlmoco.MinimoHoras, qryHorarioEntradaAlmoco.MaximoHoras, qryHorarioSaidaAlmoco.Horario AS FimAlmoco, qryPontosImpares.InserirPontosEmFalta " &
@@ -290,6 +290,7 @@ Partial Module Processamento
                    ' Group By collapses identical rows produced by the joins above, so each punch
                    ' appears once in the loop.
                    strSql &= " Group By qryPontosImparesSaidaInicioAlmoco.NumeroEmpregado, qryPontosImparesSaidaInicioAlmoco.Data, qryPontosImparesSaidaInicioAlmoco.Hora, qryPontosImparesSaidaInicioAlmoco.Horario, qryPontosImparesSaidaInicioAlmoco.MinimoHoras, qryPontosImparesSaidaInicioAlmoco.MaximoHoras, qryPontosImparesSaidaInicioAlmoco.FimAlmoco "
+                   strSql &= " Order By qryPontosImparesSaidaInicioAlmoco.NumeroEmpregado, qryPontosImparesSaidaInicioAlmoco.Data, qryPontosImparesSaidaInicioAlmoco.Hora"
 
                Case 3
                    'APENAS FALHAS FIM ALMOCO--------------------------------------------------------------
@@ -297,6 +298,7 @@ Partial Module Processamento
                    " FROM (" & strSqlPrincipalPontoImparesSaidaInicioAlmoco & ") As qryPontosImparesEntradaFimAlmoco" &
                    " WHERE qryPontosImparesEntradaFimAlmoco.InserirPontosEmFalta<>0 And qryPontosImparesEntradaFimAlmoco.NumeroEmpregado >= " & lngEmpregadoIni & " And qryPontosImparesEntradaFimAlmoco.NumeroEmpregado <= " & lngEmpregadoFim & " And qryPontosImparesEntradaFimAlmoco.Data >= '" & Format(dtDataInicio, "yyyy-MM-dd") & "' And qryPontosImparesEntradaFimAlmoco.Data <= '" & Format(dtDataFim, "yyyy-MM-dd") & "'"
                    strSql &= " Group By qryPontosImparesEntradaFimAlmoco.NumeroEmpregado, qryPontosImparesEntradaFimAlmoco.Data, qryPontosImparesEntradaFimAlmoco.Hora, qryPontosImparesEntradaFimAlmoco.Horario, qryPontosImparesEntradaFimAlmoco.MinimoHoras, qryPontosImparesEntradaFimAlmoco.MaximoHoras, qryPontosImparesEntradaFimAlmoco.InicioAlmoco"
+                   strSql &= " Order By qryPontosImparesEntradaFimAlmoco.NumeroEmpregado, qryPontosImparesEntradaFimAlmoco.Data, qryPontosImparesEntradaFimAlmoco.Hora"
 
                ' InicioAlmoco here comes from qryHorarioEntradaAlmoco, read by name from the
                ' database, not from the SQL in strSqlPerido. As a scalar subquery it must return
@@ -309,7 +311,7 @@ Partial Module Processamento
 
                    ' The loop below groups rows that come one after another, so this order
                    ' decides which rows form a group.
-                   strSql &= " Order By qryPontosImparesSaidaHorario.Data, qryPontosImparesSaidaHorario.Horario"
+                   strSql &= " Order By qryPontosImparesSaidaHorario.NumeroEmpregado, qryPontosImparesSaidaHorario.Data, qryPontosImparesSaidaHorario.Horario"
            End Select
            bTrys = 1
            rs = LigacaoFastOLEDB.FastExecReader(strSql)
@@ -339,10 +341,14 @@ Partial Module Processamento
 
                            If Not IsDBNull(rs.Rows(i).Item("FimAlmoco")) Then
                                dtFimAlmoco = rs.Rows(i).Item("FimAlmoco") 'DADO 2.0
+                           Else
+                               dtFimAlmoco = Nothing
                            End If
                        ElseIf Periodo = 3 Or Periodo = 4 Then
                            If Not IsDBNull(rs.Rows(i).Item("InicioAlmoco")) Then
                                dtInicioAlmoco = rs.Rows(i).Item("InicioAlmoco") 'DADO 2.0
+                           Else
+                               dtInicioAlmoco = Nothing
                            End If
                        End If
                    End If
@@ -436,7 +442,7 @@ Partial Module Processamento
                                If rs.Rows(i).Item("Data").day <> dtDiaAnterior.Day Or lngEmpregadoAnt <> rs.Rows(i).Item("NumeroEmpregado") Then
                                    i = i - 1
                                    'Como é o ultimo ponto que entrou para o proximo dia ou outro empregado
-                                   If rs.Rows(i).Item("Hora") <= SomaHoras(rs.Rows(i).Item("Horario"), rs.Rows(i).Item("MaximoHoras"), 1) Then
+                                   If Not IsDBNull(rs.Rows(i).Item("MaximoHoras")) AndAlso rs.Rows(i).Item("Hora") <= SomaHoras(rs.Rows(i).Item("Horario"), rs.Rows(i).Item("MaximoHoras"), 1) Then
                                        dtPontoSaida = SomaHoras(rs.Rows(i).Item("Hora"), rs.Rows(i).Item("MinimoHoras"), -1)
                                        If dtPontoSaida < rs.Rows(i).Item("Horario") Then
                                            dtPontoSaida = rs.Rows(i).Item("Horario")
@@ -457,7 +463,7 @@ Partial Module Processamento
                                ' There is no next row, so this is the last row of the result set
                                ' and is treated as the last punch of its group.
                                i = i - 1
-                               If rs.Rows(i).Item("Hora") <= SomaHoras(rs.Rows(i).Item("Horario"), rs.Rows(i).Item("MaximoHoras"), 1) Then
+                               If Not IsDBNull(rs.Rows(i).Item("MaximoHoras")) AndAlso rs.Rows(i).Item("Hora") <= SomaHoras(rs.Rows(i).Item("Horario"), rs.Rows(i).Item("MaximoHoras"), 1) Then
                                    dtPontoSaida = SomaHoras(rs.Rows(i).Item("Hora"), rs.Rows(i).Item("MinimoHoras"), -1)
 
                                    If dtPontoSaida < rs.Rows(i).Item("Horario") Then
