@@ -70,15 +70,17 @@ Partial Module Processamento
 
                     ' The cap comes from the schedule in force on the date of the employee's first
                     ' row in this pass. It is read once per employee, not per month.
-                    strAlteraSQL = "SELECT (Select Horarios.MaximoBHMensal From Horarios Where Horarios.Horario=HorarioEmpregado.Horario) As MaximoBHMensal From HorarioEmpregado Where HorarioEmpregado.NumeroEmpregado=" & lngNumeroEmpregado & " And HorarioEmpregado.DataVigor=(Select Max(HorarioEmpregado.DataVigor) From HorarioEmpregado Where HorarioEmpregado.NumeroEmpregado=" & lngNumeroEmpregado & " And HorarioEmpregado.DataVigor<='" & Format(tdsHorasEmpregado.Rows(i).Item("Data"), "yyyy-MM-dd") & "')"
+                    strAlteraSQL = "SELECT (Select Horarios.MaximoBHMensal From Horarios Where Horarios.Horario=HorarioEmpregado.Horario) As MaximoBHMensal From HorarioEmpregado Where HorarioEmpregado.NumeroEmpregado=" & lngNumeroEmpregado & " And HorarioEmpregado.DataVigor=(Select Max(HorarioEmpregado.DataVigor) From HorarioEmpregado Where HorarioEmpregado.NumeroEmpregado=" & lngNumeroEmpregado & " And HorarioEmpregado.DataVigor<=" & strAspasAcessoSqlCronos & Format(tdsHorasEmpregado.Rows(i).Item("Data"), "yyyy-MM-dd") & strAspasAcessoSqlCronos & ")"
                     strMaximoBHMes = FastExecScalar(strAlteraSQL) & ""
                     If strMaximoBHMes <> "" Then
                         dtMaximoBHMes = strMaximoBHMes
+                    Else
+                        dtMaximoBHMes = Date.MinValue
                     End If
 
                     ' A cap read as a bare time such as "20:00" converts to 0001-01-01 20:00.
                     ' Rebasing it to 1899-12-30 20:00 puts it on the same base date as the running
-                    ' total, so the <= test works. A first employee with no cap ends up at
+                    ' total, so the <= test works. An employee with no cap ends up at
                     ' 1899-12-30 0:00, which is a zero cap.
                     If DateDiff(DateInterval.Day, System.DateTime.MinValue, CDate(dtMaximoBHMes)) = 0 Then
                         dtMaximoBHMes = "1899-12-30 " & strMaximoBHMes
@@ -214,7 +216,7 @@ ErrorHandler:
             If DatePart(DateInterval.Day, dtDataInicioProcessamento) = 1 Then
                 strSqlSaldoAcumuladoBH = "(HorasEmpregado.TipoHora = 6 And Year(HorasEmpregado.Data)=" & Year(dtDataInicioProcessamento) & " And Month(HorasEmpregado.Data)=" & Month(dtDataInicioProcessamento) & ")"
             Else
-                strSqlSaldoAcumuladoBH = "(HorasEmpregado.TipoHora = 6 And Year(HorasEmpregado.Data)=" & Year(dtData) & " And Month(HorasEmpregado.Data)=" & Month(dtDataInicioProcessamento) + 1 & ")"
+                strSqlSaldoAcumuladoBH = "(HorasEmpregado.TipoHora = 6 And Year(HorasEmpregado.Data)=" & Year(dtData) & " And Month(HorasEmpregado.Data)=" & Month(DateAdd(DateInterval.Month, 1, dtDataInicioProcessamento)) & ")"
             End If
 
         Else
