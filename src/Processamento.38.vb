@@ -76,9 +76,9 @@ Partial Module Processamento
         strSql2 = strSql2 & " Where HorasEmpregado.NumeroEmpregado >= 1 And HorasEmpregado.TipoHora=10 "
         strSql2 = strSql2 & IIf(dtDataInicioProcessamento <> Date.MinValue, " And HorasEmpregado.Data>='" & Format(dtDataInicioProcessamento, "yyyy-MM-dd") & "' And HorasEmpregado.Data<='" & Format(dtData, "yyyy-MM-dd") & "'", "")
         strSql2 = strSql2 & " Group By HorasEmpregado.NumeroEmpregado, HorasEmpregado.CodigoExtra, HorasEmpregado.Ano, HorasEmpregado.Mes) As H "
-        strSql2 = strSql2 & " PIVOT (Min(TotalMinutos) FOR Mes In ([1],[2],[3],[4],[5],[6],[7],[8],[9],[10],[11],[12]) ) As R"
+        strSql2 = strSql2 & " PIVOT (Min(TotalMinutos) FOR Mes In ([1],[2],[3],[4],[5],[6],[7],[8],[9],[10],[11],[12],[13]) ) As R"
 
-        strTotalMinutosAnosAnteriores = "Select qryRegistoManualHorasPagasSub1.NumeroEmpregado, qryRegistoManualHorasPagasSub1.Nome, qryRegistoManualHorasPagasSub1.CentroCusto, qryRegistoManualHorasPagasSub1.CodigoExtra, qryRegistoManualHorasPagasSub1.Ano, qryRegistoManualHorasPagasSub1.TotalMinutosAno, [1],[2],[3],[4],[5],[6],[7],[8],[9],[10],[11],[12] "
+        strTotalMinutosAnosAnteriores = "Select qryRegistoManualHorasPagasSub1.NumeroEmpregado, qryRegistoManualHorasPagasSub1.Nome, qryRegistoManualHorasPagasSub1.CentroCusto, qryRegistoManualHorasPagasSub1.CodigoExtra, qryRegistoManualHorasPagasSub1.Ano, qryRegistoManualHorasPagasSub1.TotalMinutosAno, [1],[2],[3],[4],[5],[6],[7],[8],[9],[10],[11],[12],[13] "
         ' The RIGHT JOIN keeps every employee-year from the summary query even when it has no
         ' monthly TipoHora 10 rows; those month columns come back null and are zeroed by IsNull
         ' later.
@@ -114,13 +114,13 @@ Partial Module Processamento
         strCodigoAdquiridas = strCodigoAdquiridas & " AND ((Case When HorasEmpregado.JustificacaoExtra Is Null Then 0 Else JustificacaoExtras.Valor End ) =0 ) AND ((EspecialidadesEscaloes.ControloExtras)=1))"
         strCodigoAdquiridas = strCodigoAdquiridas & " Group By HorasEmpregado.TipoHora, HorasEmpregado.NumeroEmpregado, HorasEmpregado.Ano, HorasEmpregado.CodigoExtra, HorasEmpregado.JustificacaoExtra"
 
-        ' Acquired minutes are pivoted into month columns [1] to [12]. TotalMinutosAnoA carries
+        ' Acquired minutes are pivoted into month columns [1] to [13]. TotalMinutosAnoA carries
         ' the yearly total from strCodigoAdquiridas for the same employee and year.
         strTodasAdquiridas = "SELECT * FROM (Select qryControloExtrasSub.NumeroEmpregado As NumeroA, qryControloExtrasSub.Ano AS AnoA,"
         strTodasAdquiridas = strTodasAdquiridas & " (Select Sum(qryTotalExtrasAnoBH.TotalMinutosAno) As TotalMinutosAno From (" & strCodigoAdquiridas & ") As qryTotalExtrasAnoBH Where qryTotalExtrasAnoBH.NumeroEmpregado=qryControloExtrasSub.NumeroEmpregado And qryTotalExtrasAnoBH.Ano=qryControloExtrasSub.Ano) As TotalMinutosAnoA, Sum(qryControloExtrasSub.Minutos) AS TotalMinutosMes, qryControloExtrasSub.Mes "
         strTodasAdquiridas = strTodasAdquiridas & " FROM (" & strSql2 & ") As qryControloExtrasSub"
         strTodasAdquiridas = strTodasAdquiridas & " Group By qryControloExtrasSub.NumeroEmpregado, qryControloExtrasSub.Data, qryControloExtrasSub.Ano, qryControloExtrasSub.Mes) As E "
-        strTodasAdquiridas = strTodasAdquiridas & " PIVOT (Sum(TotalMinutosMes) FOR Mes In ([1],[2],[3],[4],[5],[6],[7],[8],[9],[10],[11],[12]) ) As Adquiridas"
+        strTodasAdquiridas = strTodasAdquiridas & " PIVOT (Sum(TotalMinutosMes) FOR Mes In ([1],[2],[3],[4],[5],[6],[7],[8],[9],[10],[11],[12],[13]) ) As Adquiridas"
 
         ' buscar extras gozadas usando os códigos de falta com justificações de Isento de Banco de Horas
         strSql2 = "SELECT HorasEmpregado.NumeroEmpregado, HorasEmpregado.Data, HorasEmpregado.Horas, HorasEmpregado.Minutos, HorasEmpregado.TipoHora, HorasEmpregado.CodigoFalta, HorasEmpregado.CodigoExtra, Faltas.Compensacao, HorasEmpregado.UnidadeTempo, HorasEmpregado.Ano, HorasEmpregado.Mes"
@@ -136,13 +136,13 @@ Partial Module Processamento
         strCodigoExtras = strCodigoExtras & " Group By HorasEmpregado.NumeroEmpregado, HorasEmpregado.Ano, HorasEmpregado.CodigoFalta, Faltas.Compensacao"
 
         strTodasExtras = "SELECT * FROM (Select qryControloExtrasGozadasSub.NumeroEmpregado As NumeroG, qryControloExtrasGozadasSub.Ano AS AnoG, qryControloExtrasGozadasSub.codigoExtra as CodigoExtraG, qryControloExtrasGozadasSub.Compensacao As CompensacaoG, "
-        ' Month numbers are multiplied by 100 so the taken columns are [100] to [1200]. This keeps
-        ' them from clashing with the acquired [1] to [12] when both are selected with .* in the
+        ' Month numbers are multiplied by 100 so the taken columns are [100] to [1300]. This keeps
+        ' them from clashing with the acquired [1] to [13] when both are selected with .* in the
         ' final query.
         strTodasExtras = strTodasExtras & " (Select Sum(qryTotalFaltasAnoBH.TotalAno) As TotalMinutosAno From (" & strCodigoExtras & ") As qryTotalFaltasAnoBH Where qryTotalFaltasAnoBH.NumeroEmpregado=qryControloExtrasGozadasSub.NumeroEmpregado And qryTotalFaltasAnoBH.Ano=qryControloExtrasGozadasSub.Ano) As TotalMinutosAnoG, Sum(qryControloExtrasGozadasSub.Minutos) AS TotalMinutosMes, qryControloExtrasGozadasSub.Mes * 100 As Mes"
         strTodasExtras = strTodasExtras & " FROM (" & strSql2 & ") As qryControloExtrasGozadasSub"
         strTodasExtras = strTodasExtras & " Group By qryControloExtrasGozadasSub.NumeroEmpregado, qryControloExtrasGozadasSub.Data, qryControloExtrasGozadasSub.Ano, qryControloExtrasGozadasSub.codigoExtra, qryControloExtrasGozadasSub.Compensacao, qryControloExtrasGozadasSub.Mes) As E "
-        strTodasExtras = strTodasExtras & " PIVOT (Sum(TotalMinutosMes) FOR Mes In ([100],[200],[300],[400],[500],[600],[700],[800],[900],[1000],[1100],[1200]) ) As Gozadas"
+        strTodasExtras = strTodasExtras & " PIVOT (Sum(TotalMinutosMes) FOR Mes In ([100],[200],[300],[400],[500],[600],[700],[800],[900],[1000],[1100],[1200],[1300]) ) As Gozadas"
 
         ' 13 when FixaMeses holds a month 13, otherwise 12.
         intMesFinal = IIf(LerCampoTabela("FixaMeses", "Mes", "Mes=13", 0) = 13, 13, 12)
