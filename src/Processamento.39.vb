@@ -30,8 +30,7 @@ Partial Module Processamento
         Dim Sql As String
         Dim lngRegAfectados As Long, Anulado As String
 
-        ' Any error jumps to TrataErros, so the function returns True whether or not the split
-        ' finished.
+        ' Any error jumps to TrataErros, which logs it and returns False.
         On Error GoTo TrataErros
 
         'Vou procurar horários a seleccionar
@@ -68,8 +67,8 @@ Partial Module Processamento
                 dtDataHoraNova = CDate(Format(dtDataHora, "yyyy-MM-dd") & " 00:00:03")
                 Sql = "Select Ponto.Anulado From Ponto Where Ponto.NumeroEmpregado=" & EmpregadoActual & " And DataHora='" & Format(dtDataNova, "yyyy-MM-dd HH:mm:ss") & "'"
                 ' An empty Anulado means there is no clocking at 00:00:02 yet. A value of 0 means
-                ' an active one already exists, so this row is left untouched and a rerun does not
-                ' split the night twice.
+                ' an active one already exists, so no clocking is added and a rerun does not split
+                ' the night twice; this clocking still moves to its own day.
                 Anulado = FastExecScalar(Sql) & ""
                 If Anulado = "" Or Anulado = "-1" Then
                     ' An annulled 00:00:02 clocking is reactivated rather than duplicated.
@@ -86,8 +85,11 @@ Partial Module Processamento
                     Sql = "INSERT INTO Ponto (NumeroEmpregado, Data, DataHora, DataHoraHorario, Manual, Funcao, RegistadoPor, RegistadoEm, StatusEntradaSaida, Situacao) " & _
                   " VALUES (" & EmpregadoActual & ", '" & Format(dtDataHoraNova, "yyyy-MM-dd") & "', '" & Format(dtDataHoraNova, "yyyy-MM-dd HH:mm:ss") & "', '" & Format(dtDataHoraNova, "yyyy-MM-dd HH:mm:ss") & "', -3, 0, " & lngUtilizadorActual & ", '" & Format(Now, "yyyy-MM-dd HH:mm") & "', 0, 0)"
                     lngRegAfectados = FastExecNonQuery(Sql)
-                    ' The original clocking moves to the new day. It is matched by employee and
-                    ' exact DataHora, so every clocking with that timestamp moves.
+                End If
+                ' The original clocking moves to the new day. It is matched by employee and
+                ' exact DataHora, so every clocking with that timestamp moves. The 00:00:02
+                ' clocking itself stays on day D.
+                If dtDataHora <> dtDataNova Then
                     Sql = "Update Ponto Set Ponto.Data='" & Format(dtDataHoraNova, "yyyy-MM-dd") & "' Where NumeroEmpregado=" & EmpregadoActual & " And DataHora='" & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss") & "'"
                     lngRegAfectados = FastExecNonQuery(Sql)
                 End If
@@ -102,7 +104,12 @@ Prossecionar:
         GoTo Sair
 
 TrataErros:
-        IrAExtras = True
+        If MsgOk = 0 Then
+            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " InterromperPeriodoTrabalho() " & Err.Description)
+        Else
+            MsgBox(Err.Description)
+        End If
+        IrAExtras = False
 Sair:
         InterromperPeriodoTrabalho = IrAExtras
     End Function
@@ -140,7 +147,7 @@ Sair:
         ' FixaTiposHora are required.
         If (HorasTipoHora <> "" And CodFalta = 0) Or (TempoPenalizacao <> "" And CodFalta > 0) Then
 
-            If HorasTipoHora <> "" Then
+            If HorasTipoHora <> "" And CodFalta = 0 Then
                 ' Only the time of day is kept, placed on the 1899-12-30 base date so it reads as
                 ' a duration.
                 HorasTipoHora = "1899-12-30 " & Format(CDate(HorasTipoHora), "HH:mm:ss")
@@ -151,6 +158,7 @@ Sair:
             End If
 
             strCodigoExtra = FastExecScalar("Select Top 1 EspecialidadesEscaloes.CodigoBancoHoras From EspecialidadesEscaloes WHERE Not EspecialidadesEscaloes.CodigoBancoHoras Is Null And EspecialidadesEscaloes.Compensacao=(Select JustificacaoExtras.JustificacaoExtra From JustificacaoExtras Where JustificacaoExtras.Valor = 0 And JustificacaoExtras.Filtro=-1)") & ""
+            If strCodigoExtra = "" Then strCodigoExtra = "Null"
 
             ' Entries are of hour type 1 tied to the falta, or of type 12 without a falta code.
             intTipoHora = IIf(CodFalta > 0, 1, 12)
@@ -177,9 +185,9 @@ Sair:
                 strData = FormataStrData(rsEmpregado.Rows(i)("Data"), "'")
                 dtDataInicioHora = FormataStrData(rsEmpregado.Rows(i)("DataHoraHorario"), "'")
                 dtDataHorario = FormataStrData(rsEmpregado.Rows(i)("DataHoraHorario"), "'")
-                ' DataFim is DataHoraHorario plus the minute part of dtHoras, e.g. 00:15:00 turns
+                ' DataFim is DataHoraHorario plus the duration in dtHoras, e.g. 00:15:00 turns
                 ' 08:00 into 08:15.
-                dtDataFimHora = FormataStrData(DateAdd(DateInterval.Minute, Minute(dtHoras), CDate(rsEmpregado.Rows(i)("DataHoraHorario"))), "'")
+                dtDataFimHora = FormataStrData(DateAdd(DateInterval.Second, Hour(dtHoras) * 3600 + Minute(dtHoras) * 60 + Second(dtHoras), CDate(rsEmpregado.Rows(i)("DataHoraHorario"))), "'")
                 ' Ano and Mes come from the clocking's Data, not from its scheduled time.
                 intAno = Year(CDate(rsEmpregado.Rows(i)("Data")))
                 intMes = Month(CDate(rsEmpregado.Rows(i)("Data")))
