@@ -49,7 +49,7 @@ Partial Module Processamento
         lngEmpregadoAnt = 0
         Dim dtDiaAnteiorMudanca As Date
         For i = 0 To RsEmp.Rows.Count - 1
-            intHorario = 0
+            If lngEmpregadoAnt <> RsEmp.Rows(i)("NumeroEmpregado") Then intHorario = 0
             strCentroCusto = ""
             ' "*" stays when no zone lookup is done, which happens when CentroCusto is present and
             ' equals CentroCustoActual.
