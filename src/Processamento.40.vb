@@ -228,8 +228,8 @@ Partial Module Processamento
         ' also inserts the expected lunch punches.
         If LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) <> 0 Then
             strModulo = LerCampoTabela("SisConfiguracaoGeral", "Aplicacao", "Codigo=1", "Cronos")
-            InserirFalhaPicagens(1, varNumeroEmpregadoIni, varNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
-            InserirFalhaPicagens(4, varNumeroEmpregadoIni, varNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
+            InserirFalhaPicagens(1, varNumeroEmpregadoIni, varNumeroEmpregadoFim, datInicio, datFim, strModulo = "Obras")
+            InserirFalhaPicagens(4, varNumeroEmpregadoIni, varNumeroEmpregadoFim, datInicio, datFim, strModulo = "Obras")
             If LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) = 2 Then
                 RecolhaDados.InserirPontoPrevistoAlmoco(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datInicio, datFim, False, dtHorainicioDia, False, True, False, True)
             End If
@@ -273,7 +273,7 @@ Partial Module Processamento
         escaloesBancoHoras(varNumeroEmpregadoIni, varNumeroEmpregadoFim, datInicio, datFim)
         escaloesMaximoAno(varNumeroEmpregadoIni, varNumeroEmpregadoFim, datFim)
 
-        DescansoCompensatorio(varNumeroEmpregadoIni, varNumeroEmpregadoFim, dtDataIni, dtDataFim, intExtraPeriodoDescanso)
+        DescansoCompensatorio(varNumeroEmpregadoIni, varNumeroEmpregadoFim, datInicio, datFim, intExtraPeriodoDescanso)
 
         CriarExtraaPartirServicoExterno(varNumeroEmpregadoIni, varNumeroEmpregadoFim, datInicio, datFim)
 
@@ -306,10 +306,10 @@ Partial Module Processamento
             Resultado2 = FastExecNonQuery(strSql)
         End If
         If blnCancelar And Not blnObras Then
-            RegistaAccao("WelnoLia, Processamento Interrompido por (" & lngUtilizadorActual & ")  Tempo processamento = " & TimeSerial(DateDiff(DateInterval.Hour, dtDataHoraInicioTurno, Now), DateDiff(DateInterval.Minute, dtDataHoraInicioTurno, Now), DateDiff(DateInterval.Second, dtDataHoraInicioTurno, Now)))
+            RegistaAccao("WelnoLia, Processamento Interrompido por (" & lngUtilizadorActual & ")  Tempo processamento = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtDataHoraInicioTurno, Now)))
         Else
             If blnObras = False Then
-                RegistaAccao("WelnoLia, Fim processamento de Ponto efectuado por (" & lngUtilizadorActual & ")  Duração = " & TimeSerial(DateDiff(DateInterval.Hour, dtDataHoraInicioTurno, Now), DateDiff(DateInterval.Minute, dtDataHoraInicioTurno, Now), DateDiff(DateInterval.Second, dtDataHoraInicioTurno, Now)))
+                RegistaAccao("WelnoLia, Fim processamento de Ponto efectuado por (" & lngUtilizadorActual & ")  Duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtDataHoraInicioTurno, Now)))
             End If
         End If
         If blnObras = False Then
