@@ -274,7 +274,7 @@ Partial Module Processamento
         strTbCC = "SELECT ObjectosDatas.NumeroEmpregado, Pessoal.Nome, Pessoal.CentroCusto, " & _
                   "ObjectosDatas.Data, ObjectosDatas.DiadeSemana, ObjectosDatas.IdObjecto, ObjectosDatas.TipoData " & _
                   "FROM Pessoal INNER JOIN ObjectosDatas ON (Pessoal.IdObjecto = ObjectosDatas.IdObjecto) AND (Pessoal.NumeroEmpregado = ObjectosDatas.NumeroEmpregado) Where Not ObjectosDatas.DiadeSemana Is Null And " & _
-                  "ObjectosDatas.Data>=" & "'" & Format(dtIniProcessamento, "yyyy-MM-dd") & "' And " & "ObjectosDatas.Data<=" & "'" & Format(dtFimProcessamento, "yyyy-MM-dd") & "'Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
+                  "ObjectosDatas.Data>=" & strCelula & Format(dtIniProcessamento, "yyyy-MM-dd") & strCelula & " And " & "ObjectosDatas.Data<=" & strCelula & Format(dtFimProcessamento, "yyyy-MM-dd") & strCelula & " Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
         rs = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(strTbCC)
         intCiclos = 0
         ' An update that matches no DiasProcEmpregado row changes nothing, so only days that
@@ -286,7 +286,7 @@ Partial Module Processamento
         End While
         rs.Clear()
 
-        FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & lngUtilizadorActual & " duração = " & TimeSerial(DateDiff(DateInterval.Hour, dtIniEvento, Now, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1), DateDiff(DateInterval.Minute, dtIniEvento, Now, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1), DateDiff(DateInterval.Second, dtIniEvento, Now, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)))
+        FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & lngUtilizadorActual & " duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtIniEvento, Now, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)))
 
         ' Clears the lock set at the start, for the same application, user and computer.
         FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & Aplicacao & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador() & "'")
@@ -294,17 +294,19 @@ Partial Module Processamento
         Funcoes.AnulaRegistoComputador(Aplicacao)
 
 ExitHere:
-        If MsgOk = 2 Then MsgBox("Fim cálculo de diasProcessamentoEmpregado. Registos processados: " & lngN, vbInformation, "Informação")
+        If MsgOk = 2 Then MsgBox("Fim cálculo de diasProcessamentoEmpregado. Registos processados: " & IIf(lngN > 0, lngN - 1, 0), vbInformation, "Informação")
         Exit Sub
 
 TrataErro:
 
         ' Only errors 3022 and 3146 resume at the next statement, so the run carries on past them.
-        ' Any other error jumps to ExitHere, which skips resetting Lock to 0 and skips
-        ' AnulaRegistoComputador.
+        ' Any other error resets Lock to 0, calls AnulaRegistoComputador and then jumps to
+        ' ExitHere.
         If Err.Number = 3022 Or Err.Number = 3146 Then Resume Next
 
         If MsgOk = 2 Then MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, vbCritical, "Erro")
+        FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & Aplicacao & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador() & "'")
+        Funcoes.AnulaRegistoComputador(Aplicacao)
         Resume ExitHere
 
     End Sub
