@@ -114,10 +114,11 @@ Partial Module Processamento
         If RsEmpIni.Rows.Count > 0 Then
             lngTotalEmpregados = RsEmpIni.Rows.Count
         End If
-        registoActual = 1
+        registoActual = 0
 
         i = 0
         While i < RsEmpIni.Rows.Count
+            registoActual = registoActual + 1
             If intTipoEvento <> 14 Then
                 Call FuncoesWeb.sisEventosLog(lngEvento, (RsEmpIni.Rows(i)("NumeroEmpregado")), lngTotalEmpregados, registoActual, dtIniProcessamento, "A verificar.")
             End If
@@ -138,7 +139,6 @@ Partial Module Processamento
                     dtTrabalho = DateAdd(DateInterval.Day, 1, dtTrabalho) 'Passa ao dia seguinte
                 End While
             End If
-            registoActual = registoActual + 1
             i = i + 1
         End While
         RsEmpIni.Clear()
@@ -172,7 +172,7 @@ Partial Module Processamento
 
 
         'Ir buscar todos os dias do período de processamento que tenham ObjectosDatas
-        ConjCriterios = "SELECT ObjectosDatas.NumeroEmpregado, Pessoal.Nome, Pessoal.CentroCusto, ObjectosDatas.Data, ObjectosDatas.DiadeSemana, ObjectosDatas.IdObjecto, ObjectosDatas.TipoData FROM Pessoal INNER JOIN ObjectosDatas ON (Pessoal.IdObjecto = ObjectosDatas.IdObjecto) AND (Pessoal.NumeroEmpregado = ObjectosDatas.NumeroEmpregado) Where Not ObjectosDatas.DiadeSemana Is Null And ObjectosDatas.Data>='" & Format(dtIniProcessamento, "yyyy-MM-dd") & "' And ObjectosDatas.Data<='" & Format(dtFimProcessamento, "yyyy-MM-dd") & "'Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
+        ConjCriterios = "SELECT ObjectosDatas.NumeroEmpregado, Pessoal.Nome, Pessoal.CentroCusto, ObjectosDatas.Data, ObjectosDatas.DiadeSemana, ObjectosDatas.IdObjecto, ObjectosDatas.TipoData FROM Pessoal INNER JOIN ObjectosDatas ON (Pessoal.IdObjecto = ObjectosDatas.IdObjecto) AND (Pessoal.NumeroEmpregado = ObjectosDatas.NumeroEmpregado) Where Not ObjectosDatas.DiadeSemana Is Null And ObjectosDatas.Data>=" & CampoDelim & Format(dtIniProcessamento, "yyyy-MM-dd") & CampoDelim & " And ObjectosDatas.Data<=" & CampoDelim & Format(dtFimProcessamento, "yyyy-MM-dd") & CampoDelim & " Order By ObjectosDatas.NumeroEmpregado, ObjectosDatas.Data"
         RsDiasProc = LigacaoFastOLEDB.FastExecReader(ConjCriterios)
         i = 0
         While i < RsDiasProc.Rows.Count
@@ -181,7 +181,7 @@ Partial Module Processamento
         End While
         RsDiasProc.Clear()
 
-        Call FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & lngUtilizadorActual & " duração = " & TimeSerial(DateDiff(DateInterval.Hour, dtInicioEvento, Now), DateDiff(DateInterval.Minute, dtInicioEvento, Now), DateDiff(DateInterval.Second, dtInicioEvento, Now)))
+        Call FuncoesWeb.RegistaAccao("WelnoLia, Fim Evento 15 '" & lngUtilizadorActual & " duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtInicioEvento, Now)))
 
         Call FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", _
                               "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & AplicacaoWs & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador & "'")
@@ -201,6 +201,9 @@ ErrorHandler:
         If MsgOk = 2 Then
             MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, MsgBoxStyle.Critical, "Erro")
         End If
+        Call FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", _
+                              "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & AplicacaoWs & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador & "'")
+        Call AnulaRegistoComputador(AplicacaoWs)
         Resume Saida
 
     End Sub
