@@ -139,6 +139,7 @@ Partial Module Processamento
 
                 strSqlUpdate = "Select dbo.Horario2(DiasProcEmpregado.NumeroEmpregado, DiasProcEmpregado.Inicio, " & intHorario1 & ") From DiasProcEmpregado Where DiasProcEmpregado.NumeroEmpregado=" & rsFaltas.Rows(rsFaltas_I).Item("NumeroEmpregado") & " And DiasProcEmpregado.Inicio='" & Format(rsFaltas.Rows(rsFaltas_I).Item("Data"), "yyyy-MM-dd") & "'"
                 intHorario2 = Val(FastExecScalar(strSqlUpdate) & "")
+                intHorario3 = 0
 
                 If intHorario2 > 0 Then
                     strSqlUpdate = "Select dbo.Horario2(DiasProcEmpregado.NumeroEmpregado, DiasProcEmpregado.Inicio, " & intHorario1 & ", " & intHorario2 & ") From DiasProcEmpregado Where DiasProcEmpregado.NumeroEmpregado=" & rsFaltas.Rows(rsFaltas_I).Item("NumeroEmpregado") & " And DiasProcEmpregado.Inicio='" & Format(rsFaltas.Rows(rsFaltas_I).Item("Data"), "yyyy-MM-dd") & "'"
