@@ -110,6 +110,9 @@ Partial Module Processamento
                 End If
             End If
 
+            If lngNumeroEmpregado <> tblDiasProc.Rows(k)("NumeroEmpregado") Then intHorario = 0
+            intHor2 = 0
+            intHor3 = 0
             intHorTrabalho = intHorario
 
             If dtVariosHorarios <= tblDiasProc.Rows(k)("Data") Or intHorario = 0 Then
