@@ -56,6 +56,7 @@ Partial Module Processamento
         Dim dtInicioEfectivo As Date
         Dim rsExtras3 As DataTable = New DataTable
         Dim dtDemissao As Date
+        Dim lngEmpregadoDemissao As Long
         Dim dtFlexibilidade As Date
         Dim rsFaltas As DataTable = New DataTable
         Dim dtLimiteExtra As Date
@@ -631,16 +632,17 @@ Partial Module Processamento
                 End If
                 If dtDemissao <> Date.MinValue Then
                     ' Rows dated after the dismissal date are skipped while they belong to the
-                    ' employee held in varNumeroEmpregado. If the skip reaches the end of the
-                    ' data, the loop exits, and the final hand-over after the loop still runs.
-                    Do While intLinha < dtDados.Rows.Count And varNumeroEmpregado = dtDados.Rows(intLinha)("NumeroEmpregado") And dtDados.Rows(intLinha)("Data") > dtDemissao
+                    ' employee of the row that carried that date. If the skip reaches the end of the
+                    ' data, nothing is left to hand over, so the routine ends there.
+                    lngEmpregadoDemissao = dtDados.Rows(intLinha)("NumeroEmpregado")
+                    Do While intLinha < dtDados.Rows.Count And lngEmpregadoDemissao = dtDados.Rows(intLinha)("NumeroEmpregado") And dtDados.Rows(intLinha)("Data") > dtDemissao
                         intLinha = intLinha + 1
                         If intLinha >= dtDados.Rows.Count Then
                             Exit Do
                         End If
                     Loop
                     If intLinha >= dtDados.Rows.Count Then
-                        Exit Do
+                        Exit Sub
                     End If
                 End If
                 ' Per-day buffers are cleared at every day boundary. Index variables are reset
@@ -731,7 +733,7 @@ Partial Module Processamento
                             dtLastEntrada = dtFimTurnoVeioDescanso
                         End If
                         dtFimTurnoVeioDescanso = Nothing
-                    ElseIf dtDados.Rows(intLinha)("Hora") > dtFimTurnoVeioDescanso Or (Not bytFaltaSoPlataformaFixa And (dtDados.Rows(intLinha)("Funcao") > 0 And InStr(strListaFaltasTipo2, Str(dtDados.Rows(intLinha)("Funcao"))) > 0)) Then
+                    ElseIf dtDados.Rows(intLinha)("Hora") > dtFimTurnoVeioDescanso Or (Not bytFaltaSoPlataformaFixa And (dtDados.Rows(intLinha)("Funcao") > 0 And InStr(strListaFaltasTipo2 & " ", Str(dtDados.Rows(intLinha)("Funcao")) & " ") > 0)) Then
                         blnDiaPosterior = intFuncaoAlmoco > 0 And dtDados.Rows(intLinha)("Tipo") <> "P"
                         dtTempoCorrido = LordaVex.FuncoesWeb.DateTimeDif(dtLastEntrada, dtHora)
                         dtFimTurnoVeioDescanso = Nothing
@@ -806,15 +808,16 @@ Partial Module Processamento
                     If ArrTempoAlmoco(0, 3) = Date.MinValue Then
                         ArrTempoAlmoco(0, 3) = dtLastEntrada
                         ArrTempoAlmoco(0, 4) = LordaVex.FuncoesWeb.DateTimeDif(dtLastEntrada, dtHora)
+                        dtAlmocoAuto = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtAlmocoAuto, ArrTempoAlmoco(0, 4), 1), "HH:mm"))
                     Else
                         ArrTempoAlmoco(1, 0) = dtLastEntrada
                         ArrTempoAlmoco(1, 1) = LordaVex.FuncoesWeb.DateTimeDif(dtLastEntrada, dtHora)
+                        dtAlmocoAuto = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtAlmocoAuto, ArrTempoAlmoco(1, 1), 1), "HH:mm"))
                     End If
                     If Not blnTemPontoMaior And blnEntradaNormal Then
                         intArrTempoAlmoco(0, 5) = 1
                         intArrTempoAlmoco(0, 6) = intFuncaoAlmoco
                     End If
-                    dtAlmocoAuto = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtAlmocoAuto, ArrTempoAlmoco(0, 4), 1), "HH:mm"))
                 End If
             ElseIf (blnEmDescanso And Not blnEntradaNormal And Not blnTemPontoMaior) And (dtDados.Rows(intLinha)("Tipo") = "H" And dtDados.Rows(intLinha)("EntSaida") = 0 And dtHora > dtLastEntrada) And Hour(dtLastEntrada) > 0 Then
                 If ArrTempoAlmoco(0, 0) = Date.MinValue Then
@@ -822,7 +825,7 @@ Partial Module Processamento
                     ArrTempoAlmoco(0, 1) = CDate(Format(LordaVex.FuncoesWeb.DateTimeDif(dtLastEntrada, dtHora), "HH:mm"))
                     dtAlmocoAuto = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtAlmocoAuto, ArrTempoAlmoco(0, 1), 1), "HH:mm"))
                 ElseIf intTipoHorario = 4 Then
-                    If TemPontoMaior(Principal.lngNumeroEmpregado, dtDataAux, dtLastEntrada) Then
+                    If TemPontoMaior(varNumeroEmpregado, dtDataAux, dtLastEntrada) Then
                         ArrTempoAlmoco(0, 3) = dtLastEntrada
                         ArrTempoAlmoco(0, 4) = LordaVex.FuncoesWeb.DateTimeDif(dtLastEntrada, dtHora)
                         dtAlmocoAuto = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtAlmocoAuto, ArrTempoAlmoco(0, 4), 1), "HH:mm"))
@@ -840,12 +843,12 @@ Partial Module Processamento
                     If Not blnTemPontoMaior And strTipoTemPonto = "H" Then
                         intArrTempoAlmoco(0, 5) = 1
                     End If
-                ElseIf InStr(strListaFaltasTipo2, Str(intFuncaoAlmoco)) = 0 Then
+                ElseIf InStr(strListaFaltasTipo2 & " ", Str(intFuncaoAlmoco) & " ") = 0 Then
                     ArrTempoAlmoco(0, 3) = dtLastEntrada
                     ArrTempoAlmoco(0, 4) = LordaVex.FuncoesWeb.DateTimeDif(dtLastEntrada, dtHora)
                 End If
             ElseIf Not blnTemPontoMaior And dtDados.Rows(intLinha)("Tipo") = "H" And strTipoTemPonto = "H" And dtDados.Rows(intLinha)("TipoHoras") = -1 And intTipoHorasAnt = -1 And dtDados.Rows(intLinha)("EntSaida") = 0 And intEntSaida = 1 And LordaVex.FuncoesWeb.SomaHoras(dtHora, dtLastEntrada, -1) > CDate(Format(dtMaximoHoras, "HH:mm")) Then
-                dtTempoCorrido = LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(dtHora, dtPontoAnterior, -1), CDate(Format(dtMaximoHoras, "HH:mm")), -1)
+                dtTempoCorrido = LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(dtHora, dtLastEntrada, -1), CDate(Format(dtMaximoHoras, "HH:mm")), -1)
                 If strTipoTemPonto = "H" And intTotaldiaFaltas(indiceFaltas, 5) = 1 And ArrFaltas(indiceFaltas, 2) > Date.MinValue Then
                     ArrFaltas(indiceFaltas, 2) = dtHora
                     ArrFaltas(indiceFaltas, 3) = LordaVex.FuncoesWeb.SomaHoras(ArrFaltas(indiceFaltas, 3), dtTempoCorrido, 1)
@@ -944,7 +947,7 @@ Partial Module Processamento
                                 ArrExtrasDia(indiceExtras, 3) = Nothing
                             End If
                         Else
-                            If Not strInstrucEsc = "" And Not InStr(CStr(ArrExtras(1).CodigoExtra), strInstrucEsc) = 0 And TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) >= #12:00:00 PM# Then
+                            If Not strInstrucEsc = "" And Not InStr("," & strInstrucEsc & ",", "," & CStr(ArrExtras(1).CodigoExtra) & ",") = 0 And TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) >= #12:00:00 PM# Then
                                 If TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) < LordaVex.FuncoesWeb.SomaHoras(dtLastEntrada, dtInicioSubturno, 1) Then
                                     If TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) < dtInicioSubturno Then
                                         dtInicioExtra = LordaVex.FuncoesWeb.SomaHoras(dtLastEntrada, dtInicioSubturno, 1)
@@ -971,7 +974,7 @@ Partial Module Processamento
                         End If
                     End If
                     If ArrExtras(1).SubsidioActivo = 1 Then
-                        If Not strInstrucEsc = "" And Not InStr(CStr(ArrExtras(1).CodigoSubsidio), strInstrucEsc) = 0 And TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) >= #12:00:00 PM# Then
+                        If Not strInstrucEsc = "" And Not InStr("," & strInstrucEsc & ",", "," & CStr(ArrExtras(1).CodigoSubsidio) & ",") = 0 And TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) >= #12:00:00 PM# Then
                             If TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) < LordaVex.FuncoesWeb.SomaHoras(dtLastEntrada, dtInicioSubturno, 1) Then
                                 If TimeSerial(Hour(dtLastEntrada), Minute(dtLastEntrada), 0) < dtInicioSubturno Then
                                     dtInicioExtra = LordaVex.FuncoesWeb.SomaHoras(dtLastEntrada, dtInicioSubturno, 1)
@@ -983,7 +986,7 @@ Partial Module Processamento
                                 End If
                             End If
                         End If
-                        If Not strInstrucEsc = "" And Not InStr(CStr(ArrExtras(1).CodigoSubsidio), strInstrucEsc) = 0 And TimeSerial(Hour(dtInicioExtra), Minute(dtInicioExtra), 0) >= #12:00:00 PM# And dtInicioSubturno > TimeSerial(Hour(dtInicioExtra), Minute(dtInicioExtra), 0) Then
+                        If Not strInstrucEsc = "" And Not InStr("," & strInstrucEsc & ",", "," & CStr(ArrExtras(1).CodigoSubsidio) & ",") = 0 And TimeSerial(Hour(dtInicioExtra), Minute(dtInicioExtra), 0) >= #12:00:00 PM# And dtInicioSubturno > TimeSerial(Hour(dtInicioExtra), Minute(dtInicioExtra), 0) Then
                         Else
                             blnArredondaExtra = Not blnEntradaNormal
                             If (dtInicioExtra = dtLastEntrada And blnEntradaNormal And dtPontoAnterior > Date.MinValue) And dtDados.Rows(intLinha)("Tipo") = "H" Then
@@ -1073,8 +1076,7 @@ Partial Module Processamento
                 dtFimEfectivo = dtHora
                 ' Schedule type 4 clips effective time to the schedule window. With 08:00 to
                 ' 17:00, an entry at 07:30 and exit at 12:00 record 04:00 from 08:00. A pair
-                ' that starts before and ends after the window matches no branch and records
-                ' zero.
+                ' that starts before and ends after the window records the whole window.
                 If intTipoHorario = 4 Then
                     dtTempoEfectivo = Nothing
                     ' And binds tighter than Or: a window whose start equals its end takes the
@@ -1086,6 +1088,10 @@ Partial Module Processamento
                         dtInicioEfectivo = dtDataHoraInicioHorario
                     ElseIf dtUltimaEntrada > dtDataHoraInicioHorario And dtUltimaEntrada < dtDataHoraFimHorario And dtHora > dtDataHoraFimHorario Then
                         dtTempoEfectivo = LordaVex.FuncoesWeb.DateTimeDif(dtUltimaEntrada, dtDataHoraFimHorario)
+                        dtFimEfectivo = dtDataHoraFimHorario
+                    ElseIf dtUltimaEntrada <= dtDataHoraInicioHorario And dtHora > dtDataHoraFimHorario And dtDataHoraFimHorario > Date.MinValue Then
+                        dtTempoEfectivo = LordaVex.FuncoesWeb.DateTimeDif(dtDataHoraInicioHorario, dtDataHoraFimHorario)
+                        dtInicioEfectivo = dtDataHoraInicioHorario
                         dtFimEfectivo = dtDataHoraFimHorario
                     End If
                 Else
@@ -1151,7 +1157,7 @@ Partial Module Processamento
                     ' For example, a start of 12:00 with a 01:00 allowance begins the absence
                     ' at 13:00.
                     If dtDados.Rows(intLinha)("TipoHoras") = 0 And Not UltimoPontoSaida = Date.MinValue And ArrTempoAlmoco(0, 0) > UltimoPontoSaida Then
-                        InserirArrFaltas(ArrFaltas, DateAdd(DateInterval.Minute, Minute(dtDados.Rows(intLinha)("MaximoHoras")), DateAdd(DateInterval.Hour, Hour(dtDados.Rows(intLinha)("MaximoHoras")), ArrTempoAlmoco(0, 0))), LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 0), ArrTempoAlmoco(0, 1), 1), ArrTempoAlmoco(0, 1), intFuncaoAlmoco, dtDados.Rows(intLinha)("Funcao"), dtDados.Rows(intLinha)("Tipo"), indiceFaltas, dtAuxTolerancia, 1, TipoCodigoFalta, True, False, intOcorrencia, strUnidadeTempo, lngHorarioAnt, dtMinimoHorasDiaAnt)
+                        InserirArrFaltas(ArrFaltas, DateAdd(DateInterval.Minute, Minute(dtDados.Rows(intLinha)("MaximoHoras")), DateAdd(DateInterval.Hour, Hour(dtDados.Rows(intLinha)("MaximoHoras")), ArrTempoAlmoco(0, 0))), LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 0), ArrTempoAlmoco(0, 1), 1), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), ArrTempoAlmoco(0, 1)), intFuncaoAlmoco, dtDados.Rows(intLinha)("Funcao"), dtDados.Rows(intLinha)("Tipo"), indiceFaltas, dtAuxTolerancia, 1, TipoCodigoFalta, True, False, intOcorrencia, strUnidadeTempo, lngHorarioAnt, dtMinimoHorasDiaAnt)
                     ElseIf dtDados.Rows(intLinha)("TipoHoras") = 0 And Not FaltaPausaPaga = 0 And blnEntradaNormal And intTipoHorasAnt = 0 And (intEntSaida = 1 Or LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 0), ArrTempoAlmoco(0, 1), 1) < dtDados.Rows(intLinha)("Hora")) And (LancheSoComFuncao And (intFuncaoAlmoco = intFuncaoLanche Or intFuncaoAlmocoAnt = intFuncaoLanche) Or Not LancheSoComFuncao) Then
                         InserirArrFaltas(ArrFaltas, DateAdd(DateInterval.Minute, Minute(dtDados.Rows(intLinha)("MaximoHoras")), DateAdd(DateInterval.Hour, Hour(dtDados.Rows(intLinha)("MaximoHoras")), ArrTempoAlmoco(0, 0))), LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 0), CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), 1), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), ArrTempoAlmoco(0, 1)), 1), ArrTempoAlmoco(0, 4), 1), LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), ArrTempoAlmoco(0, 1)), ArrTempoAlmoco(0, 4), 1), intArrTempoAlmoco(0, 6), dtDados.Rows(intLinha)("Funcao"), dtDados.Rows(intLinha)("Tipo"), indiceFaltas, dtAuxTolerancia, 1, TipoCodigoFalta, True, False, intOcorrencia, strUnidadeTempo, lngHorarioAnt, dtMinimoHorasDiaAnt)
                     ElseIf dtDados.Rows(intLinha)("TipoHoras") = 0 Then
@@ -1169,8 +1175,8 @@ Partial Module Processamento
                 ElseIf CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")) > Date.MinValue And Format(LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 1), ArrTempoAlmoco(0, 4), 1), "HH:mm") > Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm") And dtDados.Rows(intLinha)("TipoHoras") = -1 And blnTemPontoMaior And Not blnSemProgramacao And Not ArrFaltas(indiceFaltas, 2) = dtHora And dtDados.Rows(intLinha)("TipoHorario") < 3 And blnTemHorario Then
                     If Not LordaVex.FuncoesWeb.temFalta(varNumeroEmpregado, ArrTempoAlmoco(0, 0), LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 1), CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), -1), blntemFaltaJustificada, strUnidadeTempo) Then
                         InserirArrFaltas(ArrFaltas, ArrTempoAlmoco(0, 0), LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 0), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), ArrTempoAlmoco(0, 1)), 1), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), ArrTempoAlmoco(0, 1)), intFuncaoAlmoco, dtDados.Rows(intLinha)("Funcao"), dtDados.Rows(intLinha)("Tipo"), indiceFaltas, dtAuxTolerancia, 1, 0, True, False, 0, strUnidadeTempo, lngHorarioAnt, dtMinimoHorasDiaAnt)
-                    ElseIf blntemFaltaJustificada And Not dtTempoCorrido = Date.MinValue Then
-                        ArrFaltas(indiceFaltas, 7) = dtTempoCorrido
+                    ElseIf blntemFaltaJustificada Then
+                        ArrFaltas(indiceFaltas, 7) = LordaVex.FuncoesWeb.SomaHoras(ArrTempoAlmoco(0, 1), CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")), -1)
                     End If
                 ElseIf CDate(Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm")) > Date.MinValue And Format(LordaVex.FuncoesWeb.SomaDataHora(ArrTempoAlmoco(0, 1), ArrTempoAlmoco(0, 4), 1), "HH:mm") > Format(dtDados.Rows(intLinha)("MaximoHoras"), "HH:mm") And dtDados.Rows(intLinha)("TipoHoras") = -1 And Not blnTemPontoMaior And Not blnSemProgramacao And Not ArrFaltas(indiceFaltas, 2) = dtHora And dtDados.Rows(intLinha)("TipoHorario") < 3 And blnTemHorario Then
                     ' The excess is booked as ending at this row. If the last event is this
@@ -1261,7 +1267,7 @@ Partial Module Processamento
                 End If
             End If
             If Not IsDBNull(dtDados.Rows(intLinha)("Horario3")) Then
-                If dtDados.Rows(intLinha)("Horario2") > 0 Then
+                If dtDados.Rows(intLinha)("Horario3") > 0 Then
                     lngHorarioAnt3 = dtDados.Rows(intLinha)("Horario3")
                 End If
             End If
