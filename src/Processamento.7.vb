@@ -174,7 +174,7 @@ Partial Module Processamento
             ' start adjustments in the extra and allowance code are skipped while it is empty.
             If Not IsDBNull(dttEscaloes.Rows(intConta).Item("SubTurno")) Then
                 If dttEscaloes.Rows(intConta).Item("SubTurno") = -1 Then
-                    strNumerosEscaloes = IIf(strNumerosEscaloes <> "", ",", "") & dttEscaloes.Rows(intConta).Item("Escalao")
+                    strNumerosEscaloes = strNumerosEscaloes & IIf(strNumerosEscaloes <> "", ",", "") & dttEscaloes.Rows(intConta).Item("Escalao")
                 End If
             End If
             ArrExtras2(intConta).CodigoExtra = dttEscaloes.Rows(intConta).Item("Escalao")
@@ -301,9 +301,7 @@ Partial Module Processamento
                 ' employee the arrays were filled for.
                 inserirFaltasExtras(rsProcessamento.Rows(intConta).Item("NumeroEmpregado"), varNumeroEmpregado, dtDataAux, intTipoHorarioActual, lngHorario1Horario, blnActivo, dtMinimoAux, arrFaltas, arrTempoAlmoco, dtArredondarFaltasPara, dtArredondarFaltasDepoisDe, dtLimiteSuperiorTempoFalta, intFuncao, arrEfectivo, arrExtrasDia, intEscalao, varArredondarExtrasPara, varArredondarExtrasDepoisDe, dtLimiteInferiorTempoExtra, blnArredondamentoParcial, blnJaExisteSaida, dtPrevisaoSaidaAlmoco, dtToleranciaDia, dtTolerancia, intTemPeriodo, dblHorasSemanais, arrNumOnzeVezes, NumPicagensDia, blnTemPeriodoNormal, dtTempoAlmocoDia, intExtraPeriodoDescanso, blnFeriados, lngHorario2Horario, lngHorario3Horario)
 
-                If varNumeroEmpregado = 0 Then
-                    varNumeroEmpregado = rsProcessamento.Rows(intConta).Item("NumeroEmpregado")
-                End If
+                varNumeroEmpregado = rsProcessamento.Rows(intConta).Item("NumeroEmpregado")
 
                 ' Only schedule start rows carry Admissao and Demissao. Punch rows and period end
                 ' rows return NULL. If the day's first row is one of those, both dates are Nothing
@@ -326,8 +324,9 @@ Partial Module Processamento
                         End If
                     End While
                     If intConta >= rsProcessamento.Rows.Count Then
-                        ' Leaving the main loop here still runs the final flush after it.
-                        Exit While
+                        ' The day before was flushed above and the rest is skipped, so nothing is
+                        ' left for the final flush after the loop.
+                        Exit Sub
                     End If
                 End If
                 If dtUltimaDemissao <> #12:00:00 AM# Then
@@ -338,7 +337,7 @@ Partial Module Processamento
                         End If
                     End While
                     If intConta >= rsProcessamento.Rows.Count Then
-                        Exit While
+                        Exit Sub
                     End If
                 End If
 
@@ -456,7 +455,7 @@ Partial Module Processamento
                         End If
                         dtFimHorarioAux = Nothing
                     Else
-                        If rsProcessamento.Rows(intConta).Item("Hora") > dtFimHorarioAux Or (Not blnFaltaSoPlataformaFixa And (rsProcessamento.Rows(intConta).Item("Funcao") > 0 And InStr(strFuncoesLancheComHorario, Str(rsProcessamento.Rows(intConta).Item("Funcao"))) > 0)) Then
+                        If rsProcessamento.Rows(intConta).Item("Hora") > dtFimHorarioAux Or (Not blnFaltaSoPlataformaFixa And (rsProcessamento.Rows(intConta).Item("Funcao") > 0 And InStr(strFuncoesLancheComHorario & " ", Str(rsProcessamento.Rows(intConta).Item("Funcao")) & " ") > 0)) Then
                             blnServicoExternoAprovado = intFuncao > 0 And rsProcessamento.Rows(intConta).Item("Tipo") <> "P"
                             dtEntradaParaSairAlmoco = LordaVex.FuncoesWeb.DateTimeDif(dtHoraUltimoPontoSaida, dtHoraAux)
                             dtFimHorarioAux = Nothing
@@ -561,15 +560,16 @@ Partial Module Processamento
                         If arrTempoAlmoco(0, 3) = #12:00:00 AM# Then
                             arrTempoAlmoco(0, 3) = dtHoraUltimoPontoSaida
                             arrTempoAlmoco(0, 4) = LordaVex.FuncoesWeb.DateTimeDif(dtHoraUltimoPontoSaida, dtHoraAux)
+                            dtTempoAlmocoDia = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtTempoAlmocoDia, arrTempoAlmoco(0, 4), 1), "HH:mm"))
                         Else
                             arrTempoAlmoco(1, 0) = dtHoraUltimoPontoSaida
                             arrTempoAlmoco(1, 1) = LordaVex.FuncoesWeb.DateTimeDif(dtHoraUltimoPontoSaida, dtHoraAux)
+                            dtTempoAlmocoDia = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtTempoAlmocoDia, arrTempoAlmoco(1, 1), 1), "HH:mm"))
                         End If
                         If Not blnJaExisteSaida And blnSaidaPeriodoNormal Then
                             intArrTempoAlmoco(0, 5) = 1
                             intArrTempoAlmoco(0, 6) = intFuncao
                         End If
-                        dtTempoAlmocoDia = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtTempoAlmocoDia, arrTempoAlmoco(0, 4), 1), "HH:mm"))
                     End If
                 Else
                     If (blnExisteSaidaNormal And Not blnSaidaPeriodoNormal And Not blnJaExisteSaida) And (rsProcessamento.Rows(intConta).Item("Tipo") = "H" And rsProcessamento.Rows(intConta).Item("EntSaida") = 0 And dtHoraAux > dtHoraUltimoPontoSaida) And Hour(dtHoraUltimoPontoSaida) > 0 Then
@@ -579,7 +579,7 @@ Partial Module Processamento
                             dtTempoAlmocoDia = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtTempoAlmocoDia, arrTempoAlmoco(0, 1), 1), "HH:mm"))
                         Else
                             If intTipoHorarioActual = 4 Then
-                                If TemPontoMaior(Principal.lngNumeroEmpregado, dtDataAux, dtHoraUltimoPontoSaida) Then
+                                If TemPontoMaior(varNumeroEmpregado, dtDataAux, dtHoraUltimoPontoSaida) Then
                                     arrTempoAlmoco(0, 3) = dtHoraUltimoPontoSaida
                                     arrTempoAlmoco(0, 4) = LordaVex.FuncoesWeb.DateTimeDif(dtHoraUltimoPontoSaida, dtHoraAux)
                                     dtTempoAlmocoDia = CDate(Format(LordaVex.FuncoesWeb.SomaHoras(dtTempoAlmocoDia, arrTempoAlmoco(0, 4), 1), "HH:mm"))
@@ -601,7 +601,7 @@ Partial Module Processamento
                                 End If
                             Else
                                 'Verifica se o codigo da funcao já tem horas extra atribuidas
-                                If InStr(strFuncoesLancheComHorario, Str(intFuncao)) = 0 Then
+                                If InStr(strFuncoesLancheComHorario & " ", Str(intFuncao) & " ") = 0 Then
                                     arrTempoAlmoco(0, 3) = dtHoraUltimoPontoSaida
                                     arrTempoAlmoco(0, 4) = LordaVex.FuncoesWeb.DateTimeDif(dtHoraUltimoPontoSaida, dtHoraAux)
                                 End If
@@ -611,7 +611,7 @@ Partial Module Processamento
                             ' followed its own start. The time beyond the break maximum is added
                             ' to the open absence.
                             If Not blnJaExisteSaida And rsProcessamento.Rows(intConta).Item("Tipo") = "H" And strTipoHorarioDiaAnterior = "H" And rsProcessamento.Rows(intConta).Item("TipoHoras") = -1 And intTipoHorarioDiaAnterior = -1 And rsProcessamento.Rows(intConta).Item("EntSaida") = 0 And intControlaInicioSubTurnoAnterior = 1 And LordaVex.FuncoesWeb.SomaHoras(dtHoraAux, dtHoraUltimoPontoSaida, -1) > CDate(Format(dtEscalaoMaximo, "HH:mm")) Then
-                                dtEntradaParaSairAlmoco = LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(dtHoraAux, dtHoraParaSair, -1), CDate(Format(dtEscalaoMaximo, "HH:mm")), -1)
+                                dtEntradaParaSairAlmoco = LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(dtHoraAux, dtHoraUltimoPontoSaida, -1), CDate(Format(dtEscalaoMaximo, "HH:mm")), -1)
                                 If strTipoHorarioDiaAnterior = "H" And intTotaldiaFaltas(indiceFaltas, 5) = 1 And arrFaltas(indiceFaltas, 2) > #12:00:00 AM# Then
                                     arrFaltas(indiceFaltas, 2) = dtHoraAux
                                     arrFaltas(indiceFaltas, 3) = LordaVex.FuncoesWeb.SomaHoras(arrFaltas(indiceFaltas, 3), dtEntradaParaSairAlmoco, 1)
@@ -724,7 +724,7 @@ Partial Module Processamento
                             End If
                         Else
                             ' The sub-shift start is considered only for exits at or after noon.
-                            If strNumerosEscaloes <> "" And InStr(ArrExtras(1).CodigoExtra, strNumerosEscaloes) <> 0 And TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) >= #12:00:00 PM# Then
+                            If strNumerosEscaloes <> "" And InStr("," & strNumerosEscaloes & ",", "," & ArrExtras(1).CodigoExtra & ",") <> 0 And TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) >= #12:00:00 PM# Then
                                 If TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) < LordaVex.FuncoesWeb.SomaHoras(dtHoraUltimoPontoSaida, dtHoraInicioSubTurno, 1) Then
                                     If TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) < dtHoraInicioSubTurno Then
                                         dtHoraInicioExtra = LordaVex.FuncoesWeb.SomaHoras(dtHoraUltimoPontoSaida, dtHoraInicioSubTurno, 1)
@@ -751,7 +751,7 @@ Partial Module Processamento
                         End If
                     End If
                     If ArrExtras(1).SubsidioActivo = 1 Then
-                        If strNumerosEscaloes <> "" And InStr(ArrExtras(1).CodigoSubsidio, strNumerosEscaloes) <> 0 And TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) >= #12:00:00 PM# Then
+                        If strNumerosEscaloes <> "" And InStr("," & strNumerosEscaloes & ",", "," & ArrExtras(1).CodigoSubsidio & ",") <> 0 And TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) >= #12:00:00 PM# Then
                             If TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) < LordaVex.FuncoesWeb.SomaHoras(dtHoraUltimoPontoSaida, dtHoraInicioSubTurno, 1) Then
                                 If TimeSerial(Hour(dtHoraUltimoPontoSaida), Minute(dtHoraUltimoPontoSaida), 0) < dtHoraInicioSubTurno Then
                                     dtHoraInicioExtra = LordaVex.FuncoesWeb.SomaHoras(dtHoraUltimoPontoSaida, dtHoraInicioSubTurno, 1)
@@ -765,7 +765,7 @@ Partial Module Processamento
                         End If
                         ' Allowances that start at or after noon and before the sub-shift start
                         ' are not booked.
-                        If strNumerosEscaloes <> "" And InStr(ArrExtras(1).CodigoSubsidio, strNumerosEscaloes) <> 0 And TimeSerial(Hour(dtHoraInicioExtra), Minute(dtHoraInicioExtra), 0) >= #12:00:00 PM# And dtHoraInicioSubTurno > TimeSerial(Hour(dtHoraInicioExtra), Minute(dtHoraInicioExtra), 0) Then
+                        If strNumerosEscaloes <> "" And InStr("," & strNumerosEscaloes & ",", "," & ArrExtras(1).CodigoSubsidio & ",") <> 0 And TimeSerial(Hour(dtHoraInicioExtra), Minute(dtHoraInicioExtra), 0) >= #12:00:00 PM# And dtHoraInicioSubTurno > TimeSerial(Hour(dtHoraInicioExtra), Minute(dtHoraInicioExtra), 0) Then
                         Else
                             blnNaoExisteEFaltouHorario = Not blnSaidaPeriodoNormal
                             If (dtHoraInicioExtra = dtHoraUltimoPontoSaida And blnSaidaPeriodoNormal And dtHoraParaSair > #12:00:00 AM#) And rsProcessamento.Rows(intConta).Item("Tipo") = "H" Then
@@ -850,8 +850,8 @@ Partial Module Processamento
                 ' An exit punch closes the pair opened by the last entry punch. With TipoHorario
                 ' 4, the pair is clipped to the schedule window. With a window of 08:00–17:00,
                 ' punches 07:30–12:00 give 08:00–12:00 (04:00), and punches 13:00–18:00 give
-                ' 13:00–17:00 (04:00). In any other case the duration stays zero, but the pair is
-                ' still inserted.
+                ' 13:00–17:00 (04:00), and punches 07:30–18:00 give the whole window. In any other
+                ' case the duration stays zero, but the pair is still inserted.
                 If rsProcessamento.Rows(intConta).Item("Tipo") = "P" And rsProcessamento.Rows(intConta).Item("EntSaida") = 0 Then
                     blnActivo = False
                     blnJaExisteSaida = False
@@ -868,6 +868,10 @@ Partial Module Processamento
                             Else
                                 If dtDataHoraInicioHorarioAnterior > dtDataHoraInicioHorario And dtDataHoraInicioHorarioAnterior < dtDataHoraFimHorario And dtHoraAux > dtDataHoraFimHorario Then
                                     dtDuracaoEfectivo = LordaVex.FuncoesWeb.DateTimeDif(dtDataHoraInicioHorarioAnterior, dtDataHoraFimHorario)
+                                    dtFimAux = dtDataHoraFimHorario
+                                ElseIf dtDataHoraInicioHorarioAnterior <= dtDataHoraInicioHorario And dtHoraAux > dtDataHoraFimHorario And dtDataHoraFimHorario > #12:00:00 AM# Then
+                                    dtDuracaoEfectivo = LordaVex.FuncoesWeb.DateTimeDif(dtDataHoraInicioHorario, dtDataHoraFimHorario)
+                                    dtIniAux = dtDataHoraInicioHorario
                                     dtFimAux = dtDataHoraFimHorario
                                 End If
                             End If
@@ -936,7 +940,7 @@ Partial Module Processamento
                         End If
                     End If
                     If rsProcessamento.Rows(intConta).Item("TipoHoras") = 0 And UltimoPontoSaida <> #12:00:00 AM# And arrTempoAlmoco(0, 0) > UltimoPontoSaida Then
-                        InserirArrFaltas(arrFaltas, DateAdd(DateInterval.Minute, Minute(dtEscalaoMaximo), DateAdd(DateInterval.Hour, Hour(dtEscalaoMaximo), arrTempoAlmoco(0, 0))), LordaVex.FuncoesWeb.SomaHoras(arrTempoAlmoco(0, 0), arrTempoAlmoco(0, 1), 1), arrTempoAlmoco(0, 1), intFuncao, rsProcessamento.Rows(intConta).Item("Funcao"), rsProcessamento.Rows(intConta).Item("Tipo"), indiceFaltas, dtTemp, 1, TipoCodigoFalta, True, False, intCodigoFaltaHorario, strUnidadeTempo, lngHorario1Horario, dtMinimoAux)
+                        InserirArrFaltas(arrFaltas, DateAdd(DateInterval.Minute, Minute(dtEscalaoMaximo), DateAdd(DateInterval.Hour, Hour(dtEscalaoMaximo), arrTempoAlmoco(0, 0))), LordaVex.FuncoesWeb.SomaHoras(arrTempoAlmoco(0, 0), arrTempoAlmoco(0, 1), 1), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtEscalaoMaximo, "HH:mm")), arrTempoAlmoco(0, 1)), intFuncao, rsProcessamento.Rows(intConta).Item("Funcao"), rsProcessamento.Rows(intConta).Item("Tipo"), indiceFaltas, dtTemp, 1, TipoCodigoFalta, True, False, intCodigoFaltaHorario, strUnidadeTempo, lngHorario1Horario, dtMinimoAux)
                     Else
                         If rsProcessamento.Rows(intConta).Item("TipoHoras") = 0 And FaltaPausaPaga <> 0 And blnSaidaPeriodoNormal And intTipoHorarioDiaAnterior = 0 And (intControlaInicioSubTurnoAnterior = 1 Or LordaVex.FuncoesWeb.SomaHoras(arrTempoAlmoco(0, 0), arrTempoAlmoco(0, 1), 1) < rsProcessamento.Rows(intConta).Item("Hora")) And (LancheSoComFuncao And (intFuncao = intFuncaoLanche Or intFuncaoAux = intFuncaoLanche) Or Not LancheSoComFuncao) Then
                             InserirArrFaltas(arrFaltas, DateAdd(DateInterval.Minute, Minute(dtEscalaoMaximo), DateAdd(DateInterval.Hour, Hour(dtEscalaoMaximo), arrTempoAlmoco(0, 0))), LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.SomaHoras(arrTempoAlmoco(0, 0), CDate(Format(dtEscalaoMaximo, "HH:mm")), 1), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtEscalaoMaximo, "HH:mm")), arrTempoAlmoco(0, 1)), 1), arrTempoAlmoco(0, 4), 1), LordaVex.FuncoesWeb.SomaHoras(LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtEscalaoMaximo, "HH:mm")), arrTempoAlmoco(0, 1)), arrTempoAlmoco(0, 4), 1), intArrTempoAlmoco(0, 6), rsProcessamento.Rows(intConta).Item("Funcao"), rsProcessamento.Rows(intConta).Item("Tipo"), indiceFaltas, dtTemp, 1, TipoCodigoFalta, True, False, intCodigoFaltaHorario, strUnidadeTempo, lngHorario1Horario, dtMinimoAux)
@@ -973,8 +977,8 @@ Partial Module Processamento
                             If Not LordaVex.FuncoesWeb.temFalta(varNumeroEmpregado, arrTempoAlmoco(0, 0), LordaVex.FuncoesWeb.SomaHoras(arrTempoAlmoco(0, 1), CDate(Format(dtEscalaoMaximo, "HH:mm")), -1), blntemFaltaJustificada, strUnidadeTempo) Then
                                 InserirArrFaltas(arrFaltas, arrTempoAlmoco(0, 0), LordaVex.FuncoesWeb.SomaHoras(arrTempoAlmoco(0, 0), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtEscalaoMaximo, "HH:mm")), arrTempoAlmoco(0, 1)), 1), LordaVex.FuncoesWeb.DateTimeDif(CDate(Format(dtEscalaoMaximo, "HH:mm")), arrTempoAlmoco(0, 1)), intFuncao, rsProcessamento.Rows(intConta).Item("Funcao"), rsProcessamento.Rows(intConta).Item("Tipo"), indiceFaltas, dtTemp, 1, 0, True, False, 0, strUnidadeTempo, lngHorario1Horario, dtMinimoAux)
                             Else
-                                If blntemFaltaJustificada And dtEntradaParaSairAlmoco <> #12:00:00 AM# Then
-                                    arrFaltas(indiceFaltas, 7) = dtEntradaParaSairAlmoco
+                                If blntemFaltaJustificada Then
+                                    arrFaltas(indiceFaltas, 7) = LordaVex.FuncoesWeb.SomaHoras(arrTempoAlmoco(0, 1), CDate(Format(dtEscalaoMaximo, "HH:mm")), -1)
                                 End If
                             End If
                         Else
@@ -1085,7 +1089,7 @@ Partial Module Processamento
             End If
 
             If Not IsDBNull(rsProcessamento.Rows(intConta).Item("Horario3")) Then
-                If rsProcessamento.Rows(intConta).Item("Horario2") > 0 Then
+                If rsProcessamento.Rows(intConta).Item("Horario3") > 0 Then
                     lngHorario3Horario = rsProcessamento.Rows(intConta).Item("Horario3")
                 End If
             End If
