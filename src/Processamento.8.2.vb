@@ -226,7 +226,7 @@ Partial Module Processamento
                             ' Periods that start in hour 0, empty rows included, are skipped.
                             If Hour(totaldiaEfectivo(J, 1)) > 0 And (totaldiaEfectivo(J, 1) > dtDataHoraInicioHorario Or totaldiaEfectivo(J, 2) < dtDataHoraFimHorario) Then
                                 dtTotalHorasFalta = SomaHoras(dtTotalHorasFalta, totaldiaEfectivo(J, 3), 1)
-                                If intTotaldiaEfectivo(indiceEfectivo, 8) = 2 Then strEstadoFalta = "2"
+                                If intTotaldiaEfectivo(J, 8) = 2 Then strEstadoFalta = "2"
                             End If
                         Next
 
@@ -271,6 +271,7 @@ Partial Module Processamento
                         If dtToleranciaDiaAmamentacao <> #12:00:00 AM# Then
                             If totaldiaFaltas(J, 3) > dtToleranciaDiaAmamentacao Then
                                 totaldiaFaltas(J, 3) = SomaHoras(totaldiaFaltas(J, 3), dtToleranciaDiaAmamentacao, -1)
+                                dtToleranciaDiaAmamentacao = #12:00:00 AM#
                             Else
                                 dtToleranciaDiaAmamentacao = SomaHoras(dtToleranciaDiaAmamentacao, totaldiaFaltas(J, 3), -1)
                                 totaldiaFaltas(J, 3) = #12:00:00 AM#
@@ -341,7 +342,7 @@ Partial Module Processamento
             ' Rows without a duration or a start are skipped.
             If totaldiaextras(J, 3) > #12:00:00 AM# And totaldiaextras(J, 1) > #12:00:00 AM# Then
 
-                If intTotaldiaextras(indiceExtras, 8) = 2 Then strEstadoFalta = "2"
+                If intTotaldiaextras(J, 8) = 2 Then strEstadoFalta = "2"
                 dtFoint = SomaHoras(dtFoint, totaldiaextras(J, 3), 1)
 
                 ' Extras are written only when the punches form complete in/out pairs.
