@@ -250,7 +250,7 @@ Partial Module Processamento
                                 ' before the schedule end, are counted.
                                 If Hour(totaldiaEfectivo(ii, 1)) > 0 And (totaldiaEfectivo(ii, 1) > dtDataHoraInicioHorario Or totaldiaEfectivo(ii, 2) < dtDataHoraFimHorario) Then
                                     varRetornaTotalFaltas = SomaHoras(varRetornaTotalFaltas, totaldiaEfectivo(ii, 3), 1)
-                                    If intTotaldiaEfectivo(indiceEfectivo, 8) = 2 Then
+                                    If intTotaldiaEfectivo(ii, 8) = 2 Then
                                         strTipoNaoQuebraPrograma = "2"
                                     End If
                                 End If
@@ -295,6 +295,7 @@ Partial Module Processamento
                                 If intPeriodoAmamentacao = 0 Then
                                     If totaldiaFaltas(ii, 3) > dtToleranciaDiaActual Then
                                         totaldiaFaltas(ii, 3) = SomaHoras(totaldiaFaltas(ii, 3), dtToleranciaDiaActual, -1)
+                                        dtToleranciaDiaActual = #12:00:00 AM#
                                     Else
                                         dtToleranciaDiaActual = SomaHoras(dtToleranciaDiaActual, totaldiaFaltas(ii, 3), -1)
                                         totaldiaFaltas(ii, 3) = #12:00:00 AM#
@@ -357,7 +358,7 @@ Partial Module Processamento
             iiOriginal = 8
             For ii = 0 To indiceExtras
                 If totaldiaextras(ii, 3) > #12:00:00 AM# And totaldiaextras(ii, 1) > #12:00:00 AM# Then
-                    If intTotaldiaextras(indiceExtras, 8) = 2 Then
+                    If intTotaldiaextras(ii, 8) = 2 Then
                         strTipoNaoQuebraPrograma = "2"
                     End If
                     ' varRetornaTotalFaltas now totals overtime, using each period's duration
@@ -391,11 +392,10 @@ Partial Module Processamento
                         ' schedule end also covers it.
                         If intExtraPeriodoDescanso = 2 And totaldiaextras(ii, 6) <> #12:00:00 AM# And totaldiaextras(ii, 6) = arrTempoAlmoco(0, 8) And totaldiaextras(ii, 3) >= totaldiaextras(ii, 6) And Format(SomaDataHora(dtDataHoraFimHorario, totaldiaextras(ii, 2), -1), "HH:mm") >= totaldiaextras(ii, 6) Then
                         Else
-                            ' Periods with no scheduled break always qualify. Otherwise the hour
-                            ' and the minute are compared with varLimiteInferiorTempoExtra
-                            ' separately.
+                            ' Periods with no scheduled break always qualify. Otherwise the hours
+                            ' and minutes together are compared with varLimiteInferiorTempoExtra.
                             If totaldiaextras(ii, 3) > #12:00:00 AM# And _
-                            (Format(totaldiaextras(ii, 6), "HH:mm") = #12:00:00 AM# Or TimeSerial(0, Hour(totaldiaextras(ii, 3)), 0) >= TimeSerial(0, Hour(varLimiteInferiorTempoExtra), 0) Or TimeSerial(0, Minute(totaldiaextras(ii, 3)), 0) >= TimeSerial(0, Minute(varLimiteInferiorTempoExtra), 0)) Then
+                            (Format(totaldiaextras(ii, 6), "HH:mm") = #12:00:00 AM# Or TimeSerial(Hour(totaldiaextras(ii, 3)), Minute(totaldiaextras(ii, 3)), 0) >= TimeSerial(Hour(varLimiteInferiorTempoExtra), Minute(varLimiteInferiorTempoExtra), 0)) Then
                                 If blnFeriados = True Then
 
                                     ' On holidays the entry is dated by the period start, and a
