@@ -263,12 +263,14 @@ EndSub:
 
 
 
-        ' Each row overwrites the result, and branch 4 can set it back to False. The last row in
-        ' DataInicio order therefore decides the result.
+        ' Rows are checked in DataInicio order until one of them covers the date (branches 1, 3
+        ' and 4 end the loop). A shorter row (branch 2) sets True and leaves the rest of the
+        ' period to the rows after it, so branch 4 can still set False then.
         For c = 0 To rs.Rows.Count - 1
             '1 - verificar que a falta ocorre apos o final do percurso
             If DateDiff(DateInterval.Day, rs.Rows(c)("DataInicio"), rs.Rows(c)("DataFim")) >= 1 Then
                 temFaltaJustificada = True
+                Exit For
             Else
                 '2 -verificar que a falta é = ou maior que o numero de horas e avisa da existencia de falta justificada
                 If Format(rs.Rows(c)("Horas"), "HH:mm") < Format(HorasFalta, "HH:mm") And (DatePart(DateInterval.Day, rs.Rows(c)("Data")) = DatePart(DateInterval.Day, DataHoraIni) Or DatePart(DateInterval.Day, rs.Rows(c)("Data")) = DatePart(DateInterval.Day, rs.Rows(c)("DataFim"))) Then
@@ -281,11 +283,13 @@ EndSub:
                     '3 - verificar se a horaI tem falta
                     If Format(DataHoraIni, "yyyy-MM-dd HH:mm") = Format(rs.Rows(c)("DataInicio"), "yyyy-MM-dd HH:mm") Then
                         temFaltaJustificada = True
+                        Exit For
                     Else
                         '4 - verificar se a HoraI + falta temFaltaJustificada
                         If Format(SomaDataHora(DataHoraIni, HorasFalta, 1), "yyyy-MM-dd HH:mm") <= Format(rs.Rows(c)("DataFim"), "yyyy-MM-dd HH:mm") Then
                             HorasFalta = SomaHoras(HorasFalta, rs.Rows(c)("Horas"), -1)
                             temFaltaJustificada = True
+                            Exit For
                         Else
                             temFaltaJustificada = False
                         End If
