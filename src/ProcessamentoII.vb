@@ -183,6 +183,7 @@ Partial Module Processamento
 
                         If sHorasEmpregado = "" Then
                             dtHorasEmpregado = DateTime.MinValue
+                            iSinal = 1
                         Else
                             ' The minus sign is stripped and kept in iSinal, because the
                             ' conversion takes an unsigned hours string.
@@ -223,7 +224,7 @@ Partial Module Processamento
                             End If
                         End If
 
-                        dtAtualizacao = iJustificacao & "-" & VB.Month(dtPrimeiroDiaProcessa) & "-" & VB.Year(dtPrimeiroDiaProcessa)
+                        dtAtualizacao = New Date(VB.Year(dtPrimeiroDiaProcessa), VB.Month(dtPrimeiroDiaProcessa), 1)
 
                         ' The record is keyed by employee, hour type and DataInicio. Rerunning the
                         ' same month updates that record instead of inserting a duplicate.
