@@ -72,7 +72,7 @@ TrataErro:
         ' NumHoras.
         If dtDataHoraFim > "00:00:00" Then
 
-            If DateDiff(DateInterval.Day, dtDataHoraFim, dtDataHoraInicio) >= 1 Then
+            If DateDiff(DateInterval.Day, dtDataHoraInicio, dtDataHoraFim) >= 1 Then
 
                 Dim tmpLigacao As Long = 0
                 ' This path logs through RegistaErro and returns False before any insert.
@@ -156,7 +156,7 @@ TrataErro:
         ' The next row's start is used when it is earlier than the out punch or no out punch was
         ' found. For example, with an out punch at 12:30 and a next row at 13:00, the entry closes
         ' at 12:30. Only a value past the default date closes anything.
-        If dtDataHoraNova < dtSaida Or dtSaida = "00:00" Then
+        If (dtDataHoraNova > "00:00" And dtDataHoraNova < dtSaida) Or dtSaida = "00:00" Then
             dtNovaData = dtDataHoraNova
         Else
             dtNovaData = dtSaida
