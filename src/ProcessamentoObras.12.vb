@@ -272,12 +272,12 @@ Private Function InserirPontoObra(ByVal IntNumeroEmpregado As Long, _
 
                         ' The start of the row and the processed start may differ by up to two
                         ' minutes and still count as the same.
-                        If DateDiff(DateInterval.Minute, CDate(rsData.Rows(intI)("DataHoraInicio")), dtDataInicio) <= 2 And rsData.Rows(intI)("DataHoraFim") = dtDataFim Then
+                        If Math.Abs(DateDiff(DateInterval.Minute, CDate(rsData.Rows(intI)("DataHoraInicio")), dtDataInicio)) <= 2 And rsData.Rows(intI)("DataHoraFim") = dtDataFim Then
 
                             'Se as horas do Alimentador forem iguais
                             Call alteraRegistoObra(rsData, intI, #12:00:00 AM#, #12:00:00 AM#, intCodigoExtra, False)
 
-                        ElseIf DateDiff(DateInterval.Minute, CDate(rsData.Rows(intI)("DataHoraInicio")), dtDataInicio) <= 2 And rsData.Rows(intI)("DataHOraFim") > dtDataFim And dtHoraFim > LimiteInferiorTempoExtra Then
+                        ElseIf Math.Abs(DateDiff(DateInterval.Minute, CDate(rsData.Rows(intI)("DataHoraInicio")), dtDataInicio)) <= 2 And rsData.Rows(intI)("DataHOraFim") > dtDataFim And dtHoraFim > LimiteInferiorTempoExtra Then
 
                             ' Hours are recalculated only for the part left after the processed
                             ' end, using the module-level rounding limits.
