@@ -203,7 +203,7 @@ Partial Module ProcessamentoObras
                                     DataFim = rsRegistos2.Rows(indice)("DataHoraFim")
                                     DiaExtra = rsRegistos2.Rows(indice)("Data")
                                     'N Pode dividir se for uma Hora de Diferenca E No fim do ponto Seguinte: IniPonto - IniEsc - UmaHora <= 2
-                                    If DateDiff(DateInterval.Minute, dataExtra, rsRegistos2.Rows(indice)("DataHoraInicio")) > 2 Then
+                                    If DateDiff(DateInterval.Minute, rsRegistos2.Rows(indice)("DataHoraInicio"), dataExtra) > 2 Then
                                         If dataExtra < DataFim Then
                                             alteraRegistoObra(rsRegistos2, indice, #12:00:00 AM#, dataExtra, 0, False)
                                             InserirNovoRegistoObra(EmissorObras, OrdemTrabObras, oficina, FaseObras, lngNumeroEmpregado, DiaExtra, dataExtra, DataFim, escalaoMAIS1, 0, dataExtra, DataFim)
@@ -336,12 +336,12 @@ TrataErrosLocal:
 
                     InserirHorasEmpregado(lngNumeroEmpregado, DataFalta, rsRegistos.Rows(i)("DataHoraInicio"), rsRegistos.Rows(i)("DataHoraFim"), rsRegistos.Rows(i)("NumeroHoras"), 1, 0, rsRegistos.Rows(i)("CodigoFaltaCompensada"), 1,
                                           #12:00:00 AM#, #12:00:00 AM#, #12:00:00 AM#, False, 0, "", False, False, #12:00:00 AM#, 0, False, "0", 1, 0)
-                    dtsaldo = FuncoesWeb.SomaHoras(dtsaldo, rsRegistos.Rows(i)("NumeroHoras"), 1)
+                    dtsaldo = FuncoesWeb.SomaHoras(dtsaldo, rsRegistos.Rows(i)("NumeroHoras"), -1)
                 Else
                     ' Split only when the record is longer than the balance, compared as HH:mm
                     ' text.
                     If Format(rsRegistos.Rows(i)("NumeroHoras"), "HH:mm") > Format(dtsaldo, "HH:mm") Then
-                        DataHoraIniEsc = FuncoesWeb.SomaHoras(rsRegistos.Rows(i)("DataHoraFim"), dtsaldo, 1)
+                        DataHoraIniEsc = FuncoesWeb.SomaHoras(rsRegistos.Rows(i)("DataHoraFim"), dtsaldo, -1)
                         DataHoraFimEsc = rsRegistos.Rows(i)("DataHoraFim")
 
                         ' The tail record is inserted first; the original is shortened and
