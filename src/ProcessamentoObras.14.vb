@@ -225,7 +225,7 @@ TrataErro:
                     If DescontaAlmocoMinimo(lngNumeroEmpregado, dtAcertos(g, 2), dtAcertos(g, 3), lHorarioAutomatico, dtInicio, dtFim, blnDescontarAlmocoMinimoObras) Then
                         g += 1
 
-                        dtAcertos(g, 0) = dtAcertos(g, 2)
+                        dtAcertos(g, 0) = dtAcertos(g - 1, 2)
                         dtAcertos(g, 1) = dtInicio
                         dtAcertos(g, 2) = dtFim
 
