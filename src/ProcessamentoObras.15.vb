@@ -101,8 +101,8 @@ TrataErro:
     Public Function somaHorasNormaisObras(ByVal lngNumeroEmpregado As Long,
                                                 ByVal DataHoraInicio As Date,
                                                 ByVal totaldiaEfectivo As Object,
-                                                ByVal numHorasNormaisNoturnas As Date,
-                                                ByVal InicioDiaHorarioNoturno As Boolean,
+                                                ByRef numHorasNormaisNoturnas As Date,
+                                                ByRef InicioDiaHorarioNoturno As Boolean,
                                                 ByVal InicioExtra As Date,
                                                 ByVal FimExtra As Date) As Date
         Dim rsP As New DataTable
@@ -201,9 +201,13 @@ TrataErro:
         Return total
 
 TrataErro:
-        ' Any failing statement is skipped and the loop goes on, so the returned total can cover
-        ' only some of the segments.
-        Resume Next
+        ' A failing statement is logged and the error is passed on to the caller.
+        If MsgOk = 0 Then
+            GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " somaHorasNormaisObras() " & Err().Description)
+        Else
+            MsgBox(Err().Description)
+        End If
+        Err.Raise(Err.Number, Err.Source, Err.Description)
         Return total
     End Function
 
