@@ -16,7 +16,7 @@ Partial Module ProcessamentoObras
         ' keeps each employee's entries for a day next to each other, which the grouping loop
         ' relies on.
         cDados = "SELECT PontoObras.NumeroEmpregado, " & _
-                 "PontoObras.Data, " & _
+                 "PontoObras.Data, PontoObras.DataHoraInicio, " & _
                   "PontoObras.NumeroHoras, " & _
                  "EspecialidadesEscaloes.ArredondarDiaPara, " & _
                   "EspecialidadesEscaloes.ArredondarDiaDepoisDe " & _
@@ -56,18 +56,17 @@ Partial Module ProcessamentoObras
                     ' Otherwise the entry is set to zero hours.
                     If Not DateDiff("s", 0, rsT2.Rows([iF] - 1)("NumeroHoras")) < DateDiff("s", z, d3) Then
 
-                        SQL = "Update PontoObras Set PontoObras.NumeroHoras=" & Format(LordaVex.FuncoesWeb.SomaHoras(rsT2.Rows([iF] - 1)("NumeroHoras"), LordaVex.FuncoesWeb.SomaHoras(z, d3, -1), 1), "yyyy-MM-dd HH:mm:ss")
+                        SQL = "Update PontoObras Set PontoObras.NumeroHoras='" & Format(LordaVex.FuncoesWeb.SomaHoras(rsT2.Rows([iF] - 1)("NumeroHoras"), LordaVex.FuncoesWeb.SomaHoras(z, d3, -1), 1), "yyyy-MM-dd HH:mm:ss") & "' Where PontoObras.NumeroEmpregado=" & rsT2.Rows([iF] - 1)("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rsT2.Rows([iF] - 1)("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'"
 
                     Else
 
-                        SQL = "Update PontoObras Set PontoObras.NumeroHoras=1899-12-30 " & Format(Date.MinValue, "HH:mm:ss")
+                        SQL = "Update PontoObras Set PontoObras.NumeroHoras='1899-12-30 " & Format(Date.MinValue, "HH:mm:ss") & "' Where PontoObras.NumeroEmpregado=" & rsT2.Rows([iF] - 1)("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rsT2.Rows([iF] - 1)("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'"
 
 
                     End If
                     LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(SQL)
                 End If
                 d3 = Nothing
-                [iF] = [iF] + 1
 
             End If
 
@@ -81,21 +80,22 @@ Partial Module ProcessamentoObras
             [iF] = [iF] + 1
         End While
 
-        If [iF] < rsT2.Rows.Count Then
+        If [iF] > 0 Then
 
             z = Arredonda(Format(d3, "HH:mm"), rsT2.Rows([iF] - 1)("ArredondarDiaPara"), rsT2.Rows([iF] - 1)("ArredondarDiaDepoisDe"))
             If z <> d3 Then
 
                 If Not DateDiff("s", 0, rsT2.Rows([iF] - 1)("NumeroHoras")) < DateDiff("s", z, d3) Then
 
-                    SQL = "Update PontoObras Set PontoObras.NumeroHoras=" & Format(LordaVex.FuncoesWeb.SomaHoras(rsT2.Rows([iF] - 1)("NumeroHoras"), LordaVex.FuncoesWeb.SomaHoras(z, d3, -1), 1), "yyyy-MM-dd HH:mm:ss")
+                    SQL = "Update PontoObras Set PontoObras.NumeroHoras='" & Format(LordaVex.FuncoesWeb.SomaHoras(rsT2.Rows([iF] - 1)("NumeroHoras"), LordaVex.FuncoesWeb.SomaHoras(z, d3, -1), 1), "yyyy-MM-dd HH:mm:ss") & "' Where PontoObras.NumeroEmpregado=" & rsT2.Rows([iF] - 1)("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rsT2.Rows([iF] - 1)("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'"
 
                 Else
 
-                    SQL = "Update PontoObras Set PontoObras.NumeroHoras=1899-12-30 " & Format(Date.MinValue, "HH:mm:ss")
+                    SQL = "Update PontoObras Set PontoObras.NumeroHoras='1899-12-30 " & Format(Date.MinValue, "HH:mm:ss") & "' Where PontoObras.NumeroEmpregado=" & rsT2.Rows([iF] - 1)("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rsT2.Rows([iF] - 1)("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'"
 
 
                 End If
+                LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(SQL)
             End If
 
         End If
@@ -162,7 +162,7 @@ TrataErro:
             Emiss = rs.Rows(y)("Emissor")
             Of1 = rs.Rows(y)("OrdemTrabalho")
             OfCod = rs.Rows(y)("Oficina")
-            Fase = rs.Rows(y)("Fase")
+            If Not IsDBNull(rs.Rows(y)("Fase")) Then Fase = rs.Rows(y)("Fase")
             Dt = rs.Rows(y)("Data")
 
             Hora1 = rs.Rows(y)("DataHorainicio")
@@ -192,7 +192,7 @@ TrataErro:
                     If Nemp = rs.Rows(y)("NumeroEmpregado") And Of1 = rs.Rows(y)("OrdemTrabalho") And rs.Rows(y)("Data") = Dt _
                        And rs.Rows(y)("DataHoraInicio") = Hora2 And (Hour(rs.Rows(y)("DataHoraFim")) <= Hour(Hora1) Or DateDiff("h", rs.Rows(y)("DataHoraInicio"), rs.Rows(y)("DataHoraFim")) < 5) _
                        And Not IsDBNull(rs.Rows(y)("DataHoraFim")) And Ext1 = rs.Rows(y)("CodigoExtra") _
-                       And Fase = rs.Rows(y)("Fase") Then
+                       And Not IsDBNull(rs.Rows(y)("Fase")) AndAlso Fase = rs.Rows(y)("Fase") Then
 
                         Hora2 = rs.Rows(y)("DataHoraFim")
 
@@ -203,6 +203,9 @@ TrataErro:
                         ' Deletes the absorbed entry by employee and start time, which assumes
                         ' those two columns identify one PontoObras row.
                         LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Delete From PontoObras Where PontoObras.NumeroEmpregado=" & rs.Rows(y)("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rs.Rows(y)("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'")
+                        rs.Rows(y - 1)("DataHoraFim") = Hora2
+                        rs.Rows.RemoveAt(y)
+                        y = y - 1
 
                     Else
                         If Hora2 = rs.Rows(y)("DataHorainicio") And Hour(rs.Rows(y)("DataHoraFim")) <= Hour(Hora1) And rs.Rows(y)("Data") = Format(rs.Rows(y)("DataHorainicio"), "yyyy-MM-dd") And rs.Rows(y)("Data") <> Format(Dt, "yyyy-MM-dd") Then
@@ -335,7 +338,7 @@ TrataErro:
 
             y = y + 1
 
-            If rs.Rows.Count <> 0 Then
+            If y >= rs.Rows.Count Then
                 If DtIn < DtFi Then
 
                     InserirPArentese2 = True
