@@ -82,7 +82,7 @@ Module ProcessamentoObras
         If lngNumeroEmpregado > 0 And lngNumeroEmpregado = objDstDadosPonto.Rows(c)!NumeroEmpregado And Not lngOrdemTrabalho = 0 Then
           ' Both sides are cut to the day through the yyyy-MM-dd round trip, so the time of day
           ' plays no part.
-          If DataConsecutiva(CDate(Format$(dtDataUltimaObra, "yyyy-MM-dd")), CDate(Format$(objDstDadosPonto.Rows(c)!DataHoraPonto, "yyyy-MM-dd"))) Then
+          If Not IsDBNull(objDstDadosPonto.Rows(c)!DataHoraPonto) AndAlso DataConsecutiva(CDate(Format$(dtDataUltimaObra, "yyyy-MM-dd")), CDate(Format$(objDstDadosPonto.Rows(c)!DataHoraPonto, "yyyy-MM-dd"))) Then
             If Not IsDBNull(objDstDadosPonto.Rows(c)!DataHoraPonto) Then
               'Verificar se já estão lançadas obras a partir da hora do Ponto
               strCMDText = "SELECT PontoObras.NumeroEmpregado, PontoObras.DataHoraInicio " &
