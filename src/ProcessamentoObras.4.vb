@@ -112,22 +112,21 @@ Partial Module ProcessamentoObras
 
                 'apanhar a hora de inicio/fimdia
 
-                If lngNumeroEmpregado <> rs.Rows(i).Item("NumeroEmpregado") Or j = 0 Then
+                If j = 0 OrElse lngNumeroEmpregado <> rs.Rows(i - 1).Item("NumeroEmpregado") Then
                     HoraInicioFimdia = LerHorarioEmpregadoData(lngNumeroEmpregado, Data, "HoraInicioFimDia", #12:00:00 AM#)
                     exportarInicioFimdia = LerHorarioEmpregadoData(lngNumeroEmpregado, Data, "ExportarInicioFimDiaPonto", 0)
                 End If
 
                 If IsDBNull(rs.Rows(i).Item("DataHoraFim")) And Format(DataHoraFim, "yyyy-MM-dd") = Format(DataHoraInicio, "yyyy-MM-dd") And DataHoraFim > DataHoraInicio And DataHoraFim <> #12:00:00 AM# Then
-                    If lngNumeroEmpregado = rs.Rows(i).Item("NumeroEmpregado") Then
+                    If lngNumeroEmpregado = rs.Rows(i - 1).Item("NumeroEmpregado") Then
                         limiteDia = alteraRegistoObra(rs, i - 1, #12:00:00 AM#, DataHoraInicio, 0, False)
                     End If
                     blnRepetir = True
 
                 End If
 
-                ' DataHoraInicio only moves forward: it keeps the later of the carried value and
-                ' this row's start.
-                If rs.Rows(i).Item("DataHoraInicio") > DataHoraInicio Then DataHoraInicio = rs.Rows(i).Item("DataHoraInicio")
+                ' DataHoraInicio takes this row's start.
+                DataHoraInicio = rs.Rows(i).Item("DataHoraInicio")
 
                 If IsDBNull(rs.Rows(i).Item("DataHoraFim")) Then
                     DataHoraFim = #12:00:00 AM#
@@ -330,7 +329,7 @@ Partial Module ProcessamentoObras
                         ' Oficina and Fase, where the work type is not 7. The earlier row is
                         ' reopened, and the later one is deleted in the database and skipped by
                         ' the extra increment. The in-memory table still contains it.
-                        If IsDBNull(rs.Rows(i).Item("DataHoraFim")) And lngNumeroEmpregado = rs.Rows(i).Item("NumeroEmpregado") And Emissor = rs.Rows(i).Item("Emissor") And OrdemTrabalho = rs.Rows(i).Item("OrdemTrabalho") And Oficina = rs.Rows(i).Item("Oficina") And Fase = rs.Rows(i).Item("Fase") And rs.Rows(i).Item("DataHoraInicio") = DataHoraInicioNova And rs.Rows(i).Item("TipoObra") <> 7 Then
+                        If IsDBNull(rs.Rows(i).Item("DataHoraFim")) And lngNumeroEmpregado = rs.Rows(i).Item("NumeroEmpregado") And Emissor = rs.Rows(i).Item("Emissor") And OrdemTrabalho = rs.Rows(i).Item("OrdemTrabalho") And Oficina = rs.Rows(i).Item("Oficina") And Not IsDBNull(rs.Rows(i).Item("Fase")) AndAlso Fase = rs.Rows(i).Item("Fase") And rs.Rows(i).Item("DataHoraInicio") = DataHoraInicioNova And rs.Rows(i).Item("TipoObra") <> 7 Then
 
                             sSql = "Update PontoObras Set PontoObras.DataHoraFim=Null, PontoObras.NumeroHoras='1899-12-30 " & Format(#12:00:00 AM#, "HH:mm:ss") & "' Where PontoObras.NumeroEmpregado=" & rs.Rows(i - 1).Item("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rs.Rows(i - 1).Item("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'"
 
@@ -349,7 +348,7 @@ Partial Module ProcessamentoObras
                 Else
                     'tratamento no ultimo registo
 
-                    If i < rs.Rows.Count And exportarInicioFimdia Then
+                    If i = rs.Rows.Count And exportarInicioFimdia Then
 
                         If Not IsDBNull(rs.Rows(i - 1).Item("DataHoraFim")) Then
                             If Format(rs.Rows(i - 1).Item("DataHoraInicio"), "yyyy-MM-dd") = Format(rs.Rows(i - 1).Item("DataHoraFim"), "yyyy-MM-dd") Then
