@@ -7,7 +7,7 @@ Partial Module ProcessamentoObras
     ''' Tipo 1 pulls a job's start back to an earlier punch and Tipo 2 pushes its end forward to a
     ''' later punch. Any other Tipo leaves strSQL empty.
     ''' </summary>
-    Public Function AlterarPontoObra(ByVal lngNumeroEmpregadoIni As Long, ByVal lngNumeroEmpregadoFim As Long, ByVal dtDataIni As Date, ByVal dtDataFim As Date, ByVal Tipo As Byte, ByVal blnAlterado As Boolean, ByVal blnRecolha As Boolean) As Boolean
+    Public Function AlterarPontoObra(ByVal lngNumeroEmpregadoIni As Long, ByVal lngNumeroEmpregadoFim As Long, ByVal dtDataIni As Date, ByVal dtDataFim As Date, ByVal Tipo As Byte, ByRef blnAlterado As Boolean, ByVal blnRecolha As Boolean) As Boolean
         On Error GoTo TrataErro
         Dim lngNumeroEmpregado As Long
         Dim dtRecDataHora As Date
@@ -101,7 +101,7 @@ TrataErro:
     ''' Condicao is inserted into the WHERE clause as it stands, so it must be a valid condition
     ''' over PontoObras.
     ''' </summary>
-    Public Function AjustarInicioFimObras(ByVal Condicao As String, ByVal ArredondarExtrasPara As Date, ByVal ArredondarExtrasDepoisDe As Date, ByVal blnAlterado As Boolean) As Boolean
+    Public Function AjustarInicioFimObras(ByVal Condicao As String, ByVal ArredondarExtrasPara As Date, ByVal ArredondarExtrasDepoisDe As Date, ByRef blnAlterado As Boolean) As Boolean
         On Error GoTo TrataErro
         Dim lngNumeroEmpregado As Long
         Dim dtRecDataHoraFim As Date
