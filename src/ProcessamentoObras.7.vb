@@ -24,6 +24,7 @@ Partial Module ProcessamentoObras
 
         Dim blnArredondamentoParcial As Boolean ' Lê-se da configuração geral
         Dim tol As DateTime ' Lê-se da configuração geral
+        Dim tolExtra As DateTime
 
         Dim tblempobras As New DataTable
 
@@ -217,7 +218,7 @@ Partial Module ProcessamentoObras
                 If strDescAnt = "H" And FaltasArr(indiceFaltas, 5) = CDate("1:00:00") _
                     And FaltasArr(indiceFaltas, 2) > #12:00:00 AM# Then
 
-                    FaltasArr(indiceFaltas, 3) = FaltasArr(indiceFaltas, 3) & difer
+                    FaltasArr(indiceFaltas, 3) = LordaVex.FuncoesWeb.SomaHoras(FaltasArr(indiceFaltas, 3), difer, 1)
 
                 End If
 
@@ -297,14 +298,14 @@ Partial Module ProcessamentoObras
                         Or (tblempobras.Rows(iAux).Item("Tipo") = "H" And tblempobras.Rows(iAux).Item("TipoHoras") <> 0)) _
                     Then
 
-                    ' Once EncerradoEntrada sets tol to zero, it stays zero for every later row
-                    ' and day in this call, because tol is read from the configuration only once.
+                    ' When EncerradoEntrada is set, this row uses zero tolerance; tol keeps the
+                    ' configured value, which is read from the configuration only once.
                     If EncerradoEntrada Then
-                        tol = #12:00:00 AM#
+                        tolExtra = #12:00:00 AM#
                     Else
-                        tol = tol
+                        tolExtra = tol
                     End If
-                    Processamento.InserirArrExtras(arr_Extras, intTotaldiaextras, dtPicagemAnt, Lin, difer, 0, tblempobras.Rows(iAux).Item("Funcao"), tblempobras.Rows(iAux).Item("Tipo"), indiceExtras, tol, 2, ArrExtras(1).CodigoExtra, True, True, 0, ArrExtras2, "0", 0, TotalHorasDia)
+                    Processamento.InserirArrExtras(arr_Extras, intTotaldiaextras, dtPicagemAnt, Lin, difer, 0, tblempobras.Rows(iAux).Item("Funcao"), tblempobras.Rows(iAux).Item("Tipo"), indiceExtras, tolExtra, 2, ArrExtras(1).CodigoExtra, True, True, 0, ArrExtras2, "0", 0, TotalHorasDia)
                 End If
 
                 ' Cleared so a leftover gap is not carried into later checks on this row.
