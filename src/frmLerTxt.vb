@@ -366,6 +366,7 @@ SaidaLerTXT:
                     End If
                     If LigacaoWebOk And lngCodigoCartao > 0 And dtDataHora >= dtDataUltimaRecolha Then
                         intMsg = 10
+                        resposta = ""
 
                         If ModuloObras And NumeroEmpregadoAnt > 0 And Val(strArgumento) > 0 And lngCodigoCartao = Val(strArgumento) And Not strTipoRelogio = "" Then
                             If lngCodigoCartao = Val(strArgumento) Then lngCodigoCartao = NumeroEmpregadoAnt
@@ -618,7 +619,7 @@ PassagemLerTxt2:
                     strSqlPesquisa = " Select " & strChave & " As Registo  From " & strTabela & " Where " & strWhere
                     strSqlUpdate = "Update " & strTabela & " Set " & strSqlUpdateCampos & " Where " & strWhere
                 End If
-                If UCase(fileName.Split("."c)(1)) = "CSV" Then
+                If UCase(IO.Path.GetExtension(fileName)) = ".CSV" Then
                     ImportarDadosExternos = ImportarficheiroCSV(fileName, strSqlInsert, strSqlPesquisa, strSqlUpdate, strTabela, strCampos, strValores, LigacaoWebOk)
                 End If
             End If
@@ -826,6 +827,7 @@ ImportarDadosExternos_Err:
                     End If
                 End If
                 If strErro = "" Then
+                    lngResultado = 0
                     strResposta = Funcoes.GravarDadosTabelaWeb(strTabelaDestino, strCampos, strValoresLinha, CronosWeb)
                     If strResposta = "Ok" Then
                         lngResultado = 1
@@ -840,7 +842,10 @@ ImportarDadosExternos_Err:
         ImportarficheiroCSV = intNumRegs
         Exit Function
 ImportarficheiroCSV_Err:
+        strErro = Err.Description
         On Error Resume Next
+        LordaVex.FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " ImportarficheiroCSV " & strNomeFicheiro & " " & strErro)
+        ImportarficheiroCSV = intNumRegs
     End Function
 
     Public Function LerLinhaTxt1(ByVal strLinha As String, ByVal strConfiguracaoLinha1 As String, ByVal FichSeparador As String) As Object
@@ -872,6 +877,7 @@ ImportarficheiroCSV_Err:
         Else
             If FichSeparador <> "" Then
                 LerLinhaTxt1 = Split(strLinha, ",")
+                If UBound(LerLinhaTxt1) = 0 Then LerLinhaTxt1 = Split(strLinha, FichSeparador)
                 If UBound(LerLinhaTxt1) = 0 Then
                     strConfiguracao = Split(strConfiguracaoLinha1, ";")
                     strCampos = Split(strConfiguracaoLinha1, ";")
@@ -1100,7 +1106,7 @@ LerLinhaTxt_Err:
 
             If EliminarEvento Then
                 LordaVex.FuncoesWeb.AlteraCampoTabela("FixaTiposEventos", "UltimaExecucao", "'" & Format(Now, "yyyy-MM-dd HH:mm") & "'", "TipoEvento=" & EventosTable.Rows(i)("TipoEvento"))
-                EventosTable = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("Delete From sisEventos Where Contador=" & EventosTable.Rows(i)("Evento"))
+                LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Delete From sisEventos Where Contador=" & EventosTable.Rows(i)("Evento"))
             End If
             i = i + 1
         End While
@@ -1141,7 +1147,7 @@ FixaTiposEventos_Err:
             If Dir(DirectoriaAplicacao & "\WelnoLia.Ini") = "WelnoLia.Ini" Then
                 Kill(DirectoriaAplicacao & "\WelnoLia.Ini")
             End If
-            Form_Unload(0)
+            Application.Exit()
         End If
 
         Exit Sub
