@@ -340,7 +340,7 @@ Module Principal
             End If
 
             'Dados Web para executar o login
-            strObjectoWeb = CronosWeb & IIf(Left(CronosWeb, 1) = "/", "", "/") & "loginpage.aspx?Identificador=" & strIdentificador & IIf(strPalavraPasse = "", "", ";") & strPalavraPasse & "&Localizacao=" & strLocalizacaoFidedigna
+            strObjectoWeb = CronosWeb & IIf(Right(CronosWeb, 1) = "/", "", "/") & "loginpage.aspx?Identificador=" & strIdentificador & IIf(strPalavraPasse = "", "", ";") & strPalavraPasse & "&Localizacao=" & strLocalizacaoFidedigna
 
             'Cria o objecto Shell
             Dim objShell
@@ -738,7 +738,7 @@ GestaoErros:
     End Function
 
     'Devolve os parametros da função
-    Function lerParametros(parametros As String(), strTxtIni As String, ByRef Operacoes As String()) As String
+    Function lerParametros(parametros As String(), ByRef strTxtIni As String, ByRef Operacoes As String()) As String
 
         Dim i, II As Integer
         Dim x(50) As String
@@ -751,7 +751,7 @@ GestaoErros:
 
         ' Options match on a case-insensitive prefix, and the first matching branch wins. Reading
         ' stops at the first empty entry.
-        While parametros(i) <> "" And i <= 20
+        While i <= UBound(parametros) AndAlso parametros(i) <> ""
 
             If UCase(Mid(parametros(i), 1, 10)) = "/OPERACAO=" Then
 
@@ -773,11 +773,10 @@ GestaoErros:
             ElseIf UCase(Mid(parametros(i), 1, 5)) = "/COM=" Then
                 nCom = Val(Mid(parametros(i), 6))
 
-            ElseIf Val(parametros(i)) > 0 Then
+            ElseIf Val(parametros(i)) > 0 And parametros(i) <> "2010" Then
 
                 ' A bare positive number is taken as the COM port. Options beginning with "/" give
-                ' Val = 0 and do not match. A bare "2010" stops here, so it never reaches the
-                ' "2010" branch further down.
+                ' Val = 0 and do not match. A bare "2010" goes on to the "2010" branch further down.
                 nCom = Val(parametros(i))
 
             ElseIf UCase(Mid(parametros(i), 1, 15)) = "/NUMERODIGITOS=" Then
@@ -1060,8 +1059,8 @@ GestaoErros:
                 If Right(strMSAccessPath, 1) <> "\" Then strMSAccessPath = strMSAccessPath & "\"
 
             ElseIf parametros(i) = "/2010" Or parametros(i) = "2010" Then
-                ' The marker "2010" is not a directory. RunCronosMde treats it like an empty path
-                ' and uses its fixed default.
+                ' The marker "2010" is not a directory. RunCronosMde gives it the Office 2010
+                ' directory.
                 strMSAccessPath = "2010"
 
             ElseIf UCase(Mid(parametros(i), 1, 7)) = "/EMAIL=" Then
@@ -1078,7 +1077,6 @@ GestaoErros:
 
             ElseIf UCase(Mid(parametros(i), 1, 8)) = "/TXTINI=" Then
 
-                ' strTxtIni is passed by value, so this assignment does not reach the caller.
                 strTxtIni = Mid(parametros(i), 9)
 
             ElseIf UCase(Mid(parametros(i), 1, 17)) = "/NUMEROEMPREGADO=" Then
@@ -1189,16 +1187,17 @@ GestaoErros:
 
         'Verifica se a directoria do Access foi definida, se não for tenta utilizar a do Office 2010
         strPath = strMSAccessPath
+        If strPath = "2010" Then strPath = "C:\Program Files (x86)\Microsoft Office\Office14\"
 
         'Se a directoria estiver em branco coloca a directoria de Office 2003
-        If strPath = "" Or strPath = "2010" Then
-            ' Used when no directory was given or the "2010" marker was set.
+        If strPath = "" Then
+            ' Used when no directory was given.
             strPath = "C:\Program Files (x86)\Microsoft Office\Office10\"
         End If
         strPath = strPath & "MSACCESS.EXE"
 
-        StrFicheiroPath = DirectoriaAplicacao & "\Cronos.mde"
-        strFicheiro = DirectoriaAplicacao & "\Cronos.mdw"
+        StrFicheiroPath = Chr(34) & DirectoriaAplicacao & "\Cronos.mde" & Chr(34)
+        strFicheiro = Chr(34) & DirectoriaAplicacao & "\Cronos.mdw" & Chr(34)
 
         If MsgOk > 0 And DirectoriaAplicacao <> "" Then FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", "WelnoLia, " & Now & " RunCronosMde(" & strParametros & ")")
 
@@ -1231,7 +1230,7 @@ GestaoErros:
         End If
 
         ' Window style 2 starts Access minimised with focus.
-        RunCronosMde = Shell(strPath & " /user CronosInterno /pwd " & strTest & " /Wrkgrp " & strFicheiro & " /Runtime " & StrFicheiroPath, 2)
+        RunCronosMde = Shell(Chr(34) & strPath & Chr(34) & " /user CronosInterno /pwd " & strTest & " /Wrkgrp " & strFicheiro & " /Runtime " & StrFicheiroPath, 2)
 
         If MsgOk > 0 And DirectoriaAplicacao <> "" Then FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", "WelnoLia, " & Now & " RunCronosMde(" & strPath & ", " & StrFicheiroPath & ")")
 
@@ -1295,7 +1294,7 @@ SaidaComErro:
             ' New entries go after the last filled slot, so command-line options come first and
             ' INI options follow. lerParametros applies them in that order, and a later duplicate
             ' wins.
-            While xarray(intPosicao) <> ""
+            While intPosicao <= UBound(xarray) AndAlso xarray(intPosicao) <> ""
                 intPosicao = intPosicao + 1
             End While
         End If
@@ -1332,6 +1331,7 @@ SaidaComErro:
                 ' A key with nothing after "=" is dropped, so it cannot blank out a value set
                 ' earlier on the command line.
                 If Right(strVariavel, 1) <> "=" Then
+                    If intPosicao > UBound(xarray) Then ReDim Preserve xarray(intPosicao)
                     xarray(intPosicao) = "/" & strVariavel
 
                     If MsgOk > 0 And DirectoriaAplicacao <> "" Then FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", "WelnoLia, " & Now & " LerFicheiroParametros(" & intPosicao & ")(" & OcultarPalavraPasse(xarray(intPosicao)) & ")")
@@ -1346,6 +1346,7 @@ SaidaComErro:
         Exit Function
 
 SaidaComErro:
+        If i > 0 Then FileClose(i)
 
         'Cria o gestor do Ficheiro de Erros
         If DirectoriaAplicacao <> "" Then FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\WelnoLia_Erros.txt", "WelnoLia, " & Now & " LerFicheiroParametros(" & Err.Description & ")")
