@@ -49,7 +49,7 @@ Partial Module Processamento
             ' The query groups on employee and date after filtering to one of each, so row 0 is
             ' the only row. In the SQL branch the minute total goes back onto the 1899-12-30 base,
             ' so 150 becomes 02:30.
-            FaltasCodificadas = IIf(BaseSqlCronos <> "", DateAdd(DateInterval.Minute, CDbl(rowsFaltas.Rows(0).Item("HorasFalta")), CDate("1899-12-30")), rowsFaltas.Rows(0).Item("HorasFalta"))
+            FaltasCodificadas = If(BaseSqlCronos <> "", DateAdd(DateInterval.Minute, CDbl(rowsFaltas.Rows(0).Item("HorasFalta")), CDate("1899-12-30")), rowsFaltas.Rows(0).Item("HorasFalta"))
 
         Next
 
