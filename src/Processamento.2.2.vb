@@ -89,8 +89,7 @@ TrataErro:
 
         On Error GoTo TrataErro
 
-        ' Set here and never changed below, so the function returns True on every path, including
-        ' after a logged error.
+        ' Set here; only the error path below turns it to False after the error is logged.
         DiasProcessamento = True
 
         ' An unset start date (the Date default) leaves the table untouched.
@@ -161,6 +160,7 @@ TrataErro:
         Else
             MsgBox(Err.Description)
         End If
+        DiasProcessamento = False
         Exit Function
     End Function
 
