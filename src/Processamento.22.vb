@@ -18,8 +18,8 @@ Partial Module Processamento
         Dim temFalta As Boolean
         Dim HorarioSaidaDia As Date
 
-        ' The result is set True here and no path sets it False. An error stops all remaining
-        ' rules and is only logged or shown.
+        ' The result is set True here and False by the error handler. An error stops all
+        ' remaining rules and is logged or shown.
         On Error GoTo trata_erro
         CalcFaltaFimDia = True
 
@@ -69,6 +69,7 @@ Partial Module Processamento
                 CodigoFalta = 0
                 TemFaltaValida = False
                 Indice = 0
+                MinToleranciaAux = #12:00:00 AM#
                 ' Indice is the absence code whose monthly total limits this rule: AposCodigoFalta
                 ' for Tipo 2 or 3, the rule's own code for Tipo 1 with a positive CreditoMensal,
                 ' otherwise 0 and no total is read.
@@ -91,12 +92,16 @@ Partial Module Processamento
                         ' spanning two months measures every record against the first month.
                         strSql = "SELECT Sum(Case When not HorasEmpregado.Horas Is Null Then abs(DateDiff(minute ,'1899-12-30',HorasEmpregado.Horas)) end) AS TotHorasFalta FROM HorasEmpregado WHERE CodigoFalta = " & Str(Indice) & " And NumeroEmpregado = " & Str(tbHorasEmpregado.Rows(Y)("NumeroEmpregado")) & " And Year(HorasEmpregado.DataInicio) = " & Str(Year(dtDataInicio)) & " And Month(HorasEmpregado.DataInicio) = " & Str(Month(dtDataInicio))
                     Else
-                        strSql = "SELECT Sum(iif(not HorasEmpregado.Horas Is Null ,HorasEmpregado.Horas))) AS TotHorasFalta FROM HorasEmpregado WHERE CodigoFalta = " & Str(Indice) & " And NumeroEmpregado = " & Str(tbHorasEmpregado.Rows(Y)("NumeroEmpregado")) & " And Year(HorasEmpregado.DataInicio) = " & Str(Year(dtDataInicio)) & " And Month(HorasEmpregado.DataInicio) = " & Str(Month(dtDataInicio))
+                        strSql = "SELECT Sum(iif(not HorasEmpregado.Horas Is Null ,HorasEmpregado.Horas)) AS TotHorasFalta FROM HorasEmpregado WHERE CodigoFalta = " & Str(Indice) & " And NumeroEmpregado = " & Str(tbHorasEmpregado.Rows(Y)("NumeroEmpregado")) & " And Year(HorasEmpregado.DataInicio) = " & Str(Year(dtDataInicio)) & " And Month(HorasEmpregado.DataInicio) = " & Str(Month(dtDataInicio))
                     End If
 
                     tbFaltas = WelnoLia.LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(strSql)
                     If Not IsDBNull(tbFaltas.Rows(0)("TotHorasFalta")) Then
-                        TotHorasFalta = tbFaltas.Rows(0)("TotHorasFalta")
+                        If BaseSqlCronos <> "" Then
+                            TotHorasFalta = DateAdd(DateInterval.Minute, CDbl(tbFaltas.Rows(0)("TotHorasFalta")), CDate("1899-12-30"))
+                        Else
+                            TotHorasFalta = tbFaltas.Rows(0)("TotHorasFalta")
+                        End If
                     Else
                         ' No earlier time this month counts as zero.
                         TotHorasFalta = #12:00:00 AM#
@@ -167,12 +172,14 @@ Partial Module Processamento
                                     ' For Tipo 3 the stored time is the found record's Horas
                                     ' passed through Arredonda with AtrasoAte.
                                     dtAtrasada = Arredonda(CDate(tbHorasEmpregadoAux.Rows(0)("Horas")), CDate(tbAtrasos.Rows(i)("AtrasoAte")), Date.MinValue)
+                                Else
+                                    dtAtrasada = CDate(tbHorasEmpregadoAux.Rows(0)("Horas"))
                                 End If
                                 CodigoFalta = tbAtrasos.Rows(i)("CodigoFalta")
 
-                                ' Writes the time as "HH:mm" and the rule's code to every TipoHora
-                                ' 1 record of the employee with that exact start.
-                                strSqlAux = "Update HorasEmpregado Set HorasEmpregado.Horas=" & strBd & Format(dtAtrasada, "HH:mm") & strBd & "," & " HorasEmpregado.CodigoFalta=" & CStr(CodigoFalta) & " Where HorasEmpregado.TipoHora = 1" & " And HorasEmpregado.NumeroEmpregado = " & tbHorasEmpregado.Rows(Y)("NumeroEmpregado") & " And HorasEmpregado.DataInicio = " & strBd & Format(tbHorasEmpregado.Rows(Y)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & strBd
+                                ' Writes the time as "HH:mm" and the rule's code to every uncoded
+                                ' TipoHora 1 record of the employee with that exact start.
+                                strSqlAux = "Update HorasEmpregado Set HorasEmpregado.Horas=" & strBd & IIf(BaseSqlCronos <> "", "1899-12-30 ", "") & Format(dtAtrasada, "HH:mm") & strBd & "," & " HorasEmpregado.CodigoFalta=" & CStr(CodigoFalta) & " Where HorasEmpregado.TipoHora = 1" & " And HorasEmpregado.NumeroEmpregado = " & tbHorasEmpregado.Rows(Y)("NumeroEmpregado") & " And HorasEmpregado.DataInicio = " & strBd & Format(tbHorasEmpregado.Rows(Y)("DataInicio"), "yyyy-MM-dd HH:mm:ss") & strBd & " And HorasEmpregado.CodigoFalta Is Null"
 
                                 FastExecNonQuery(strSqlAux)
 
@@ -210,6 +217,7 @@ Partial Module Processamento
         Next
         Exit Function
 trata_erro:
+        CalcFaltaFimDia = False
         ' With MsgOk 0 the error is appended to ErrosWS.txt in the application folder; otherwise
         ' it is shown in a message box.
         If MsgOk = 0 Then
