@@ -222,9 +222,9 @@ TrataErro:
         ' AjudasCusto value equals a later Escalao, rows already converted match that later pass
         ' as well.
         For i = 0 To Rst.Rows.Count - 1
-            ' The start date is dtDataFim plus AjudasCustoDias + 1 days, and it is never earlier
-            ' than dtDataIni. For example, AjudasCustoDias = 3 gives dtDataFim + 4 days.
-            dtDataAux = DateAdd(DateInterval.Day, Rst.Rows(i)("AjudasCustoDias") + 1, dtDataFim)
+            ' The window is the last AjudasCustoDias days up to dtDataFim, and it never starts
+            ' before dtDataIni. For example, AjudasCustoDias = 3 gives dtDataFim - 2 days.
+            dtDataAux = DateAdd(DateInterval.Day, -Rst.Rows(i)("AjudasCustoDias") + 1, dtDataFim)
             If dtDataAux < dtDataIni Then dtDataAux = dtDataIni
             ' Only overtime rows (TipoHora 2 or 3) with no JustificacaoExtra are affected, so
             ' justified extras keep their code.
@@ -341,7 +341,7 @@ TrataErro:
 
         ' The minimum comes from the active subsidy of type 0. It defaults to midnight when no row
         ' is found.
-        dtMinimoHoras = CDate(LerCampoTabela("FixaSubsidios", "MinimoHoras", "Activo=-1 And TipoSubsidio=0", #12:00:00 AM#))
+        dtMinimoHoras = CDate(LerCampoTabela("FixaSubsidios", "MinimoHoras", "Activo<>0 And TipoSubsidio=0", #12:00:00 AM#))
         ' The minimum is converted to minutes so it can be compared with the summed Minutos
         ' column. For example, 04:30 gives 270.
         MinimoMinutos = DateDiff(DateInterval.Minute, #12:00:00 AM#, CDate(Format(dtMinimoHoras, "HH:mm")))
