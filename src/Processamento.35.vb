@@ -53,6 +53,10 @@ Partial Module Processamento
                     ' Rows with neither value are deleted without updating the remembered values,
                     ' so a repeat after such a row still counts as consecutive.
                     DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Delete From HorarioEmpregado Where NumeroEmpregado=" & lngNumeroEmpregado & " And HorarioEmpregado.DataVigor='" & Format(_dtsHorarios.Rows(i)("DataVigor"), "yyyy-MM-dd HH:mm:ss") & "'")
+                Else
+                    ' A registered row with neither value stays, so the next row is a change.
+                    _iHorario = 0
+                    _iTurno = 0
                 End If
             Else
                 ' When a row has both a schedule and a shift, only the schedule is compared.
