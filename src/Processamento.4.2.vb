@@ -42,7 +42,7 @@ Partial Module Processamento
         ReAnt = 0
         datInicio = Nothing
         For i = 0 To rsProcess.Rows.Count - 1
-            intHorario = 0 'vai verificar se há horários alterados
+            If ReAnt <> rsProcess.Rows(i).Item("NumeroEmpregado") Then intHorario = 0 'vai verificar se há horários alterados
             Causa = ""
             ' Reset for each row. "*" is passed to DiaFeriado when no territorial zone is looked
             ' up, and is also the lookup's fallback.
