@@ -290,13 +290,15 @@ TrataErro:
         ' Inicializar false
         temFaltaJustificada = False
 
-        ' Each row overwrites the result, so the last matching row in DataInicio order decides.
+        ' Rows are checked in DataInicio order until one of them covers the date. A shorter row
+        ' sets True and leaves the rest of the period to the rows after it, which can set False.
         For i = 0 To rsRegistoEmp.Rows.Count - 1
 
             ' DateDiff by day counts date boundaries, so 23:00 to 00:30 the next day already gives
             ' 1 and the row counts as justified whatever its hours.
             If DateDiff(DateInterval.Day, CDate(rsRegistoEmp.Rows(i).Item("DataInicio")), CDate(rsRegistoEmp.Rows(i).Item("DataFim"))) >= 1 Then
                 temFaltaJustificada = True
+                Exit For
             Else
                 ' The HH:mm strings are zero-padded 24-hour values, so comparing them as strings
                 ' follows time order. Only the day of the month is compared here, not the full
@@ -311,14 +313,16 @@ TrataErro:
                 Else
                     If Microsoft.VisualBasic.Format(DataHoraIni, "yyyy-MM-dd HH:mm") = Microsoft.VisualBasic.Format(rsRegistoEmp.Rows(i).Item("DataInicio"), "yyyy-MM-dd HH:mm") Then
                         temFaltaJustificada = True
+                        Exit For
                     Else
                         ' The yyyy-MM-dd HH:mm strings sort in time order, so this asks whether
                         ' the absence ends no later than DataFim.
                         If Not Microsoft.VisualBasic.Format(LordaVex.FuncoesWeb.SomaDataHora(DataHoraIni, HorasFalta, 1), "yyyy-MM-dd HH:mm") > Microsoft.VisualBasic.Format(rsRegistoEmp.Rows(i).Item("DataFim"), "yyyy-MM-dd HH:mm") Then
                             HorasFalta = LordaVex.FuncoesWeb.SomaHoras(HorasFalta, CDate(rsRegistoEmp.Rows(i).Item("Horas")), -1)
                             temFaltaJustificada = True
+                            Exit For
                         Else
-                            ' This can turn a True from an earlier row back to False.
+                            ' This can turn the True of an earlier, shorter row back to False.
                             temFaltaJustificada = False
                         End If
                     End If
