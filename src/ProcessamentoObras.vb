@@ -327,7 +327,7 @@ TrataNewError:
             ' A new run starts whenever employee, Emissor, work order, workshop, phase or day
             ' changes. intIndiceSkip keeps the first row of that run, and every later merge
             ' extends that row. CodigoExtra is not part of this check.
-            If lngNumeroEmpregadoLast <> rs.Rows(i)("NumeroEmpregado") Or intTipoExtraLast <> rs.Rows(i)("Emissor") Or lngOrdemTrabalhoLast <> rs.Rows(i)("OrdemTrabalho") Or strOficinaLast <> rs.Rows(i)("Oficina") Or intFaseLast <> rs.Rows(i)("Fase") Or dtDataLast <> rs.Rows(i)("Data") Then
+            If lngNumeroEmpregadoLast <> rs.Rows(i)("NumeroEmpregado") Or intTipoExtraLast <> rs.Rows(i)("Emissor") Or lngOrdemTrabalhoLast <> rs.Rows(i)("OrdemTrabalho") Or strOficinaLast <> rs.Rows(i)("Oficina") Or (Not IsDBNull(rs.Rows(i)("Fase")) AndAlso intFaseLast <> rs.Rows(i)("Fase")) Or dtDataLast <> rs.Rows(i)("Data") Then
                 intIndiceSkip = i
             End If
             lngNumeroEmpregadoLast = rs.Rows(i)("NumeroEmpregado")
@@ -352,7 +352,7 @@ TrataNewError:
                     ' Two rows merge only when the next row starts at the exact instant the
                     ' current one ends, and all keys and CodigoExtra match. Example: 08:00-10:00
                     ' and 10:00-12:00 become one record of 08:00-12:00.
-                    If lngNumeroEmpregadoLast = rs.Rows(i + 1)("NumeroEmpregado") And intTipoExtraLast = rs.Rows(i + 1)("Emissor") And lngOrdemTrabalhoLast = rs.Rows(i + 1)("OrdemTrabalho") And strOficinaLast = rs.Rows(i + 1)("Oficina") And rs.Rows(i + 1)("Data") = dtDataLast And rs.Rows(i + 1)("DataHoraInicio") = datDataRegFim And intCodigoExtra = rs.Rows(i + 1)("CodigoExtra") And intFaseLast = rs.Rows(i + 1)("Fase") Then
+                    If lngNumeroEmpregadoLast = rs.Rows(i + 1)("NumeroEmpregado") And intTipoExtraLast = rs.Rows(i + 1)("Emissor") And lngOrdemTrabalhoLast = rs.Rows(i + 1)("OrdemTrabalho") And strOficinaLast = rs.Rows(i + 1)("Oficina") And rs.Rows(i + 1)("Data") = dtDataLast And rs.Rows(i + 1)("DataHoraInicio") = datDataRegFim And intCodigoExtra = rs.Rows(i + 1)("CodigoExtra") And (IsDBNull(rs.Rows(i + 1)("Fase")) OrElse intFaseLast = rs.Rows(i + 1)("Fase")) Then
                         ' The end carries forward, so a chain of 08-10, 10-12 and 12-13 extends
                         ' the first record to 13:00.
                         datDataRegFim = rs.Rows(i + 1)("DataHoraFim")
