@@ -275,13 +275,13 @@ Partial Module Processamento
         If LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) <> 0 Then
             strModulo = LerCampoTabela("SisConfiguracaoGeral", "Aplicacao", "Codigo=1", "Cronos")
             If LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) = 1 Then
-                InserirFalhaPicagens(1, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
-                InserirFalhaPicagens(4, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
+                InserirFalhaPicagens(1, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
+                InserirFalhaPicagens(4, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
             ElseIf LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) = 2 Then
-                InserirFalhaPicagens(1, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
-                InserirFalhaPicagens(2, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
-                InserirFalhaPicagens(3, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
-                InserirFalhaPicagens(4, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, dtDataIni, dtDataFim, strModulo = "Obras")
+                InserirFalhaPicagens(1, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
+                InserirFalhaPicagens(2, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
+                InserirFalhaPicagens(3, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
+                InserirFalhaPicagens(4, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
             ElseIf LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) = 3 Then
                 RecolhaDados.InserirPontoPrevisto(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, False, True, True)
                 RecolhaDados.InserirPontoPrevistoAlmoco(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, False, LimiteInferiorTempoExtra, False, True, False, True)
@@ -317,7 +317,7 @@ Partial Module Processamento
         escaloesBancoHoras(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae)
 
         escaloesMaximoAno(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datae)
-        DescansoCompensatorio(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, dtDataIni, dtDataFim, ExtraPeriodoDescanso)
+        DescansoCompensatorio(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, ExtraPeriodoDescanso)
         CriarExtraaPartirServicoExterno(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae)
         CompensacoesManuaisExtras(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, #12:00:00 AM#, datas, datae)
 
@@ -334,8 +334,8 @@ Partial Module Processamento
         ' A WHERE fragment without the keyword; arredondarFaltas supplies the rest of the
         ' statement.
         strSQL = " HorasEmpregado.NumeroEmpregado >= " & lngNumeroEmpregadoIni & " And HorasEmpregado.NumeroEmpregado <= " & lngNumeroEmpregadoFim &
-        " And HorasEmpregado.Data >= " & sp & Format(dtDataIni, "yyyy-MM-dd") & sp &
-        " And HorasEmpregado.Data <= " & sp & Format(dtDataFim, "yyyy-MM-dd") & sp
+        " And HorasEmpregado.Data >= " & sp & Format(datas, "yyyy-MM-dd") & sp &
+        " And HorasEmpregado.Data <= " & sp & Format(datae, "yyyy-MM-dd") & sp
         arredondarFaltas(strSQL)
 
         escaloesMaximoMes(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae)
@@ -364,10 +364,10 @@ Partial Module Processamento
 
 
         If blnProcessarGlobal = True And blnObras = False Then
-            RegistaAccao("WelnoLia, Processamento Interrompido por (" & lngUtilizadorActual & ")  Tempo processamento = " & TimeSerial(DateDiff(DateInterval.Hour, dtDataGlobal, Now), DateDiff(DateInterval.Minute, dtDataGlobal, Now), DateDiff(DateInterval.Second, dtDataGlobal, Now)))
+            RegistaAccao("WelnoLia, Processamento Interrompido por (" & lngUtilizadorActual & ")  Tempo processamento = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtDataGlobal, Now)))
         Else
             If Not blnObras Then
-                RegistaAccao("WelnoLia, Fim processamento de Ponto efectuado por (" & lngUtilizadorActual & ")  Duração = " & TimeSerial(DateDiff(DateInterval.Hour, dtDataGlobal, Now), DateDiff(DateInterval.Minute, dtDataGlobal, Now), DateDiff(DateInterval.Second, dtDataGlobal, Now)))
+                RegistaAccao("WelnoLia, Fim processamento de Ponto efectuado por (" & lngUtilizadorActual & ")  Duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtDataGlobal, Now)))
             End If
         End If
 
