@@ -23,6 +23,18 @@ Public Class ArranqueTestes
     End Sub
 
     <Fact>
+    Public Sub ParametrosIniComMaisDeVinteLinhasLeTodas()
+        Dim strPasta As String = NovaPasta()
+        Dim Linhas As List(Of String) = Enumerable.Range(1, 20).Select(Function(k) "OPCAO" & k & "=1").ToList()
+        Linhas.AddRange({"MSGOK=1", "DIRECTORIAAPLICACAO=" & strPasta, "OPERACAO=50"})
+        File.WriteAllLines(Path.Combine(strPasta, "Parametros.Ini"), Linhas)
+
+        Assert.Equal(0, Executar(strPasta, ""))
+
+        Assert.Contains("Main(Operacoes=50)", File.ReadAllText(Path.Combine(strPasta, "WelnoLia_Log.txt")))
+    End Sub
+
+    <Fact>
     Public Sub LerParametrosPreencheOperacoesEOpcoes()
         Dim Parametros(20) As String
         Parametros(0) = "/OPERACAO=20;24"

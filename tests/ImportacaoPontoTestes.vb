@@ -49,6 +49,18 @@ Public Class ImportacaoPontoTestes
     End Sub
 
     <Fact>
+    Public Sub FicheiroTxtComOSeparadorIndicado()
+        Dim strPasta As String = NovaPasta()
+        Dim strBase As String = NovaBaseDados(strPasta, "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (5, 'Ana')")
+        File.WriteAllText(Path.Combine(strPasta, "cronos.mdw"), "")
+        File.WriteAllLines(Path.Combine(strPasta, "Ponto1.txt"), {"1;5;2026-03-02 08:00"})
+
+        Abrir(strPasta, 20, "/BASEACCESSCRONOS=" & strBase, "/FICHEIROTXT=.\Ponto1.txt", "/FICHSEPARADOR=;")
+
+        Assert.Equal({"5|2026-03-02 08:00:00|1"}, Consultar(strBase, "SELECT NumeroEmpregado, DataHora, Relogio FROM Ponto"))
+    End Sub
+
+    <Fact>
     Public Sub FicheiroTxtParaOServicoWebPedeOProcessamentoDosEmpregadosEDiasLidos()
         Dim strPasta As String = NovaPasta()
         Dim strBase As String = NovaBaseDados(strPasta,

@@ -168,4 +168,44 @@ Public Class ProcessamentoTestes
             Processar(strPasta, strBase))
     End Sub
 
+    <Fact>
+    Public Sub DiasAntesDaAdmissaoNaoTemFaltasEAsExtrasParamNoMaximoDoPeriodo()
+        Dim d0 As Date = Today.AddDays(-3), d1 As Date = Today.AddDays(-2), d2 As Date = Today.AddDays(-1)
+        Dim strPasta As String = NovaPasta()
+        Dim Dados As List(Of String) = Horario(d0, {1, 2}, d0, d1, d2)
+        Dados.Add("UPDATE Pessoal SET Admissao = " & Dia(d2, "00:00") & " WHERE NumeroEmpregado = 2")
+        Dados.Add("UPDATE HorariosPeriodos SET MaximoHoras = '1899-12-30 01:00:00' WHERE TipoPeriodo = 2")
+        Dados.Add(Picagens(1, d0, "09:00", "13:00", "14:00", "18:00"))
+        Dados.Add(Picagens(1, d1, "09:00", "13:00", "14:00", "18:00"))
+        Dados.Add(Picagens(1, d2, "09:00", "13:00", "14:00", "19:30"))
+        Dados.Add(Picagens(2, d2, "09:00", "13:00", "14:00", "18:00"))
+        Dim strBase As String = NovaBaseDados(strPasta, Dados.ToArray())
+
+        Dim a As String = Format(d0, "yyyy-MM-dd"), b As String = Format(d1, "yyyy-MM-dd"), c As String = Format(d2, "yyyy-MM-dd")
+        ' O empregado 2 só conta desde a admissão; a hora e meia extra fica no máximo de uma hora.
+        Assert.Equal({
+            "1|0|" & a & "|00:00:00|00:00:00|08:00:00||",
+            "1|0|" & b & "|00:00:00|00:00:00|08:00:00||",
+            "1|0|" & c & "|00:00:00|00:00:00|09:30:00||",
+            "1|2|" & c & "|18:00:00|19:30:00|01:00:00||1",
+            "2|0|" & c & "|00:00:00|00:00:00|08:00:00||"},
+            Processar(strPasta, strBase))
+    End Sub
+
+    <Fact>
+    Public Sub ExtrasDosUltimosDiasPassamAoCodigoDeAjudasDeCusto()
+        Dim d As Date = Today.AddDays(-1)
+        Dim strPasta As String = NovaPasta()
+        Dim Dados As List(Of String) = Horario(d, {1}, d)
+        Dados.Add("UPDATE EspecialidadesEscaloes SET AjudasCusto = 7, AjudasCustoDias = 3 WHERE Escalao = 1")
+        Dados.Add(Picagens(1, d, "09:00", "13:00", "14:00", "20:00"))
+        Dim strBase As String = NovaBaseDados(strPasta, Dados.ToArray())
+
+        Dim s As String = Format(d, "yyyy-MM-dd")
+        Assert.Equal({
+            "1|0|" & s & "|00:00:00|00:00:00|10:00:00||",
+            "1|2|" & s & "|18:00:00|20:00:00|02:00:00||7"},
+            Processar(strPasta, strBase))
+    End Sub
+
 End Class
