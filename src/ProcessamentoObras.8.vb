@@ -75,7 +75,7 @@ Partial Module ProcessamentoObras
             If CodNormalNoturno <> 0 Then
                 GrupoEspecialidade = FuncoesWeb.LerCampoTabela("EspecialidadesEscaloes", "Grupo", "NumeroHorasNormais <> 0", 0)
 
-                CodigoEspEscalao = FuncoesWeb.LerCampoTabela("EspecialidadesEscaloes", "Escalao", "NumeroHorasEscalao <> Null And NumeroHorasEscalao > '1899-12-30 12:00:00 AM' And Grupo = " & GrupoEspecialidade, 0)
+                CodigoEspEscalao = FuncoesWeb.LerCampoTabela("EspecialidadesEscaloes", "Escalao", "Not NumeroHorasEscalao Is Null And NumeroHorasEscalao > '1899-12-30 12:00:00 AM' And Grupo = " & GrupoEspecialidade, 0)
 
             End If
 
@@ -94,7 +94,7 @@ Partial Module ProcessamentoObras
                 ' The balance entry uses varData as both start and end, with type 2 and
                 ' CodigoExtra as its code.
                 InserirPontoObra(varNumeroEmpregado, varData, varData, varData, dtTempoExtra, 2, CodigoExtra, _
-                                           varArredondarExtrasPara, varArredondarExtrasDepoisDe, varLimiteInferiorTempoExtra, TipoHorarioAnt, totaldiaextras(i, 5) = "1:00:00", _
+                                           varArredondarExtrasPara, varArredondarExtrasDepoisDe, varLimiteInferiorTempoExtra, TipoHorarioAnt, totaldiaextras(indiceExtras, 5) = "1:00:00", _
                                            blnRepetir, CodigoEspEscalao)
 
             End If
@@ -195,7 +195,7 @@ TrataErro:
                   "PontoObras.Oficina = '" & Replace(dtDados.Rows(intCont).Item("Oficina") & "", "'", "''") & "'" & " AND " & _
                   "PontoObras.Fase = " & dtDados.Rows(intCont).Item("Fase") & " AND " & _
                   "PontoObras.NumeroEmpregado = " & dtDados.Rows(intCont).Item("NumeroEmpregado") & " And " & _
-                  "PontoObras.DataHoraInicio = '" & Format(dataInicio, "yyyy-MM-dd HH:mm:ss") & "'"
+                  "PontoObras.DataHoraInicio = '" & Format(dtDados.Rows(intCont).Item("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'"
                     LigacaoFastOLEDB.FastExecNonQuery(strSql)
 
                     PontoRepetido = True
@@ -215,7 +215,7 @@ TrataErro:
 
                         strSql = "Update PontoObras SET PontoObras.DataHoraFim = '" & Format(dtDados.Rows(intCont).Item("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'" & _
                             ", PontoObras.DataHoraFimOriginal = '" & Format(dataFimAnt, "yyyy-MM-dd HH:mm:ss") & "'" & _
-                             " WHERE PontoObras.Emissor = " & dtDados.Rows(intCont).Item("Emissor") & _
+                             " WHERE PontoObras.Emissor = " & TipoEmissor & _
                   " AND PontoObras.OrdemTrabalho = " & OrdemTrabalho & " AND PontoObras.Oficina = '" & Replace(Oficina, "'", "''") & "'" & " AND PontoObras.Fase = " & Fase & _
                   " AND PontoObras.NumeroEmpregado = " & Str(lngNEmpregado) & " AND PontoObras.DataHoraInicio = '" & Format(dataInicio, "yyyy-MM-dd HH:mm:ss") & "'"
                         LigacaoFastOLEDB.FastExecNonQuery(strSql)
@@ -226,7 +226,7 @@ TrataErro:
                         If lngNEmpregado = dtDados.Rows(intCont).Item("NumeroEmpregado") _
                               And (dtDados.Rows(intCont).Item("DataHoraInicio") = dtDados.Rows(intCont).Item("DataHoraFim") _
                                 Or (TipoEmissor = dtDados.Rows(intCont).Item("Emissor") And OrdemTrabalho = dtDados.Rows(intCont).Item("OrdemTrabalho") _
-                                        And Oficina = dtDados.Rows(intCont).Item("Oficina") _
+                                        And Oficina = dtDados.Rows(intCont).Item("Oficina") & "" _
                                         And FuncoesWeb.SomaHoras(dtDados.Rows(intCont).Item("DataHoraFim"), dtDados.Rows(intCont).Item("DataHoraInicio"), -1) < IntervaloPontosRepetidos)) Then
 
                             strSql = "Delete from PontoObras WHERE PontoObras.Exportado=0 AND " & _
@@ -284,7 +284,7 @@ TrataErro:
                 lngNEmpregado = dtDados.Rows(intCont).Item("NumeroEmpregado")
                 TipoEmissor = dtDados.Rows(intCont).Item("Emissor")
                 OrdemTrabalho = dtDados.Rows(intCont).Item("OrdemTrabalho")
-                Oficina = dtDados.Rows(intCont).Item("Oficina")
+                Oficina = dtDados.Rows(intCont).Item("Oficina") & ""
                 ' A null Fase leaves the previous reference's Fase in place for the keys built
                 ' later.
                 If Not IsDBNull(dtDados.Rows(intCont).Item("Fase")) Then
