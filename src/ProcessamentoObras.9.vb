@@ -155,7 +155,7 @@ TrataErro:
         SQLUpdPontoObras = "Update PontoObras Set "
         'Se altera hora de início
         If dtDataHoraInicio <> Nothing Then
-            dtDataHoraInicioLinha = dt.Rows(i)("DataHoraInicio")
+            dtDataHoraInicioLinha = dtDataHoraInicio
             SQLUpdPontoObras = SQLUpdPontoObras & " DataHoraInicio='" & Format(dtDataHoraInicio, "yyyy-MM-dd HH:mm") & "'"
             If alterarHoraOriginal Then
                 SQLUpdPontoObras = SQLUpdPontoObras & ", DataHoraIniOriginal='" & Format(dtDataHoraInicio, "yyyy-MM-dd HH:mm") & "'"
@@ -204,7 +204,7 @@ TrataErro:
                 dtFimObraAux = dt.Rows(i)("DataHoraFimOriginal")
             End If
 
-            lngHoras = CalcHorasObras(dt.Rows(i)("NumeroEmpregado"), dt.Rows(i)("DataHoraInicio"), dtDataHoraFim, dt.Rows(i)("CodigoExtra"), dtArredondarExtrasPara, dtArredondarExtrasDepoisDe, dtIniObraAux, dtFimObraAux, dtSquare, blnArredondarEntradaSaidaDia)
+            lngHoras = CalcHorasObras(dt.Rows(i)("NumeroEmpregado"), IIf(dtDataHoraInicio <> Nothing, dtDataHoraInicio, dt.Rows(i)("DataHoraInicio")), dtDataHoraFim, dt.Rows(i)("CodigoExtra"), dtArredondarExtrasPara, dtArredondarExtrasDepoisDe, dtIniObraAux, dtFimObraAux, dtSquare, blnArredondarEntradaSaidaDia)
             ' Durations are stored as times on 1899-12-30, the OLE base date. HH:mm drops whole
             ' days, so 25:30 is written as 01:30.
             SQLUpdPontoObras = SQLUpdPontoObras & Virgula & " NumeroHoras='1899-12-30 " & Format(lngHoras, "HH:mm") & "'"
