@@ -133,11 +133,11 @@ Partial Module ProcessamentoObras
             End If
         Loop
 
-        ' The end moves forward, not back, until it is valid. If it is not after the start,
+        ' The end moves back one day at a time until it is valid. If it is not after the start,
         ' nothing is processed.
         Do Until ValidaData(dtFimPeriodo, #12:00:00 AM#, "", True) = True
             If dtFimPeriodo > dtDia Then
-                dtFimPeriodo = DateAdd(DateInterval.Day, 1, dtFimPeriodo)
+                dtFimPeriodo = DateAdd(DateInterval.Day, -1, dtFimPeriodo)
             Else
                 Exit Function
             End If
@@ -264,7 +264,7 @@ Partial Module ProcessamentoObras
         End If
 
         ' Compensations run only if some escalão has normal hours set.
-        If LerCampoTabela("EspecialidadesEscaloes", "NumeroHorasNormais", "NumeroHorasNormais <> Null", #12:00:00 AM#) > #12:00:00 AM# Then Call CompensacoesObras(lngPrimeiroCadastrado, lngUltimoCadastrado, dtDia, dtFimPeriodo)
+        If LerCampoTabela("EspecialidadesEscaloes", "NumeroHorasNormais", "NumeroHorasNormais Is Not Null", #12:00:00 AM#) > #12:00:00 AM# Then Call CompensacoesObras(lngPrimeiroCadastrado, lngUltimoCadastrado, dtDia, dtFimPeriodo)
 
         ' The duration is built from whole seconds through CInt. A run of more than 32767 seconds
         ' overflows and goes to the error handler, skipping the steps below.
@@ -312,8 +312,8 @@ TrataNewError:
         Dim lngNumeroEmpregadoLast As Long
         Dim lngOrdemTrabalhoLast As Long
 
-        ' The result is set to True before any work, so it stays True even when the error handler
-        ' runs.
+        ' The result is set to True before any work, and the error handler sets it back to
+        ' False.
         JuntarPeriodosContinuos = True
 
         ' The merge needs continuous pieces to be next to each other, which this ordering
@@ -325,15 +325,16 @@ TrataNewError:
         datDataRegFim = UltimaDataLida
         For i = 0 To rs.Rows.Count - 1
             ' A new run starts whenever employee, Emissor, work order, workshop, phase or day
-            ' changes. intIndiceSkip keeps the first row of that run, and every later merge
+            ' changes, or when the previous row did not join this one. intIndiceSkip keeps the
+            ' first row of that run, and every later merge
             ' extends that row. CodigoExtra is not part of this check.
-            If lngNumeroEmpregadoLast <> rs.Rows(i)("NumeroEmpregado") Or intTipoExtraLast <> rs.Rows(i)("Emissor") Or lngOrdemTrabalhoLast <> rs.Rows(i)("OrdemTrabalho") Or strOficinaLast <> rs.Rows(i)("Oficina") Or (Not IsDBNull(rs.Rows(i)("Fase")) AndAlso intFaseLast <> rs.Rows(i)("Fase")) Or dtDataLast <> rs.Rows(i)("Data") Then
+            If lngNumeroEmpregadoLast <> rs.Rows(i)("NumeroEmpregado") Or intTipoExtraLast <> rs.Rows(i)("Emissor") Or lngOrdemTrabalhoLast <> rs.Rows(i)("OrdemTrabalho") Or strOficinaLast <> rs.Rows(i)("Oficina") & "" Or (Not IsDBNull(rs.Rows(i)("Fase")) AndAlso intFaseLast <> rs.Rows(i)("Fase")) Or dtDataLast <> rs.Rows(i)("Data") Then
                 intIndiceSkip = i
             End If
             lngNumeroEmpregadoLast = rs.Rows(i)("NumeroEmpregado")
             intTipoExtraLast = rs.Rows(i)("Emissor")
             lngOrdemTrabalhoLast = rs.Rows(i)("OrdemTrabalho")
-            strOficinaLast = rs.Rows(i)("Oficina")
+            strOficinaLast = rs.Rows(i)("Oficina") & ""
             ' A null phase keeps the previous row's phase, so it compares equal to the row before.
             If IsDBNull(rs.Rows(i)("Fase")) = False Then intFaseLast = rs.Rows(i)("Fase")
             dtDataLast = rs.Rows(i)("Data")
@@ -352,7 +353,7 @@ TrataNewError:
                     ' Two rows merge only when the next row starts at the exact instant the
                     ' current one ends, and all keys and CodigoExtra match. Example: 08:00-10:00
                     ' and 10:00-12:00 become one record of 08:00-12:00.
-                    If lngNumeroEmpregadoLast = rs.Rows(i + 1)("NumeroEmpregado") And intTipoExtraLast = rs.Rows(i + 1)("Emissor") And lngOrdemTrabalhoLast = rs.Rows(i + 1)("OrdemTrabalho") And strOficinaLast = rs.Rows(i + 1)("Oficina") And rs.Rows(i + 1)("Data") = dtDataLast And rs.Rows(i + 1)("DataHoraInicio") = datDataRegFim And intCodigoExtra = rs.Rows(i + 1)("CodigoExtra") And (IsDBNull(rs.Rows(i + 1)("Fase")) OrElse intFaseLast = rs.Rows(i + 1)("Fase")) Then
+                    If lngNumeroEmpregadoLast = rs.Rows(i + 1)("NumeroEmpregado") And intTipoExtraLast = rs.Rows(i + 1)("Emissor") And lngOrdemTrabalhoLast = rs.Rows(i + 1)("OrdemTrabalho") And strOficinaLast = rs.Rows(i + 1)("Oficina") & "" And rs.Rows(i + 1)("Data") = dtDataLast And rs.Rows(i + 1)("DataHoraInicio") = datDataRegFim And intCodigoExtra = rs.Rows(i + 1)("CodigoExtra") And (IsDBNull(rs.Rows(i + 1)("Fase")) OrElse intFaseLast = rs.Rows(i + 1)("Fase")) Then
                         ' The end carries forward, so a chain of 08-10, 10-12 and 12-13 extends
                         ' the first record to 13:00.
                         datDataRegFim = rs.Rows(i + 1)("DataHoraFim")
@@ -361,6 +362,8 @@ TrataNewError:
                         ' in-memory table, so the loop still visits it and compares it with the
                         ' row after.
                         FastExecNonQuery("Delete From PontoObras Where PontoObras.NumeroEmpregado=" & rs.Rows(i + 1)("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rs.Rows(i + 1)("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'")
+                    Else
+                        intIndiceSkip = i + 1
                     End If
                 End If
             End If
@@ -371,6 +374,7 @@ TrataNewError:
         Exit Function
 
 TrataNewError:
+        JuntarPeriodosContinuos = False
         If MsgOk = 0 Then
             GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now() & " JuntarPeriodosContinuos() " & Err.Description)
         Else
