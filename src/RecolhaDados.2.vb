@@ -390,23 +390,36 @@ Module RecolhaDados
         End While
 
         ' This resets Processar to 0 for every employee, not only those flagged at 66. It runs
-        ' only when this routine set the flag, and not at all if an error jumps to the handler.
+        ' only when this routine set the flag; after an error the handler does the same.
         If EliminarDiasProc = True Then DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("UPDATE Pessoal SET Pessoal.Processar = 0")
 
         'Retorna as horas de trabalho, intervalo, início e fim do dia, renumera os dias em que não houve início/fim do dia
         strFiltro = "qryPontoRegistosDia.NumeroEmpregado >= " & EmpregadoIni & " And qryPontoRegistosDia.NumeroEmpregado <= " & EmpregadoFim
-        ' Day totals are rebuilt only after all moves are written, and only for the requested
+        ' Day totals are rebuilt once the moves are written, and only for the requested
         ' range without the extra days.
         Processamento.DiasProcEmpregadoRegistosDia(strFiltro, DataIni, DataFim, lngEvento, strEventos)
 
-        FuncoesWeb.RegistaAccao("WelnoLia, Fim Verificação Início/fim do Dia,  duração = " & TimeSerial(DateDiff(DateInterval.Hour, time, Now()), DateDiff(DateInterval.Minute, time, Now()), DateDiff(DateInterval.Second, time, Now())))
+        FuncoesWeb.RegistaAccao("WelnoLia, Fim Verificação Início/fim do Dia,  duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, time, Now())))
 
         TrabVal4.Clear()
 
         Exit Sub
 
-' Any error ends the routine here without a log entry.
+' Errors go to ErrosWS.txt when MsgOk is 0 and to a message box otherwise. The Processar flag
+' set here is then cleared and the day totals are rebuilt.
 Erro_VerHoraInicioFimDia:
+
+        If MsgOk = 0 Then
+            FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " VerHoraInicioFimDia() " & Err.Description)
+        Else
+            MsgBox(Err.Description)
+        End If
+        Resume Fim_VerHoraInicioFimDia
+
+Fim_VerHoraInicioFimDia:
+        On Error Resume Next
+        If EliminarDiasProc = True Then DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("UPDATE Pessoal SET Pessoal.Processar = 0")
+        Processamento.DiasProcEmpregadoRegistosDia("qryPontoRegistosDia.NumeroEmpregado >= " & EmpregadoIni & " And qryPontoRegistosDia.NumeroEmpregado <= " & EmpregadoFim, DataIni, DataFim, lngEvento, strEventos)
 
     End Sub
 
@@ -616,10 +629,11 @@ Erro_AlterarData:
             ' Only a target exactly one day earlier is applied. A group whose first
             ' DataHoraHorario is 02:00 on the previous calendar day moves; one at 23:15 does not.
             ' TrabVal is not re-read, so grouping follows the original Data.
-            If CDate(dtData) = TrabVal.Rows(i).Item("Data") - 1 Then
+            If CDate(dtData) = DateAdd(DateInterval.Day, -1, CDate(TrabVal.Rows(i).Item("Data"))) Then
                 strSql = "Update Ponto Set Data=" & strSimboloData & Format(dtData, "yyyy-MM-dd") & strSimboloData & " Where NumeroEmpregado=" & NumeroEmpregado & " And DataHora=" & strSimboloData & Format(TrabVal.Rows(i).Item("DataHora"), "yyyy-MM-dd HH:mm:ss") & strSimboloData
                 TrabVal2 = DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(strSql)
             End If
+Proximo_AlterarDataPonto:
             i = i + 1
         End While
 
@@ -629,15 +643,16 @@ Fim_AlterarDataPonto:
 
         Exit Sub
 
-' Errors resume at the next statement, so one failing row does not stop the loop. Nothing is
-' logged when MsgOk is 0.
+' Errors resume at the next row, so one failing row does not stop the loop. Errors go to
+' ErrosWS.txt when MsgOk is 0.
 Erro_AlterarDataPonto:
 
         If MsgOk = 0 Then
+            FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " AlterarDataPonto() " & Err.Description)
         Else
             MsgBox("Erro imprevisto: " & Err.Description, MsgBoxStyle.Critical, "Erro")
         End If
-        Resume Next
+        Resume Proximo_AlterarDataPonto
 
     End Sub
 
@@ -848,6 +863,8 @@ ProcessamentoExtrasObras_ERRO:
         intCont = 0
         While intCont < TrabDados.Rows.Count
             intPontoPrevisto = TrabDados.Rows(intCont).Item("InserirPontoPrevisto")
+            dtIniAux2 = #12:00:00 AM#
+            dtIniAux3 = #12:00:00 AM#
             dtHoraInicio = TrabDados.Rows(intCont).Item("DataHorainicio")
             dtHoraFim = TrabDados.Rows(intCont).Item("DataHoraFim")
             ValorCalc = DateDiff(DateInterval.Minute, dtHoraInicio, dtHoraFim)
@@ -988,6 +1005,7 @@ ProcessamentoExtrasObras_ERRO:
             lngNumLinhas += 1
 
         End While
+        InserirPontoPrevisto = True
 
         TrabDados.Clear()
 
@@ -1068,14 +1086,17 @@ ByVal dtLimiteInferiorTempoExtra As Date, ByVal blnFiltrarHorariosPontoPrevisto 
         lngNumLinhas = 0
 
         If TrabDados.Rows.Count > 0 Then
-            ' The tolerance is read from the first row only and applied to all rows. A zero
-            ' tolerance falls back to dtLimiteInferiorTempoExtra.
+            ' The tolerance is read from the first row here and again for each row in the loop.
+            ' A zero tolerance falls back to dtLimiteInferiorTempoExtra.
             dtToleranciaPontoPrevisto = CDate(IIf(IsDBNull(TrabDados.Rows(intCont).Item("ToleranciaPontoPrevisto")) = True, #12:00:00 AM#, TrabDados.Rows(intCont).Item("ToleranciaPontoPrevisto")))
             If dtToleranciaPontoPrevisto = #12:00:00 AM# Then dtToleranciaPontoPrevisto = dtLimiteInferiorTempoExtra
         End If
 
         intCont = 0
         While intCont < TrabDados.Rows.Count
+
+            dtToleranciaPontoPrevisto = CDate(IIf(IsDBNull(TrabDados.Rows(intCont).Item("ToleranciaPontoPrevisto")) = True, #12:00:00 AM#, TrabDados.Rows(intCont).Item("ToleranciaPontoPrevisto")))
+            If dtToleranciaPontoPrevisto = #12:00:00 AM# Then dtToleranciaPontoPrevisto = dtLimiteInferiorTempoExtra
 
             ' Breaks are added only on days that already have an unvoided punch on the date of the
             ' period start.
@@ -1290,7 +1311,7 @@ Err_EliminarPontoRealizado:
 
         strSQL6 = " SELECT Ponto.NumeroEmpregado, Ponto.Data " & _
            "FROM Ponto WHERE Ponto.Anulado=0 And Ponto.NumeroEmpregado = " & Str(lngNumeroEmpregado) & _
-           " And Ponto.Data='" & Format(Data, "yyyy-MM-dd") & "'"
+           " And Ponto.Data=" & strSimboloData & Format(Data, "yyyy-MM-dd") & strSimboloData
         TrabVal6 = DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(strSQL6)
 
         If TrabVal6.Rows.Count <> 0 Then
@@ -1395,7 +1416,11 @@ TemFaltaDia_ERR:
             While File0 <> ""
                 NumFicheiros = NumFicheiros + 1
                 File0 = Dir()
-                If Not File0 = "" Then Ficheiros(NumFicheiros) = Funcoes.verPath(nomeFicheiro) & "\" & File0
+                If File0 = "WelnoLia_Log.txt" Or File0 = "ErrosWS.txt" Then
+                    NumFicheiros -= 1
+                ElseIf Not File0 = "" Then
+                    Ficheiros(NumFicheiros) = Funcoes.verPath(nomeFicheiro) & "\" & File0
+                End If
             End While
         Else
             ReDim Ficheiros(NumFicheiros)
