@@ -335,6 +335,7 @@ ImportarDadosAnviz_MDB_err:
         rsPon = FastExecReader(strSql)
         LngCont = 0
         x = 0
+VerHoraInicioFimDia_linha:
         While x < rsPon.Rows.Count
             ' Resets the per-employee state. The query excludes employee numbers below 1, so the
             ' first row always takes this branch. From here on, intRegistadoPor is the punch's
@@ -550,16 +551,21 @@ ImportarDadosAnviz_MDB_err:
 
         strSQLSeleccao = "qryPontoRegistosDia.NumeroEmpregado >= " & CStr(EmpregadoIni) & " And qryPontoRegistosDia.NumeroEmpregado <= " & CStr(EmpregadoFim)
         Processamento.DiasProcEmpregadoRegistosDia(strSQLSeleccao, DataIni, DataFim, lngEvento, strEventosPessoal)
-        RegistaAccao("WelnoLia, Fim Verificação Início/fim do Dia,  duração = " & TimeSerial(DateDiff(DateInterval.Hour, dtDataHora, Now()), DateDiff(DateInterval.Minute, dtDataHora, Now()), DateDiff(DateInterval.Second, dtDataHora, Now())))
+        RegistaAccao("WelnoLia, Fim Verificação Início/fim do Dia,  duração = " & TimeSerial(0, 0, DateDiff(DateInterval.Second, dtDataHora, Now())))
 
         rsPon.Clear()
 
         Exit Sub
 
-' An error advances x by one and resumes after the failing statement, so the batch continues
-' instead of aborting.
+' An error is logged. Inside the punch loop processing resumes at the next row; elsewhere it
+' resumes after the failing statement, so the batch continues instead of aborting.
 VerHoraInicioFimDia_err:
-        x = x + 1
+        GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now() & " VerHoraInicioFimDia() " & Err.Description)
+        If LngCont < rsPon.Rows.Count Then
+            LngCont = LngCont + 1
+            x = LngCont
+            Resume VerHoraInicioFimDia_linha
+        End If
         Resume Next
 
     End Sub
@@ -731,21 +737,23 @@ HoraInicioFimDiaLivre_err:
             DataActual = rsPon.Rows(x).Item("Data")
             ' Only a target exactly one day before the stored workday rewrites the row. Other
             ' differences are left as they are.
-            If Data = rsPon.Rows(x).Item("Data") - 1 Then
+            If Data = DateAdd(DateInterval.Day, -1, rsPon.Rows(x).Item("Data")) Then
                 rs = FastExecReader("Update Ponto Set Data=" & cFecho & Format(Data, "yyyy-MM-dd") & cFecho & " Where NumeroEmpregado=" & CStr(NumEmpregado) & " And DataHora=" & cFecho & Format(rsPon.Rows(x).Item("DataHora"), "yyyy-MM-dd HH:mm:ss") & cFecho)
             End If
+AlterarDataPonto_proximo:
             x = x + 1
         End While
         rsPon.Clear()
         Exit Sub
-' When MsgOk = 0 errors are silent, and processing continues with the next statement in either
+' When MsgOk = 0 errors go to ErrosWS.txt, and processing continues with the next row in either
 ' mode.
 AlterarDataPonto_err:
         If Principal.MsgOk = 0 Then
+            GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now() & " AlterarDataPonto() " & Err.Description)
         Else
             MsgBox("Erro imprevisto: " & Err.Description, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "Erro")
         End If
-        Resume Next
+        Resume AlterarDataPonto_proximo
     End Sub
 
 
@@ -830,7 +838,7 @@ AlterarDataPonto_err:
             dtLimiteInferiorTempoExtra = LerCampoTabela("SisConfiguracaoGeral", "LimiteInferiorTempoExtra", "Codigo=1", "0:00")
             PontoPrevisto = InserirPontoPrevisto(lngPrimeiroNumero, lngUltimoNumero, dtDataProc, dtDataUltimo, True, True, False)
 
-            'Se foi inserido algum ponto actualiza a data da ultima recolha
+            'Se a insercao dos pontos previstos terminou actualiza a data da ultima recolha
             If PontoPrevisto Then
                 AlteraCampoTabela("SisConfiguracaoGeral", "DataUltimaRecolha", cFecho & Format(dtDataUltimo, "yyyy-MM-dd HH:mm") & cFecho, "Codigo=1")
             End If
@@ -939,6 +947,8 @@ PontoPrevisto_err:
         lngNumero = 0
         x = 0
         While (x < rsConsulta.Rows.Count)
+            dtHoraIni1Ref = Nothing
+            dtHoraIni2Ref = Nothing
 
             ' Only the minute part of the tolerance is used. Any minutes above zero switch the row
             ' to random mode, overriding the pontoAleatorio argument.
@@ -1087,6 +1097,7 @@ PontoPrevisto_err:
             lngNumeroEmpregado_Ant = lngNumEmpregado
             lngNumero = lngNumero + 1
         End While
+        InserirPontoPrevisto = True
         rsConsulta.Clear()
         Exit Function
 
@@ -1354,11 +1365,10 @@ EliminarPontoRealizado_err:
 
         On Error GoTo TemPontoDia_err
 
-        ' The date is always quoted with a single quote, whatever strSimboloData holds. On any
-        ' error the result is False.
+        ' The date is quoted with strSimboloData. On any error the result is False.
         strSql = " SELECT Ponto.NumeroEmpregado, Ponto.Data FROM Ponto" & _
         " WHERE Ponto.Anulado=0 And Ponto.NumeroEmpregado = " & Str(lngNumeroEmpregado) & _
-        " And Ponto.Data='" & Format(Data, "yyyy-MM-dd") & "'"
+        " And Ponto.Data=" & strSimboloData & Format(Data, "yyyy-MM-dd") & strSimboloData
         rsSeleccao = FastExecReader(strSql)
         If rsSeleccao.Rows.Count <> 0 Then
             TemPontoDia = True
@@ -1435,7 +1445,7 @@ TemFaltaDia_err:
             If Funcoes.verPath(nomeFicheiro) = "" Then
                 Ficheiros(i) = linha
             Else
-                ' The two log files are skipped only when they are the first name returned.
+                ' The two log files are skipped.
                 If linha <> "WelnoLia_Log.txt" And linha <> "ErrosWS.txt" Then
                     Ficheiros(i) = Funcoes.verPath(nomeFicheiro) & "\" & linha
                 Else
@@ -1445,7 +1455,9 @@ TemFaltaDia_err:
             While linha <> ""
                 i = i + 1
                 linha = Dir()
-                If linha <> "" Then
+                If linha = "WelnoLia_Log.txt" Or linha = "ErrosWS.txt" Then
+                    i = i - 1
+                ElseIf linha <> "" Then
                     Ficheiros(i) = Funcoes.verPath(nomeFicheiro) & "\" & linha
                 End If
             End While
