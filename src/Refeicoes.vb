@@ -377,7 +377,7 @@ ErroFunction:
 
         strSQL = "SELECT Refeicoes.Descricao As DescRefeicao FROM Refeicoes INNER JOIN RefeicoesUtente ON Refeicoes.Refeicao = RefeicoesUtente.Refeicao " & _
                  "WHERE (cvdate(int(RefeicoesUtente.Data)) = " & _
-                 " (select DataProximaRefeicao From SisConfiguracaoGeral)) And " & _
+                 " (select cvdate(int(DataProximaRefeicao)) From SisConfiguracaoGeral)) And " & _
                  "RefeicoesUtente.NumeroEmpregado = " & Str(lngNumeroEmpregado)
         dttRefUtente = LigacaoFastOLEDB.FastExecReader(strSQL)
 
@@ -522,7 +522,7 @@ ErroFunction:
                  " FROM Pessoal, FixaTipoEmpregados" & _
                  " WHERE FixaTipoEmpregados.TipoEmpregado = Pessoal.TipoEmpregado AND" & _
                  " (FixaTipoEmpregados.PequenoAlmoco OR FixaTipoEmpregados.Almoco OR" & _
-                 " FixaTipoEmpregados.Jantar OR FixaTipoEmpregados.Extras) AND" & _
+                 " FixaTipoEmpregados.Jantar OR FixaTipoEmpregados.Ceia OR FixaTipoEmpregados.Extras) AND" & _
                  " Pessoal.NumeroEmpregado = " & CStr(lngNumeroEmpregado)
         dttPerTpRef = LigacaoFastOLEDB.FastExecReader(strSql)
 
@@ -1051,7 +1051,7 @@ ErroFunction:
                                     ByVal intRefeicao As Integer,
                                     ByVal blnVisitante As Boolean,
                                     ByVal Num_Relogio As Byte,
-                                    ByVal intrefeicaoHoje As Integer) As Boolean
+                                    ByRef intrefeicaoHoje As Integer) As Boolean
         '--------------------------------------------------------------------
         'descobrir se já existe marcação e se a refeição
         'ja foi efectuada
@@ -1073,7 +1073,7 @@ ErroFunction:
                  " And RefeicoesUtente.TipoRefeicao = " & IntTipoRef &
                  " And Not RefeicoesUtente.Efectuada" &
                  " And RefeicoesUtente.Relogio > 0" &
-                 " And RefeicoesUtente.Data = #" & Format(Now(), "yyyy-MM-dd") & "#" &
+                 " And cvdate(int(RefeicoesUtente.Data)) = #" & Format(Now(), "yyyy-MM-dd") & "#" &
                  " Order By RefeicoesUtente.DataHora"
 
         dttValidaRefRelogio = LigacaoFastOLEDB.FastExecReader(strSql)
@@ -1103,7 +1103,7 @@ ErroFunction:
                          " And RefeicoesUtente.TipoRefeicao = " & IntTipoRef &
                          " And Not RefeicoesUtente.Efectuada" &
                          " And RefeicoesUtente.Relogio > 0" &
-                         " And RefeicoesUtente.Data = #" & Format(Now(), "yyyy-MM-dd") & "#"
+                         " And cvdate(int(RefeicoesUtente.Data)) = #" & Format(Now(), "yyyy-MM-dd") & "#"
                 ' Marks every matching row for the day as eaten, not just the first one.
                 dtdummy = LigacaoFastOLEDB.FastExecReader(strSql)
                 If Not IsDBNull(dttValidaRefRelogio.Rows(0).Item("Refeicao")) Then
