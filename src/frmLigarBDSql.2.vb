@@ -27,7 +27,9 @@ Public Class frmLigarBDSql
         End If
 
 
-        LerFicheiroIni("LigarBD.ini", ficheirosIni)
+        If Not LerFicheiroIni("LigarBD.ini", ficheirosIni) Then
+            MsgBox("Não foi possível ler o ficheiro LigarBD.ini.", MsgBoxStyle.Exclamation)
+        End If
 
         ' Ficheiros para atualização
         If ficheirosIni(x, 0) <> "" Then
@@ -40,7 +42,7 @@ Public Class frmLigarBDSql
         x = 0
         ' Rows are filled in file order from non-empty lines, so the scan ends at the first row
         ' with an empty key, including a line that starts with "=".
-        While ficheirosIni(x, 0) <> ""
+        While x <= UBound(ficheirosIni, 1) AndAlso ficheirosIni(x, 0) <> ""
             If ficheirosIni(x, 0) = "Servidor" Then
                 txtNomeServidor.Text = ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "LoginAdministrador" Then
