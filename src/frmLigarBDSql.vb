@@ -28,7 +28,7 @@ Public Class frmLigarBDSql
       End If
       J = 0
       ' Stops at the first empty key. The array holds rows 0 to 30.
-      While aParametros(J, 0) <> ""
+      While J <= UBound(aParametros, 1) AndAlso aParametros(J, 0) <> ""
          If aParametros(J, 0) = "Servidor" Then
             txtNomeServidor.Text = aParametros(J, 1)
          ElseIf aParametros(J, 0) = "LoginAdministrador" Then
@@ -204,7 +204,7 @@ CatchPreencheFormulario:
       ' Each line of lstFicheiros is a file name joined to txtCaminho, with the MDF first. For
       ' example, with C:\Dados\ and the lines a.mdf and a.ldf, this gives
       ' @filename1=N'C:\Dados\a.mdf',@filename2=N'C:\Dados\a.ldf'. i is 0 here.
-      strSql = strSql & ",@filename" & i + 1 & "=N'" & TextoSql(txtCaminho.Text) & TextoSql(lstFicheiros.Text).Replace(vbLf, "',@filename" & i + 2 & "=N'" & TextoSql(txtCaminho.Text)) & "'"
+      strSql = strSql & ",@filename" & i + 1 & "=N'" & TextoSql(txtCaminho.Text) & TextoSql(lstFicheiros.Text).Replace(vbCr, "").Replace(vbLf, "',@filename" & i + 2 & "=N'" & TextoSql(txtCaminho.Text)) & "'"
       Myconn.CommandText = strSql
       AConn.Open()
       Regs = Myconn.ExecuteNonQuery()
@@ -254,6 +254,7 @@ Erro03:
 Errorliga:
       CriaUtilizadorSqlServer = False
       MsgBox("Erro a ligar a base de dados: " & Err.Description)
+      If AConn IsNot Nothing Then AConn.Close()
    End Function
 
    Public Function ExecutaSql(ByVal strSql As String) As Boolean
@@ -263,21 +264,22 @@ Errorliga:
       On Error GoTo CapturaE01
       ExecutaSql = False
 
-      Dim sqlComm As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand(l.ConnectionString)
+      Dim sqlComm As System.Data.OleDb.OleDbCommand = New System.Data.OleDb.OleDbCommand(strSql, Conn)
       sqlComm.CommandText = strSql
       sqlComm.Connection.InitializeLifetimeService()
       sqlComm.Connection.Open()
       sqlComm.CommandType = CommandType.Text
-      sqlComm.BeginExecuteNonQuery()
       sqlComm.ExecuteNonQuery()
+      Conn.Close()
       Return True
 CapturaE01:
       Err = True
+      Conn.Close()
       Exit Function
    End Function
 
    Private Sub DesligarBD_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles DesligarBD.Click
-      If MsgBox("Deseja Desligar a Base de Dados do servidor?", MsgBoxStyle.Question, "Deligar?") = MsgBoxResult.Ok Then
+      If MsgBox("Deseja Desligar a Base de Dados do servidor?", MsgBoxStyle.Question Or MsgBoxStyle.OkCancel, "Deligar?") = MsgBoxResult.Ok Then
          If Desligar_BD() Then
             MsgBox("O processo de desligar BD correu com sucesso.", MsgBoxStyle.Information, "Aviso")
          End If
@@ -307,9 +309,11 @@ CapturaE01:
       Myconn.CommandText = strSql
       AConn.Open()
       Regs = Myconn.ExecuteNonQuery()
+      AConn.Close()
       Return True
 Errorliga:
       MsgBox("Erro a desligar a base de dados: " & Err.Description)
+      If AConn IsNot Nothing Then AConn.Close()
       Return False
    End Function
 

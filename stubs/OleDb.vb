@@ -83,6 +83,7 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbConnection
+        Inherits MarshalByRefObject
         Implements IDisposable
 
         Public Property ConnectionString As String
@@ -185,6 +186,7 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbCommand
         Public Property CommandText As String
         Public Property Connection As OleDbConnection
+        Public Property CommandType As CommandType
         Public ReadOnly Property Parameters As New OleDbParameterCollection
 
         Public Sub New()
