@@ -28,7 +28,7 @@ Public Class frmLogExecucao
         Dim strPeriodicidadeEventos As String
 
         sair = True
-        ' Only the seconds part is used as the poll interval, so this default means one pass at
+        ' The whole time of day is used as the poll interval, so this default means one pass at
         ' most every 10 seconds.
         dtPeriodicidadeEventos = #12:00:10 AM#
 
@@ -62,8 +62,8 @@ Public Class frmLogExecucao
         If BAcessoBaseEventos Then
             strPeriodicidadeEventos = FuncoesWeb.LerCampoTabela("sisConfiguracaoGeral", "PeriodicidadeEventos", "Codigo=1", "")
             If strPeriodicidadeEventos <> "" Then
-                ' Only Second() of this value is read later, so "00:01:30" polls every 30 seconds
-                ' and "00:05:00" gives 0, meaning every pass runs.
+                ' The whole time of day of this value is read later, so "00:01:30" polls every 90
+                ' seconds and "00:05:00" every 300 seconds.
                 dtPeriodicidadeEventos = Format$(CDate(strPeriodicidadeEventos), "HH:mm:ss")
             End If
         End If
@@ -124,7 +124,7 @@ FuncSair:
         'Sair Valor de Retorno Erro
         i = 1
 
-        If TT < Second(dtPeriodicidadeEventos) Then Exit Sub
+        If TT < dtPeriodicidadeEventos.TimeOfDay.TotalSeconds Then Exit Sub
         dtTime2 = Now
 
         ' SQL AND binds tighter than OR, so this appended clause selects type 14 rows even when
