@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Controls are built in the designer partial; both meal labels start hidden.
 ''' </summary>
-Friend Class frmMAIN
+Partial Friend Class frmMAIN
 
 End Class
