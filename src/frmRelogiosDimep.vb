@@ -465,8 +465,8 @@ ErrorHandler:
             ' "3" does not.
             If Len(strEndereco) > 2 Then
                 'Coloca a porta IP do relógio
-                DimepTCP.CreateTcpComm("192.168.1.201", 4370)
-                Dimep.SetNetInfo("192.168.1.201", "", "", "")
+                DimepTCP.CreateTcpComm(strEndereco, 4370)
+                Dimep.SetNetInfo(strEndereco, "", "", "")
                 Dimep.InitDevice()
                 Dimep.FirstActivation("1", "")
 
