@@ -58,6 +58,8 @@ Partial Public Class frmRelogiosZK
             End If
             On Error GoTo ErrorHandler
         End If
+ContinuarDados:
+        On Error GoTo ErrorHandler
 
         strNome = Mid((strNome & Space(40)), 1, 40)
 
@@ -89,7 +91,7 @@ Partial Public Class frmRelogiosZK
                 NomeComputador = LordaVex.FuncoesWeb.NomeComputador()
                 objWSCronos.InserirPessoalLogin(lngEnrollNumber, NomeComputador)
                 If CodigoLogin = 0 Or CodigoLogin = lngWorkCode Then
-                    strEnvio = CronosWeb.Replace("_S", "") & IIf(Mid(CronosWeb.Replace("_S", ""), 1) = "/", "", "/") & "loginpage.aspx?Identificador=" & Uri.EscapeDataString(CStr(strIdentificador)) & IIf(strPalavraPasse = "", "", ";") & Uri.EscapeDataString(CStr(strPalavraPasse)) & "&Localizacao=" & Uri.EscapeDataString(CStr(NomeComputador))
+                    strEnvio = CronosWeb.Replace("_S", "") & IIf(CronosWeb.Replace("_S", "").EndsWith("/"), "", "/") & "loginpage.aspx?Identificador=" & Uri.EscapeDataString(CStr(strIdentificador)) & IIf(strPalavraPasse = "", "", ";") & Uri.EscapeDataString(CStr(strPalavraPasse)) & "&Localizacao=" & Uri.EscapeDataString(CStr(NomeComputador))
                     System.Diagnostics.Process.Start(strEnvio)
                 Else
                     WSSend = objWSCronos.InserirPonto(lngEnrollNumber, Format(dtDataHora, "yyyy-MM-dd HH:mm"), numRelogio, lngIsInValid)
@@ -111,6 +113,8 @@ Partial Public Class frmRelogiosZK
 
             On Error GoTo ErrorHandler
         End If
+ContinuarRegisto:
+        On Error GoTo ErrorHandler
 
         If FicheiroTXT <> "" Then
             GravaLinha(FicheiroTXT, cDadosPonto & " " & ObvolorMSG)
@@ -130,6 +134,11 @@ ErrorHandler:
 ErrorHandlerObjWs:
         If MsgOk = 2 Then
             MsgBox("Erro imprevisto em (CZKEM1_OnAttTransactionEx) CronosWeb: " & CronosWeb & " " & Err.Description, MsgBoxStyle.Critical, "Erro")
+        End If
+        If blnWSCronos Then
+            Resume ContinuarRegisto
+        Else
+            Resume ContinuarDados
         End If
     End Sub
 
@@ -180,7 +189,7 @@ ErrorHandlerObjWs:
         If sair = False Then
             Cancel = True
         Else
-            Call Form_Unload(0)
+            Cancel = False
         End If
         Exit Sub
 ErrorHandler:
@@ -227,7 +236,7 @@ ErrorHandler:
         objWinHttp.Open("POST", "https://clockapi.example/api", False)   'Definir método de envio e endereço e se envia de forma assíncrona
         objWinHttp.setRequestHeader("Content-Type", "application/json")
         objWinHttp.setRequestHeader("Authorization", "RelogioVirtual")
-        objWinHttp.Send("ClockID: " & strIdRelogio & ", ResourceID: " & strNumeroMecanografico & ", ResourceName: " & strNome & ", Action: " & strEntradaSaida & ", DateTimeLocal: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss") & ", DateTimeUTC: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss"))   'Enviar pedido ao servidor
+        objWinHttp.Send("{""ClockID"": " & JsonTexto(strIdRelogio) & ", ""ResourceID"": " & JsonTexto(strNumeroMecanografico) & ", ""ResourceName"": " & JsonTexto(strNome) & ", ""Action"": " & JsonTexto(strEntradaSaida) & ", ""DateTimeLocal"": " & JsonTexto(Format(dtDataHora, "yyyy-MM-dd HH:mm:ss")) & ", ""DateTimeUTC"": " & JsonTexto(Format(dtDataHora.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")) & "}")   'Enviar pedido ao servidor
         If (objWinHttp.Status = 200) Then
 
             strRetorno = "ClockID: " & strIdRelogio & ", ResourceID: " & strNumeroMecanografico & ", ResourceName: " & strNome & ", Action: " & strEntradaSaida & ", DateTimeLocal: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss") & ", DateTimeUTC: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss")
@@ -243,6 +252,10 @@ ErrorHandler:
             MsgBox("Erro imprevisto em Enviar_obvolor: " & Err.Description, MsgBoxStyle.Critical, "Erro")
         End If
         Exit Function
+    End Function
+
+    Private Function JsonTexto(ByVal s As String) As String
+        Return """" & If(s, "").Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t") & """"
     End Function
 
     Private Sub frmRelogiosZK_MinimumSizeChanged(sender As Object, e As EventArgs) Handles Me.MinimumSizeChanged
