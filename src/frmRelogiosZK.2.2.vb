@@ -70,12 +70,13 @@ Partial Public Class frmRelogiosZK
 
             ' request a last event from DataBase
             If externoSql = True Then
-                strComandoSql = "Select sisEventos.Contador" & " From sisEventos" & " Where sisEventos.TipoEvento=20"
+                strComandoSql = "Select sisEventos.Contador" & " From sisEventos" & " Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
                 ' Templates are logged against this sisEventos row of TipoEvento 20. A result of 0
                 ' means no sisEventosPessoal rows are written and no status is updated.
                 LastIdEventoUSB = DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar(strComandoSql)
             End If
 
+            CZKEM1.ReadAllUserID(Num_Relogio)
             If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Then
                 bRes = CZKEM1.GetFirmwareVersion(Num_Relogio, strVersion)
                 If intIdRelogio <> 0 Then FuncoesWeb.AlteraCampoTabela("sisConfiguracaoRelogios", "VersaoFirmware", strVersion, "TipoRelogio=" & intIdRelogio)
@@ -172,6 +173,7 @@ Partial Public Class frmRelogiosZK
                     gravarDadosUtilizador(intNumeroRelogio, numEmp, strNome, FingerData, Privilege, Flag, Password, rc, strCard)
 
                     While CZKEM1.GetUserTmpExStr(Num_Relogio, numEmp, fingerIdx, 0, strFingerPrint, Length)
+                        If intTamanhoAutoId = 10 Then fingerCount = numero_Digitais(Length)
                         bRes = gravarDigitais(Num_Relogio, numEmp, strNome, IIf(intTamanhoAutoId = 10, fingerCount, fingerIdx), fingerCount, strFingerPrint, FicheiroTXT, externoSql)
                         fingerIdx += 1
                         LerDigitaisRelogioZK += 1
@@ -273,7 +275,7 @@ Resumir:
 
             ' request a last event from DataBase
             If externoSql = True Then
-                strComandoSql = "Select sisEventos.Contador" & " From sisEventos" & " Where sisEventos.TipoEvento=20"
+                strComandoSql = "Select sisEventos.Contador" & " From sisEventos" & " Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
                 LastIdEventoUSB = DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar(strComandoSql)
                 If intIdRelogio <> 0 Then
                     intTamanhoAutoId = FuncoesWeb.LerCampoTabela("sisConfiguracaoRelogios", "Versao", "TipoRelogio=" & intIdRelogio, 9)
@@ -320,10 +322,11 @@ Resumir:
                             strPass = ""
                         End If
                     End If
-                    ' When TipoUtilizador is null, the previous row's value is reused, which is 0
-                    ' on the first row.
+                    ' A null TipoUtilizador is sent as 0.
                     If Not IsDBNull(dt.Rows(c).Item("TipoUtilizador")) Then
                         IdTipoUtilizador = CLng(dt.Rows(c).Item("TipoUtilizador"))
+                    Else
+                        IdTipoUtilizador = 0
                     End If
                     If Not IsDBNull(dt.Rows(c).Item("Activo")) Then
                         ' A null Activo is sent as an active user.
@@ -341,16 +344,16 @@ Resumir:
                     FingerData = CStr(dt.Rows(c).Item("Memo"))
                     '  name(24), Password(8), Privilege(4-> Employee) , Cardno(10) | Flag
                     If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Then
-                        ' The card number is staged only when non-empty, before the user-info call
-                        ' that follows.
-                        If String.Compare(numCartao, "") <> 0 Then CZKEM1.SetStrCardNumber(numCartao)
+                        ' The card number is staged, empty when there is none, before the user-info
+                        ' call that follows.
+                        CZKEM1.SetStrCardNumber(numCartao)
 
 
                         ' Str puts a leading space before positive numbers, so Trim is required.
                         ' For example, Str(123) gives " 123" and Trim makes it "123".
                         bRes = CZKEM1.SSR_SetUserInfo(MachineNumber, Trim(Str(numEmp)), strNome, strPass, IdTipoUtilizador, UserAtivo)
                     Else
-                        If String.Compare(numCartao, "") <> 0 Then CZKEM1.SetStrCardNumber(numCartao)
+                        CZKEM1.SetStrCardNumber(numCartao)
 
                         bRes = CZKEM1.SetUserInfo(MachineNumber, numEmp, strNome, strPass, IdTipoUtilizador, UserAtivo)
                     End If
@@ -397,10 +400,14 @@ Resumir:
                             End If
                         Else
                             ''UDI U100
-                            bRes = CZKEM1.SetUserTmpExStr(MachineNumber, Str(numEmp), dwTmpData, 0, FingerData)
-                            ' The slot is not reset per employee. It starts at 0 and counts up
-                            ' across all rows sent in this call.
-                            dwTmpData = dwTmpData + 1
+                            ' The slot is the last digit of Contador, as LerDigitaisRelogioZK stored it.
+                            intIndiceDigital = Int(dt.Rows(c).Item("Contador") / 10)
+                            If intTamanhoAutoId = 10 Then
+                                dwTmpData = 15
+                            Else
+                                dwTmpData = dt.Rows(c).Item("Contador") - intIndiceDigital * 10
+                            End If
+                            bRes = CZKEM1.SetUserTmpExStr(MachineNumber, Trim(Str(numEmp)), dwTmpData, 0, FingerData)
 
                         End If
                         ' Only templates the clock accepted are counted and logged, one
@@ -444,6 +451,10 @@ Resumir:
 
 TrataErro:
         If MsgOk = MsgBoxResult.Cancel Then MsgBox("Erro imprevisto em (enviarDigitaisRelogioZK() Linha " & intEndereco & "): " & Err.Description, MsgBoxStyle.Critical, "Erro")
+        If MachineNumber <> 0 Then
+            CZKEM1.RefreshData(MachineNumber)
+            CZKEM1.EnableDevice(MachineNumber, True)
+        End If
         Exit Function
 Resumir:
         If MsgOk = MsgBoxResult.Cancel Then MsgBox("Erro imprevisto em (enviarDigitaisRelogioZK() Linha " & intEndereco & ") CronosWeb: " & CronosWeb & " " & Err.Description, MsgBoxStyle.Critical, "Erro")
