@@ -75,10 +75,11 @@ Partial Public Class frmRelogiosZK
             ' Pending enrollment events are looked up only when a database is configured. Without
             ' one, lngEvento stays 0 and no employee is linked.
             If blnDadosWeb Then
-                sSql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20"
+                sSql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
                 lngEvento = DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar(sSql)
             End If
 
+            CZKEM1.ReadAllUserID(Num_Relogio)
             ' These models identify users by a string key and use the SSR_ calls. Other models use
             ' the numeric GetAllUserInfo path below.
             If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
@@ -219,6 +220,9 @@ Partial Public Class frmRelogiosZK
                     If blnDadosWeb Then gravarDadosUtilizador(intNumRelogio, Utilizador, ID_ZKNet, StrFilho, NumeroFuncao, bolEnable, CardNumber, Password, StrNome)
 
                     While CZKEM1.GetUserTmpExStr(Num_Relogio, CStr(Permissao), NumeroDeRegistos, 0, CmdEnroll, DadosVariaveisI)
+                        If ModeloRelogio = 10 Then
+                            Digital = numero_Digitais(DadosVariaveisI)
+                        End If
 
                         If lngUtilizadorActual = 0 Or Utilizador = lngUtilizadorActual Then
                             RetornoOK = gravarDigitais(Num_Relogio, Utilizador, ID_ZKNet, IIf(ModeloRelogio = 10, Digital, NumeroDeRegistos), Digital, CmdEnroll, FicheiroTXT, blnDadosWeb)
