@@ -42,6 +42,7 @@ Partial Public Class frmRelogiosZK
       Dim lngRegistosAfectados As Long
       Dim lngNumeroEventoDigitaisEliminadas As Long
       Dim bolResultado As Boolean
+      Dim bolContado As Boolean
 
       ' Returns -1 when the clock cannot be reached, -2 when neither database is configured, and
       ' otherwise the number of successful deletions.
@@ -54,7 +55,7 @@ Partial Public Class frmRelogiosZK
 
             ' **** Grava Evento ****
 
-            strOperacao = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=" & 20
+            strOperacao = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=" & 20 & " And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
             ' Looks up the pending event of type 20. A result of 0 turns off both the per-employee
             ' event rows and the final status update.
             lngNumeroEventoDigitaisEliminadas = FastExecScalar(strOperacao)
@@ -97,6 +98,9 @@ Partial Public Class frmRelogiosZK
                strData = datSQL.Rows(intContador)("Memo")
 
                ' Ler utilizador
+               strSenha = ""
+               intPrivilegio = 0
+               bolActivo = True
                bolResultado = CZKEM1.SSR_GetUserInfo(Num_Relogio, Trim(Str(lngNumeroEmpregado)), strNome, strSenha, intPrivilegio, bolActivo)
 
                ' Recriar o utilizador
@@ -105,6 +109,7 @@ Partial Public Class frmRelogiosZK
                If bolResultado Then
 
                   ' Eliminar as digitais
+                  bolContado = False
                   If InStr(1, strVerZK, "Ver 6.60") <> 0 And strModeloRelogio = "ZK_C" Then
 
                      ' Eliminar digitais de empregados ZK_C versão 6.6
@@ -115,6 +120,7 @@ Partial Public Class frmRelogiosZK
                      ' loop is skipped, so bolResultado still holds the user rewrite result, and
                      ' the count and event row below follow from it.
                      If lngNumeroDigitais > 0 Then
+                        bolContado = True
                         lngContador = 0
                         ' This tries slots 0 to 9 for the employee and ignores the row's own slot.
                         ' Each successful delete is followed by a second delete on the same slot.
@@ -138,7 +144,7 @@ Partial Public Class frmRelogiosZK
                   End If
 
                   If bolResultado Then
-                     EliminarDigitaisRelogioZK += 1
+                     If Not bolContado Then EliminarDigitaisRelogioZK += 1
                      MostrarEvolucao("", "Digitais elimidadas: (" & EliminarDigitaisRelogioZK & ")")
 
                      ' **** Grava Evento de Empregados nas Tabelas de Eventos ****
@@ -227,7 +233,7 @@ errLocal:
          ' Reads device parameters 1 to 35 in order. Each is written to the text file as
          ' "parameter,value" when FicheiroTXT is set, and to the database when one is configured.
          Do While lngParametro <= 35
-            CZKEM1.GetDeviceInfo(Num_Relogio, lngParametro, lngParametroValor)
+            If CZKEM1.GetDeviceInfo(Num_Relogio, lngParametro, lngParametroValor) Then
             If FicheiroTXT <> "" Then
                strOperacao = lngParametro & "," & lngParametroValor
                GravaLinha(FicheiroTXT, strOperacao)
@@ -244,12 +250,15 @@ errLocal:
                strDefinicoes(2, 1) = lngParametroValor
                InserirNovoRegisto("sisConfiguracaoRelogiosParametros", strDefinicoes, False, False)
             End If
+            End If
             lngParametro += 1
          Loop
 
          If bolAccess Then
             datSQL.Clear()
          End If
+
+         LerParametrosRelogioZK = True
 
       End If
 
@@ -296,13 +305,16 @@ Exit Function
    End Function
 
    ''' <summary>
-   ''' Returns True only when the connection opens and GetCardFun succeeds. The privilege read is
+   ''' Returns True only when the connection opens and SSR_GetUserInfo succeeds for strUtilizador. The privilege read is
    ''' not returned to the caller.
    ''' </summary>
    Public Function lerInformacaoUserZK(ByVal strEndereco As String, ByVal Num_Relogio As Byte, ByVal intBaud_Rate As Long, ByVal strUtilizador As String) As Boolean
 
       Dim bolResultado, bolOK As Boolean
       Dim lngPrivilegio As Long
+      Dim strNome As String = ""
+      Dim strSenha As String = ""
+      Dim bolActivo As Boolean
 
       lerInformacaoUserZK = False
 
@@ -315,7 +327,7 @@ Exit Function
          CZKEM1.ReadAllUserID(Num_Relogio)
 
          ' Privilégio do Utilizador
-         bolResultado = CZKEM1.GetCardFun(Num_Relogio, lngPrivilegio)
+         bolResultado = CZKEM1.SSR_GetUserInfo(Num_Relogio, strUtilizador, strNome, strSenha, lngPrivilegio, bolActivo)
 
          bolOK = bolResultado
 
@@ -358,6 +370,7 @@ Exit Function
       Dim strCartao As String
       Dim strData As String
       Dim bolInseriu As Boolean
+      Dim bolActivo As Boolean
 
       ' This function has no On Error handler, so exceptions from the SDK or from a null name
       ' reach the caller.
@@ -393,13 +406,13 @@ Exit Function
 
                If bolResultado Then
 
-                  ' Inserir utilizador
-                  bolResultado = CZKEM1.SSR_SetUserInfo(Num_Relogio, Trim(Str(lngNumeroEmpregado)), strNomeAbreviado, "", 0, True)
+                  ' Ler utilizador
+                  bolResultado = CZKEM1.SSR_GetUserInfo(Num_Relogio, Trim(Str(lngNumeroEmpregado)), strNome, strSenha, lngPrivilegio, bolActivo)
 
                Else
 
-                  ' Inserir utilizador
-                  bolResultado = CZKEM1.SetUserInfo(Num_Relogio, lngNumeroEmpregado, strNomeAbreviado, "", 0, True)
+                  ' Ler utilizador
+                  bolResultado = CZKEM1.GetUserInfo(Num_Relogio, lngNumeroEmpregado, strNome, strSenha, lngPrivilegio, bolActivo)
 
                End If
 
@@ -465,8 +478,6 @@ Exit Function
 
                   End If
 
-                  ' Falta é o defualt
-                  bolInseriu = True
 
                Else
 
@@ -485,7 +496,7 @@ Exit Function
    End Function
 
    ''' <summary>
-   ''' Does the same user write as LerTeclasFuncaoZK, followed by SSR_SetShortkey with the current
+   ''' Writes each user with an empty password and privilege 0, followed by SSR_SetShortkey with the current
    ''' values of the key variables.
    ''' </summary>
    Public Function ConfigurarTeclasFuncaoZK(ByVal strEndereco As String, ByVal Num_Relogio As Byte, ByVal intBaud_Rate As Long) As Boolean
@@ -528,6 +539,7 @@ Exit Function
                           "FROM (Pessoal INNER JOIN Objectos ON Pessoal.IdObjecto = Objectos.IdObjecto) INNER JOIN ObjectosImagens ON Objectos.IdObjecto = ObjectosImagens.IdObjecto " &
                           "Where Pessoal.Processar<>0 And Objectos.TipoObjecto=" & 40 & " And ObjectosImagens.TipoImagem=" & 41 & " " &
                           "ORDER BY Pessoal.NumeroEmpregado, ObjectosImagens.Contador"
+            datSQL = FastExecReader(strOperacao)
 
             bolResultado = MsgOk = 2
 
@@ -573,9 +585,6 @@ Exit Function
                         MsgBox("Erro ao enviar digitais  do Empregado nº " & lngNumeroEmpregado & " para o relógio nº " & Num_Relogio)
                      End If
                   End If
-                  ' Set whatever SSR_SetShortkey returned, so True follows from a successful user
-                  ' write alone.
-                  bolInseriu = True
                Else
                   If MsgOk = 2 Then
                      MsgBox("Erro ao iniciar envio de digitais do Empregado nº " & lngNumeroEmpregado & " para o relógio nº " & Num_Relogio)
