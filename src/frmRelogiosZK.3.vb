@@ -76,11 +76,16 @@ Partial Public Class frmRelogiosZK
                                     If CZKEM1.SSR_SetUserInfo(NEmpregadoZK, sSql, NomeUtilizador, SenhaZk, TipoUtilizador, False) Then
                                         Certo = CZKEM1.SetUserFaceStr(NEmpregadoZK, sSql, NDigitais, Digitaldados, NLinha)
                                         CZKEM1.GetLastError(CodigoErro)
+                                        If Certo = True Then
+                                            enviarDigitaisRelogioZK += 1
+                                        End If
                                     End If
                                 End If
                             End If
                         Loop
                     End Using
+                    CZKEM1.RefreshData(CInt(Num_Relogio))
+                    CZKEM1.EnableDevice(CInt(Num_Relogio), True)
                 Else
                     iu = FreeFile()
                     Using objReader As New System.IO.StreamReader(FicheiroTXT)
@@ -110,7 +115,7 @@ Partial Public Class frmRelogiosZK
                                     Certo = CZKEM1.SetUserInfo(NEmpregadoZK, NumCartaoZK, NomeUtilizador, SenhaZk, TipoUtilizador, NRegistosAcertos)
                                 End If
                                 If Certo = True Then
-                                    Certo = CZKEM1.SetUserTmpExStr(NEmpregadoZK, Str(NumCartaoZK), FingerIDZk, 0, Digitaldados)
+                                    Certo = CZKEM1.SetUserTmpExStr(NEmpregadoZK, Trim(Str(NumCartaoZK)), FingerIDZk, 0, Digitaldados)
                                     If Certo = True Then
                                         enviarDigitaisRelogioZK += 1
                                     End If
@@ -123,7 +128,7 @@ Partial Public Class frmRelogiosZK
 
             If TemBaseDados = True Then
                 'Codigo do Evento
-                CodigoEvento = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20"
+                CodigoEvento = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
                 EventoCVSD = LigacaoFastOLEDB.FastExecScalar(CodigoEvento)
 
                 If Not intIdRelogio = 0 Then
@@ -185,7 +190,7 @@ Partial Public Class frmRelogiosZK
                     PIN4ZK = CLng(Tb5.Rows(registo)("NumeroEmpregado"))
                     ' A null card number raises an error and ends the run with -3.
                     PIN7ZK = CLng(Tb5.Rows(registo)("NumeroCartaoPonto"))
-                    ' A null name or user type keeps the value from the previous row.
+                    ' A null name keeps the value from the previous row. A null user type becomes 0.
                     If Not IsDBNull(Tb5.Rows(registo)("NomeAbreviado")) Then
                         NomeUtilizador = CStr(Tb5.Rows(registo)("NomeAbreviado"))
                     End If
@@ -209,6 +214,8 @@ Partial Public Class frmRelogiosZK
 
                     If Not IsDBNull(Tb5.Rows(registo)("TipoUtilizador")) Then
                         TipoUtilizador = CInt(Tb5.Rows(registo)("TipoUtilizador"))
+                    Else
+                        TipoUtilizador = 0
                     End If
                     If Not IsDBNull(Tb5.Rows(registo)("Activo")) Then
                         ' Sets the user's enabled flag on the clock. A null Activo counts as
@@ -292,9 +299,15 @@ Partial Public Class frmRelogiosZK
                                 Certo = CZKEM1.SSR_SetUserTmpStr(Num_Relogio, Trim(Str(PIN7ZK)), FingerIDZk, CStr(Digitaldados))
                             End If
                         Else
-                            Certo = CZKEM1.SetUserTmpExStr(NEmpregadoZK, Str(PIN7ZK), FingerIDZk, 0, Digitaldados)
-                            ' In this branch the finger index does not come from Contador. It goes
-                            ' up by one after each upload and is not reset inside the loop.
+                            CadaFingerIDZK = CInt(Int(Tb5.Rows(registo)("Contador") / 10))
+                            If VersaoRelogio = 10 Then
+                                FingerIDZk = 15
+                            Else
+                                FingerIDZk = CLng(Tb5.Rows(registo)("Contador") - (CadaFingerIDZK * 10))
+                            End If
+                            Certo = CZKEM1.SetUserTmpExStr(NEmpregadoZK, Trim(Str(PIN7ZK)), FingerIDZk, 0, Digitaldados)
+                            ' In this branch the finger index is taken from Contador before each
+                            ' upload, so the increment below does not carry over to the next row.
                             FingerIDZk += 1
 
                         End If
@@ -356,11 +369,19 @@ Partial Public Class frmRelogiosZK
         Exit Function
 TrataErro:
         If MsgOk = 2 Then MsgBox("Erro imprevisto em (enviarDigitaisRelogioZK() Linha " & Num_registro & "): " & Err.Description, MsgBoxStyle.Critical, "Erro")
+        ReativarRelogioZK(CInt(Num_Relogio))
         enviarDigitaisRelogioZK = -3
         Exit Function
         If MsgOk = 2 Then MsgBox("Erro imprevisto em (enviarDigitaisRelogioZK() Linha " & Num_registro & ") CronosWeb: " & CronosWeb & " " & Err.Description, MsgBoxStyle.Critical, "Erro")
         enviarDigitaisRelogioZK = -3
         Resume Next
     End Function
+
+    Private Sub ReativarRelogioZK(NumeroRelogio As Integer)
+        Try
+            CZKEM1.EnableDevice(NumeroRelogio, True)
+        Catch
+        End Try
+    End Sub
 
 End Class
