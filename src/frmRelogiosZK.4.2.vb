@@ -112,6 +112,7 @@ Partial Public Class frmRelogiosZK
                     ' While this handler is active, a web-service error clears blnCronosWeb and
                     ' resumes at the next statement, so collection goes on.
                     On Error GoTo Erro_Ir_CronosWeb
+                    blnCronosWeb = True
                     strCronosWeb = CronosWeb & "/cronosservice.asmx?wsdl"
 
                     oServerXML = CreateObject("MSSOAP.SoapClient30")
@@ -134,8 +135,6 @@ Partial Public Class frmRelogiosZK
                         dtDataUltimaRecolha = FuncoesWeb.StrTran(strDataRecolha, ";", "", 0, 0)
                     End If
 
-                    blnCronosWeb = True
-
                     On Error GoTo Erro_RecolhaPonto_ZK
                     ' An empty date falls back to this clock's own date, matched by IP address.
                     ' Quotes are doubled because the IP is embedded in the filter text.
@@ -156,7 +155,7 @@ Partial Public Class frmRelogiosZK
 
                         iTentativa = 9
                         If strLerSemFiltrar <> "" Then
-                            blnLerSemFiltrarData = IIf(Mid(strLerSemFiltrar.Replace(";", ""), 1, 4) = "True", True, False)
+                            blnLerSemFiltrarData = IIf(Mid(strLerSemFiltrar.Replace(";", ""), 1, 4) = "True" Or Mid(strLerSemFiltrar.Replace(";", ""), 1, 2) = "-1", True, False)
                         End If
                     End If
 
@@ -223,6 +222,7 @@ Partial Public Class frmRelogiosZK
                         ' Written before the date filter, so the text file holds every record with
                         ' an employee number above 0. strLinha2 keeps dblRegistosZK for the
                         ' card-range check below.
+                        strLinha2 = dblRegistosZK
                         If FicheiroTXT <> "" And dblNumEmpregado > 0 Then
                             strLinha = CStr(Num_Relogio) & "," & dblNumEmpregado & "," & dtDataAux & "," & dblEntradaSaida & "," & dblRegistosZK & ", " & dblModoVerificacao
                             strLinha2 = dblRegistosZK
