@@ -55,7 +55,7 @@ Partial Public Class frmRelogiosZK
         ' A sisEventos row of type 20 links this run to an event. When its Contador is above 0,
         ' each employee processed is recorded under it, and the event is set to Status=1 at the
         ' end.
-        filtro = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20"
+        filtro = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
         eventoDataBase = FastExecScalar(filtro)
 
         Resposta = CZKEM1.GetFirmwareVersion(Num_Relogio, strVersao)
@@ -194,7 +194,7 @@ ErrorHandler:
             n = 0
 
             While lngParametro <= 35
-                CZKEM1.GetDeviceInfo(Num_Relogio, lngParametro, lngParametroValor)
+                If CZKEM1.GetDeviceInfo(Num_Relogio, lngParametro, lngParametroValor) Then
 
                 If FicheiroTXT <> "" Then
                     linhaDoFichOut = lngParametro & "," & lngParametroValor
@@ -211,11 +211,13 @@ ErrorHandler:
 
                     InserirNovoRegisto("sisConfiguracaoRelogiosParametros", valores, False, False)
                 End If
+                End If
 
                 lngParametro = lngParametro + 1
             End While
 
             If ActualizarBaseDados Then tblRelogios.Clear()
+            Result = True
         End If
 
         Return Result
@@ -254,17 +256,17 @@ ErrorHandler:
 
     ''' <summary>
     ''' ReadAllUserID loads the user list into SDK memory. Its result is not checked, and the return
-    ''' value reflects only GetCardFun.
+    ''' value reflects only SSR_GetUserInfo for strUtilizador.
     ''' </summary>
     Function lerInformacaoUserZK(ByVal strEndereco As String, ByVal Num_Relogio As Byte, ByVal intBaud_Rate As Long, ByVal strUtilizador As String) As Boolean
         Dim Result As Boolean = False
         Dim intPrivilegio As Long
         Dim Resposta As Boolean
-
+        Dim NOME As String = "", senha As String = "", Enable As Boolean
 
         If iniciarComunicacaoRelogioZK(strEndereco, Num_Relogio, intBaud_Rate) Then
             CZKEM1.ReadAllUserID(Num_Relogio)
-            Resposta = CZKEM1.GetCardFun(Num_Relogio, intPrivilegio)
+            Resposta = CZKEM1.SSR_GetUserInfo(Num_Relogio, strUtilizador, NOME, senha, intPrivilegio, Enable)
 
             If Resposta Then
                 Result = True
@@ -275,9 +277,8 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Writes each employee's rows to the device with the employee number as ID, an empty password,
-    ''' privilege 0 and enabled 1. The query yields one row per image, so an employee can be written
-    ''' more than once.
+    ''' Reads each employee's user on the device with the employee number as ID, then the shortcut
+    ''' keys. The query yields one row per image, so an employee can be read more than once.
     ''' </summary>
     Function LerTeclasFuncaoZK(ByVal strEndereco As String, ByVal Num_Relogio As Byte, ByVal intBaud_Rate As Long) As Boolean
         Dim Teclado As Long 'Tamanho do teclado
@@ -294,6 +295,7 @@ ErrorHandler:
         Dim NOME As String = ""
         Dim senha As String = ""
         Dim filtro As String
+        Dim Enable As Boolean
 
         Dim Result As Boolean = False
 
@@ -316,9 +318,9 @@ ErrorHandler:
 
                 ' SSR models take the user ID as a string, the others as a number.
                 If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
-                    Resposta = CZKEM1.SSR_SetUserInfo(Num_Relogio, Trim(Str(NumeroEmpregado)), NomeUser, "", 0, 1)
+                    Resposta = CZKEM1.SSR_GetUserInfo(Num_Relogio, Trim(Str(NumeroEmpregado)), NomeUser, senha, IDwNumber, Enable)
                 Else
-                    Resposta = CZKEM1.SetUserInfo(Num_Relogio, NumeroEmpregado, NomeUser, "", 0, 1)
+                    Resposta = CZKEM1.GetUserInfo(Num_Relogio, NumeroEmpregado, NomeUser, senha, IDwNumber, Enable)
                 End If
 
                 If Resposta Then
@@ -337,7 +339,6 @@ ErrorHandler:
                     Else
 
                     End If
-                    Result = True
                 Else
 
                 End If
@@ -376,6 +377,8 @@ ErrorHandler:
             filtro = filtro & " Where Pessoal.Processar<>0 And Objectos.TipoObjecto=" & 40 & " And ObjectosImagens.TipoImagem=" & 41
             filtro = filtro & " ORDER BY Pessoal.NumeroEmpregado, ObjectosImagens.Contador"
 
+            tblRelógio = FastExecReader(filtro)
+
             If MsgOk = 2 Then MsgBox("Início do envio de digitais do relógio nº " & Num_Relogio)
 
             For n = 0 To tblRelógio.Rows.Count - 1
@@ -400,7 +403,6 @@ ErrorHandler:
                     Else
                         If MsgOk = 2 Then MsgBox("Erro ao enviar digitais  do Empregado nº " & NumeroEmpregado & " para o relógio nº " & Num_Relogio)
                     End If
-                    Result = True
                 Else
                     If MsgOk = 2 Then MsgBox("Erro ao iniciar envio de digitais do Empregado nº " & NumeroEmpregado & " para o relógio nº " & Num_Relogio)
                 End If

@@ -348,6 +348,10 @@ Namespace Global.zkemkeeper
             Return True
         End Function
 
+        Public Function GetUserInfo(ByVal dwMachineNumber As Integer, ByVal dwEnrollNumber As Integer, ByRef Name As String, ByRef Password As String, ByRef Privilege As Integer, ByRef Enabled As Boolean) As Boolean
+            Return SSR_GetUserInfo(dwMachineNumber, CStr(dwEnrollNumber), Name, Password, Privilege, Enabled)
+        End Function
+
         Public Function GetStrCardNumber(ByRef ACardNumber As String) As Boolean
             ACardNumber = CartaoLido
             Return Ok()
