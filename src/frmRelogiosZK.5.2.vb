@@ -217,7 +217,7 @@ error_desactivado_03_02_2014:
 			'Recolher a hora a que ocorreu o evento de importação no sistema
 			If BaseDados Or FicheiroTXT <> "" Then
 				If BaseDados Then
-					strSql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20"
+					strSql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
 					' lngEvento stays 0 without a database, so no event rows are written or
 					' updated.
 					lngEvento = FastExecScalar(strSql)
@@ -230,12 +230,13 @@ error_desactivado_03_02_2014:
 
 
 				'Carregar os dados do utilizador
+				CZKEM1.ReadAllUserID(Num_Relogio)
 				If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Then
-					' The ZK_C and ZK_Face models return the employee number as text. CLng raises
-					' an error on non-numeric text, and ProcError then returns the count reached
-					' so far.
+					' The ZK_C and ZK_Face models return the employee number as text. A user
+					' whose number is not numeric is skipped, and the loop goes on.
 					Do While CZKEM1.SSR_GetAllUserInfo(Num_Relogio, NumEmpTrab, strNomeAbr, strPassword, TipoUtilizador, Activo)
 						CZKEM1.GetStrCardNumber(strCodigoCartao)
+						If Not IsNumeric(NumEmpTrab) Then Continue Do
 						lngNumEmp = CLng(NumEmpTrab)
 						intNumRelogio = Num_Relogio
 
@@ -361,7 +362,7 @@ ProcError:
 			BaseDados = (BaseAccessCronos <> "" Or BaseSqlCronos <> "")
 			'Preparar a recolha da hora a que ocorreu o evento de importação no sistema
 			If BaseDados Then
-				strSql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20"
+				strSql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
 				lngEvento = FastExecScalar(strSql)
 				' Only employees with a time card number and Processar set are sent, in
 				' employee-number order.
@@ -385,9 +386,9 @@ ProcError:
 					Do While Not j > rsAuxi.Rows.Count - 1
 
 						lngIdUtilizador = rsAuxi.Rows(j)("NumeroEmpregado")
-						If Not IsDBNull(rsAuxi.Rows(j).Item("NomeAbreviado")) Then strNomeAbr = rsAuxi.Rows(j)("NomeAbreviado") 'Tamanho 16
+						If Not IsDBNull(rsAuxi.Rows(j).Item("NomeAbreviado")) Then strNomeAbr = rsAuxi.Rows(j)("NomeAbreviado") Else strNomeAbr = "" 'Tamanho 16
 						If Not IsDBNull(rsAuxi.Rows(j).Item("SenhaRelogio")) Then strPassword = rsAuxi.Rows(j)("SenhaRelogio") Else strPassword = "" 'Tamanho 2
-						If Not IsDBNull(rsAuxi.Rows(j).Item("TipoUtilizador")) Then TipoUtilizador = rsAuxi.Rows(j)("TipoUtilizador")
+						If Not IsDBNull(rsAuxi.Rows(j).Item("TipoUtilizador")) Then TipoUtilizador = rsAuxi.Rows(j)("TipoUtilizador") Else TipoUtilizador = 0
 						If Not IsDBNull(rsAuxi.Rows(j).Item("Activo")) Then ActivoW = rsAuxi.Rows(j)("Activo") Else ActivoW = True
 						If Not IsDBNull(rsAuxi.Rows(j).Item("CodigoCartao")) Then strCodigoCartao = rsAuxi.Rows(j)("CodigoCartao") Else strCodigoCartao = ""
 						If Not IsDBNull(rsAuxi.Rows(j).Item("GrupoHorarioAcesso")) Then lngGrupoAcesso = rsAuxi.Rows(j)("GrupoHorarioAcesso") Else lngGrupoAcesso = 0
@@ -417,9 +418,9 @@ ProcError:
 				Else
 					Do While Not j > rsAuxi.Rows.Count - 1
 						lngIdUtilizador = rsAuxi.Rows(j)("NumeroEmpregado")
-						If Not IsDBNull(rsAuxi.Rows(j).Item("NomeAbreviado")) Then strNomeAbr = rsAuxi.Rows(j)("NomeAbreviado") 'Tamanho 16
+						If Not IsDBNull(rsAuxi.Rows(j).Item("NomeAbreviado")) Then strNomeAbr = rsAuxi.Rows(j)("NomeAbreviado") Else strNomeAbr = "" 'Tamanho 16
 						If Not IsDBNull(rsAuxi.Rows(j).Item("SenhaRelogio")) Then strPassword = rsAuxi.Rows(j)("SenhaRelogio") Else strPassword = "" 'Tamanho 2
-						If Not IsDBNull(rsAuxi.Rows(j).Item("TipoUtilizador")) Then TipoUtilizador = rsAuxi.Rows(j)("TipoUtilizador")
+						If Not IsDBNull(rsAuxi.Rows(j).Item("TipoUtilizador")) Then TipoUtilizador = rsAuxi.Rows(j)("TipoUtilizador") Else TipoUtilizador = 0
 						If Not IsDBNull(rsAuxi.Rows(j).Item("Activo")) Then ActivoW = rsAuxi.Rows(j)("Activo") Else ActivoW = True
 						If Not IsDBNull(rsAuxi.Rows(j).Item("CodigoCartao")) Then strCodigoCartao = rsAuxi.Rows(j)("CodigoCartao") Else strCodigoCartao = ""
 						If Not IsDBNull(rsAuxi.Rows(j).Item("GrupoHorarioAcesso")) Then lngGrupoAcesso = rsAuxi.Rows(j)("GrupoHorarioAcesso") Else lngGrupoAcesso = 0
@@ -471,6 +472,7 @@ ProcError:
 
 							Dim linha As String = sr.ReadLine()
 							Dim ss As String = linha
+							RetValCadUt = False
 							' Only non-empty lines that contain a comma are parsed. Field 0, the
 							' clock number, is ignored.
 							If ss > "" And InStr(1, ss, strSeparador) <> 0 Then
@@ -482,7 +484,7 @@ ProcError:
 								If Dados(4) = "True" Then ActivoW = True Else ActivoW = False
 								' The card field is optional. strPassword stays empty for users
 								' read from a file.
-								If UBound(Dados) >= 5 Then strCodigoCartao = Dados(5)
+								If UBound(Dados) >= 5 Then strCodigoCartao = Dados(5) Else strCodigoCartao = ""
 
 								If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Then
 									If strCodigoCartao <> "" Then CZKEM1.SetStrCardNumber(strCodigoCartao)
