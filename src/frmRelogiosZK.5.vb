@@ -127,7 +127,7 @@ Partial Public Class frmRelogiosZK
                             End If
                             strSemFiltrar = objCronosWeb.LerCamposTabela("sisConfiguracaoGeral", "LerSemFiltrarData", "Codigo=1")
                             strSemFiltrar = strSemFiltrar.Replace(";", "")
-                            blnFiltraData = (Val(strSemFiltrar) <> 0)
+                            blnFiltraData = (Val(strSemFiltrar) <> 0 Or Mid(strSemFiltrar, 1, 4) = "True")
                             strInConfig = objCronosWeb.LerCamposTabela("sisConfiguracaoGeral", "LerNumerosNaoIdentificados", "Codigo=1")
                             strInConfig = strInConfig.Replace(";", "")
                             GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", Now & " Início Recolha Relógio nº " & Num_Relogio & ", Ler registos a partir de " & Format(dtDataUltimaRecolha, "dd-MM-yyyy"))
@@ -147,9 +147,9 @@ Partial Public Class frmRelogiosZK
                             intLinhaAtual = 8
                             intLinhaAtual = 9
                             If strSemFiltrar <> "" Then
-                                ' IIf yields -1 or 0, which converts to True only when the setting
-                                ' starts with "True".
-                                blnFiltraData = IIf(Mid(strSemFiltrar.Replace(";", ""), 1, 4) = "True", -1, 0)
+                                ' IIf yields -1 or 0, which converts to True when the setting
+                                ' starts with "True" or "-1".
+                                blnFiltraData = IIf(Mid(strSemFiltrar.Replace(";", ""), 1, 4) = "True" Or Mid(strSemFiltrar.Replace(";", ""), 1, 2) = "-1", -1, 0)
                             End If
                         End If
                         If intIdRelogio <> 0 And blnCronosWeb Then
@@ -212,6 +212,7 @@ Partial Public Class frmRelogiosZK
                                 ' the site card range below.
                                 strCartao = lonNumSemanas
                             End If
+                            strCartao = lonNumSemanas
                             ' A punch is accepted when it is at or after the last collection date,
                             ' or when blnFiltraData bypasses the test.
                             If (dtData >= dtDataUltimaRecolha Or blnFiltraData) And lonNumero > 0 Then
@@ -229,6 +230,7 @@ Partial Public Class frmRelogiosZK
                                     ' does not undo the file and database writes already made for
                                     ' this punch.
                                     On Error GoTo Erro_Cronos
+                                    strInsert = ""
                                     strDadosPonto = lonNumero & ";" & dtData & ";" & NomeComputador()
                                     If blnCronosWeb Then
                                         If MsgOk = 2 Then sair = (MsgBox("Enviar ponto para: " & strCronosWeb, vbOKCancel) = vbCancel)
