@@ -48,7 +48,7 @@ Partial Public Class frmRelogiosZK
         If BaseAccessCronos <> "" Or BaseSqlCronos <> "" Then
 
             ' encontra evento da ligação disparador
-            strSQL = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20"
+            strSQL = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
             ' Val of an empty result gives 0, so with no trigger event row nothing is written to
             ' sisEventosPessoal or sisEventos.
             lngEventoLigacao = Val(FastExecScalar(strSQL) & "")
@@ -85,7 +85,7 @@ Partial Public Class frmRelogiosZK
 
                     'grava na base de dados
                     If lngEventoLigacao > 0 Then
-                        strSQL = "Insert Into sisEventosPessoal(Evento, NumeroEmpregado) Values(" & lngEventoLigacao & ", " & MachineNumber & ")"
+                        strSQL = "Insert Into sisEventosPessoal(Evento, NumeroEmpregado) Values(" & lngEventoLigacao & ", " & rsUtilizadores.Rows(j)("NumeroEmpregado") & ")"
                         lngResposta = FastExecNonQuery(strSQL)
                     End If
 
@@ -155,7 +155,8 @@ Partial Public Class frmRelogiosZK
         Exit Function
 
 TrataErro:
-        Call GravaLinha(".\ErrosWS.txt", "Erro ao eliminar utilizador Relógio")
+        If MyStreamReader IsNot Nothing Then MyStreamReader.Dispose()
+        Call GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now & " Erro ao eliminar utilizador Relógio nº " & Num_Relogio & " IP: " & strEndereco & " - " & Err.Number & ": " & Err.Description)
         EliminarUtilizadorRelogioZK = -9
     End Function
     ''' <summary>
@@ -444,7 +445,7 @@ TrataErro:
 
             ' introduzir registo em ConversaoNumCartaoNumEmp
             strSQL = "Select ConversaoNumCartaoNumEmp.NumeroCartaoPonto From ConversaoNumCartaoNumEmp Where ConversaoNumCartaoNumEmp.NumeroCartaoPonto=" & MachineNumber
-            If (FastExecNonQuery(strSQL) & "") = "" Then
+            If (FastExecScalar(strSQL) & "") = "" Then
                 ' SenhaRelogio is written only when a password is given, and CodigoCartao only
                 ' when the tag is not "0"; otherwise an update leaves those columns as they were.
                 ' Activo is stored as -1 for True and 0 for False.
