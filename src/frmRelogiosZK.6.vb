@@ -189,12 +189,13 @@ ErrHand:
                 If BaseCronosLigada Then
                     SQLCmdCmdSQL = "Select sisEventos.Contador " & _
                                     "From sisEventos " & _
-                                    "Where sisEventos.TipoEvento=" & 20
+                                    "Where sisEventos.TipoEvento=" & 20 & " And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
                     ' Later event bookkeeping runs only when this returns a positive counter for
                     ' event type 20.
                     tempoCalculoInicio = DAL.OLEDB.LigacaoFastOLEDB.FastExecScalar(SQLCmdCmdSQL)
                 End If
                 If MsgOk = 2 Then MsgBox("Início da leitura de dados do relógio nº " & Num_Relogio)
+                CZKEM1.ReadAllUserID(Num_Relogio)
                 ' These models report user IDs as strings through the SSR_ calls. Every other
                 ' model goes through the numeric-ID branch below.
                 If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
@@ -202,8 +203,9 @@ ErrHand:
                     Do While CZKEM1.SSR_GetAllUserInfo(Num_Relogio, strNumeroEE, strNomeUtilizador, strPassword, lngPrivilegio, blnActivo)
                         'CartaoMemoria
                         CZKEM1.GetStrCardNumber(strFidDigital)
-                        ' A non-numeric ID on the clock raises here. The loop then ends through
-                        ' ErrHand and returns the count saved so far.
+                        ' A user whose ID on the clock is not numeric is skipped, so the loop
+                        ' goes on with the remaining users.
+                        If Not IsNumeric(strNumeroEE) Then Continue Do
                         lngNumeroEE = CLng(strNumeroEE)
                         tempoCalculo = lngNumeroEE
                         'Grava numero cartão no NumeroEmpregado do Cronos
