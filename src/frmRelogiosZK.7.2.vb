@@ -51,14 +51,14 @@ Partial Public Class frmRelogiosZK
             HorarioAcesso = VectorHorarios(i + 1)
             If HorarioAcesso > 0 Then
                 ' Only access numbers with no Horarios row linked through IdHorarioAcesso are
-                ' created, so running this again adds no duplicates. The row is written before
-                ' GetTZInfo, so if that read fails the schedule stays without periods, and later
-                ' runs skip it because the row exists.
+                ' created, so running this again adds no duplicates. The row is written only after
+                ' GetTZInfo succeeds, so if that read fails no row is created and a later run
+                ' tries again.
                 If WelnoLia.LordaVex.FuncoesWeb.LerCampoTabela("Horarios", "Horario", "IdHorarioAcesso=" & HorarioAcesso, 0) = 0 Then
-                    HorarioRegisto = WelnoLia.LordaVex.FuncoesWeb.ProximoNumero("Horario", "Horarios", 1, "", 0, 1)
-                    q = "Insert Into Horarios(Horario, Descricao, TipoHorario, IdHorarioAcesso, Activo) Values(" & HorarioRegisto & ", 'Horário acesso nº " & HorarioAcesso & "', -2, " & HorarioAcesso & ", -1)"
-                    DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(q)
                     If CZKEM1.GetTZInfo(Num_Relogio, HorarioAcesso, buffer) Then
+                        HorarioRegisto = WelnoLia.LordaVex.FuncoesWeb.ProximoNumero("Horario", "Horarios", 1, "", 0, 1)
+                        q = "Insert Into Horarios(Horario, Descricao, TipoHorario, IdHorarioAcesso, Activo) Values(" & HorarioRegisto & ", 'Horário acesso nº " & HorarioAcesso & "', -2, " & HorarioAcesso & ", -1)"
+                        DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery(q)
                         For DiaSem = 0 To 6
                             j = DiaSem + 1
                             ' The terminal buffer holds 8 characters per weekday: start HHMM, then
@@ -139,8 +139,8 @@ Private Sub CZKEM1_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInVa
         ' Seconds are left out, so stored punches keep minute precision. Month=3, Day=7, Hour=9,
         ' Minute=5 give "-03-07 09:05:00".
         Dt = Year & "-" & FuncoesWeb.rshift(CStr(Month), "0", 2) & "-" & FuncoesWeb.rshift(CStr(Day), "0", 2) & " " & FuncoesWeb.rshift(CStr(Hour), "0", 2) & ":" & FuncoesWeb.rshift(CStr(Minute), "0", 2) & ":00"
-        ' The service lookup runs only when CronosWeb is set. Any failure here goes to PROBLEMAWEB
-        ' and ends the handler, so that punch is neither saved locally nor logged.
+        ' The service lookup runs only when CronosWeb is set. Any failure here goes to PROBLEMAWEB,
+        ' which resumes at CONTINUARLOCAL, so that punch is still saved locally and logged.
         If CronosWeb <> "" Then
             On Error GoTo PROBLEMAWEB
             Url = CronosWeb & "/cronosservice.asmx?wsdl"
@@ -168,6 +168,8 @@ Private Sub CZKEM1_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInVa
             ErrFind = True
             On Error GoTo PROBLEMA
         End If
+CONTINUARLOCAL:
+        On Error GoTo PROBLEMA
         ' The name is padded or cut to exactly 40 characters so the display columns line up.
         strNome = Mid(strNome & Space(40), 1, 40)
         If ErrFind Then
@@ -227,6 +229,7 @@ PROBLEMAWEB:
         If MsgOk = 2 Then
             MsgBox("Erro imprevisto em (CZKEM1_OnAttTransactionEx) CronosWeb: " & CronosWeb & " " & Err.Description, MsgBoxStyle.Critical, "Erro")
         End If
+        If Not ErrFind Then strNumUser = EnrollNumber : Resume CONTINUARLOCAL
     End Sub
 
     Private Sub CZKEM1_OnFingerFeature(ByVal iScore As Integer)
@@ -274,7 +277,7 @@ PROBLEMAWEB:
     Private Sub Form_Unload(ByVal Cancel As Integer)
         On Error GoTo PROBLEMA
         If sair Then
-            Form_Unload(0)
+            Cancel = 0
         Else
             Cancel = -1
         End If
@@ -319,9 +322,9 @@ PROBLEMA:
     End Sub
 
     ''' <summary>
-    ''' Open with False makes Send block until the server answers. On status 200 it returns the text
-    ''' it sent, on any other status a fixed error text. On an exception it returns Nothing, which
-    ''' concatenates as empty.
+    ''' Open with False makes Send block until the server answers. On status 200 it returns the sent
+    ''' fields as text, on any other status a fixed error text. On an exception it returns Nothing,
+    ''' which concatenates as empty.
     ''' </summary>
     Function Enviar_obvolor(ByVal strIdRelogio As String, ByVal strNumeroMecanografico As String, ByVal strNome As String, ByVal strEntradaSaida As String, dtDataHora As Date) As String
         On Error GoTo PROBLEMA
@@ -333,7 +336,8 @@ PROBLEMA:
         XMLHTTP.Open("POST", "https://clockservice.example/api", False)
         XMLHTTP.setRequestHeader("Content-Type", "application/json")
         XMLHTTP.setRequestHeader("Authorization", "YOUR_AUTHORIZATION_KEY")
-        XMLHTTP.Send("ClockID: " & strIdRelogio & ", ResourceID: " & strNumeroMecanografico & ", ResourceName: " & strNome & ", Action: " & strEntradaSaida & ", DateTimeLocal: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss") & ", DateTimeUTC: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss"))
+        json_string = "{""ClockID"": " & JsonTexto(strIdRelogio) & ", ""ResourceID"": " & JsonTexto(strNumeroMecanografico) & ", ""ResourceName"": " & JsonTexto(strNome) & ", ""Action"": " & JsonTexto(strEntradaSaida) & ", ""DateTimeLocal"": " & JsonTexto(Format(dtDataHora, "yyyy-MM-dd HH:mm:ss")) & ", ""DateTimeUTC"": " & JsonTexto(Format(dtDataHora.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")) & "}"
+        XMLHTTP.Send(json_string)
 
         If XMLHTTP.Status = 200 Then
             Enviar_obvolor = "ClockID: " & strIdRelogio & ", ResourceID: " & strNumeroMecanografico & ", ResourceName: " & strNome & ", Action: " & strEntradaSaida & ", DateTimeLocal: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss") & ", DateTimeUTC: " & Format(dtDataHora, "yyyy-MM-dd HH:mm:ss")
@@ -346,6 +350,10 @@ PROBLEMA:
         If MsgOk = 2 Then
             MsgBox("Erro imprevisto em Enviar_obvolor: " & Err.Description, MsgBoxStyle.Critical, "Erro")
         End If
+    End Function
+
+    Private Function JsonTexto(ByVal s As String) As String
+        Return """" & Replace(Replace(s, "\", "\\"), """", "\""") & """"
     End Function
 
     Private Sub frmRelogiosZK_MinimumSizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MinimumSizeChanged
