@@ -71,7 +71,7 @@ Partial Public Class frmRelogiosZK
             If BaseAccessCronos <> "" Or BaseSqlCronos <> "" Then
 
                 '// Selecciona Evento de envio de dados para identificar a operação e registar sucesso na tabela de eventos Pessoal já aprovados para envio
-                Sql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20"
+                Sql = "Select sisEventos.Contador From sisEventos Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
                 Evento = FastExecScalar(Sql)
 
 
@@ -101,6 +101,8 @@ Partial Public Class frmRelogiosZK
 
                     If Not IsDBNull(Tuser.Rows(k)("NomeAbreviado")) Then
                         Nome = Tuser.Rows(k)("NomeAbreviado")
+                    Else
+                        Nome = ""
                     End If
 
                     If Not IsDBNull(Tuser.Rows(k)("SenhaRelogio")) Then
@@ -110,6 +112,8 @@ Partial Public Class frmRelogiosZK
                     End If
                     If Not IsDBNull(Tuser.Rows(k)("TipoUtilizador")) Then
                         TipoUtilizador = Tuser.Rows(k)("TipoUtilizador")
+                    Else
+                        TipoUtilizador = 0
                     End If
 
                     If Not IsDBNull(Tuser.Rows(k)("Activo")) Then
@@ -228,10 +232,10 @@ Partial Public Class frmRelogiosZK
                                     ' Empty lines and lines without the separator are skipped.
                                     If Var > "" And InStr(1, Var, Sep) <> 0 Then
                                         Record = Split(Var, Sep)
-                                        NumEmp = Val(Record(NumITrf))
+                                        If UBound(Record) >= NumITrf Then NumEmp = Val(Record(NumITrf)) Else NumEmp = 0
                                         ' Val returns 0 for non-numeric text, so header lines and
                                         ' rows without a valid number are skipped.
-                                        If NumEmp > 0 Then
+                                        If NumEmp > 0 And UBound(Record) >= T And UBound(Record) >= H And UBound(Record) >= o Then
                                             Nome = Record(T)
                                             TipoUtilizador = Val(Record(H))
                                             ' Only the exact text "True" or "-1" counts as active.
@@ -239,7 +243,7 @@ Partial Public Class frmRelogiosZK
                                             If Record(o) = "True" Or Record(o) = "-1" Then ActivoA = True Else ActivoA = False
                                             ' The card code is read only when the row has that
                                             ' column.
-                                            If UBound(Record) >= w Then CodigoCartao = Record(w)
+                                            If UBound(Record) >= w Then CodigoCartao = Record(w) Else CodigoCartao = ""
 
                                             If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
                                                 If CodigoCartao <> "" Then CZKEM1.SetStrCardNumber(CodigoCartao) '// Envio o número de Cartão, se o código de cartão é conhecido
@@ -280,6 +284,8 @@ Partial Public Class frmRelogiosZK
                             k = k + 1
                         Loop
                     End If
+                    CZKEM1.RefreshData(l)
+                    CZKEM1.EnableDevice(l, True)
                     If MsgLog = 0 Then
                         GravaLinha(DirectoriaAplicacao & "\WelnoLia_Log.txt", Now() & " Fim Envio Dados p/ Relógio nº " & Num_Relogio & " IP: " & strEndereco & " Utilizadores enviados: " & NumLeitUt & vbCrLf)
                     End If
@@ -297,6 +303,8 @@ Partial Public Class frmRelogiosZK
 ' error.
 TrataErro:
         GravaLinha(".\ErrosWS.txt", "Erro ao enviar dados utilizador Relógio")
+        CZKEM1.RefreshData(Num_Relogio)
+        CZKEM1.EnableDevice(Num_Relogio, True)
 
         Return NumLeitUt
     End Function
