@@ -18,7 +18,7 @@ Partial Public Class frmRelogiosZK
     ByVal intBaud_Rate As Long _
     ) As Long
 
-        ' Any runtime error jumps to ErrProc. That writes only a fixed message and returns -9.
+        ' Any runtime error jumps to ErrProc. That writes the error number and description and returns -9.
         On Error GoTo ErrProc
 
         Dim strDados As String
@@ -60,7 +60,7 @@ Partial Public Class frmRelogiosZK
 
                 'Vê se existe evento programado
                 SqlStr = "Select sisEventos.Contador From sisEventos " & _
-                       "Where sisEventos.TipoEvento=20"
+                       "Where sisEventos.TipoEvento=20 And (sisEventos.Status Is Null Or sisEventos.Status<>1)"
                 ' Appending "" turns a missing result into an empty string, so Val gives 0. A
                 ' value of 0 means no scheduled event, and all event bookkeeping below is skipped.
                 Contador = Val(FastExecScalar(SqlStr) & "")
@@ -215,7 +215,7 @@ Partial Public Class frmRelogiosZK
         Return Cont_U
 
 ErrProc:
-        GravaLinha(".\ErrosWS.txt", "Erro ao eliminar utilizador Relógio")
+        GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now & " Erro ao eliminar utilizador Relógio nº " & Num_Relogio & " IP: " & strEndereco & " - " & Err.Number & ": " & Err.Description)
 
         Return -9
     End Function
