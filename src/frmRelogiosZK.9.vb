@@ -40,8 +40,8 @@ Partial Public Class frmRelogiosZK
             intP = 3
 
             ' Ver se o utilizador já existe mas está mal gravado ná tabela ConversaoNumCartaoNumEmp
-            If FastExecNonQuery("Select ConversaoNumCartaoNumEmp.NumeroCartaoPonto From ConversaoNumCartaoNumEmp Where ConversaoNumCartaoNumEmp.NumeroCartaoPonto=" & lngNumeroCartao) & "" = "" Then
-                strComando = "Insert Into ConversaoNumCartaoNumEmp(NumeroCartaoPonto, TipoUtilizador, Activo"
+            If FastExecScalar("Select ConversaoNumCartaoNumEmp.NumeroCartaoPonto From ConversaoNumCartaoNumEmp Where ConversaoNumCartaoNumEmp.NumeroCartaoPonto=" & lngNumeroCartao) & "" = "" Then
+                strComando = "Insert Into ConversaoNumCartaoNumEmp(NumeroCartaoPonto, NumeroEmpregado, TipoUtilizador, Activo"
                 If strPassWord <> "" Then
                     strComando = strComando & ", SenhaRelogio"
                 End If
@@ -52,7 +52,7 @@ Partial Public Class frmRelogiosZK
                 End If
 
                 ' Activo is stored as -1 or 0.
-                strComando = strComando & ") Values(" & lngNumeroCartao & ", " & lngTipoUtilizador & ", " & IIf(dblActivo, -1, 0) & IIf(strPassWord <> "", ", '" & Replace(strPassWord, "'", "''") & "'", "") & IIf(strCodigoTag <> "0", ", '" & Replace(strCodigoTag, "'", "''") & "'", "") & ")"
+                strComando = strComando & ") Values(" & lngNumeroCartao & ", " & lngNumeroEmpregado & ", " & lngTipoUtilizador & ", " & IIf(dblActivo, -1, 0) & IIf(strPassWord <> "", ", '" & Replace(strPassWord, "'", "''") & "'", "") & IIf(strCodigoTag <> "0", ", '" & Replace(strCodigoTag, "'", "''") & "'", "") & ")"
                 intP = 4
 
                 lngRegAfectados = FastExecNonQuery(strComando)
@@ -95,13 +95,13 @@ Partial Public Class frmRelogiosZK
             mDados(2, 0) = "NumeroEmpregado"
             mDados(2, 1) = lngNumeroEmpregado
             mDados(3, 0) = "SenhaRelogio"
-            mDados(3, 1) = strPassWord.Replace("o", "")
+            mDados(3, 1) = "'" & Replace(strPassWord, "'", "''") & "'"
             mDados(4, 0) = "TipoUtilizador"
             mDados(4, 1) = lngTipoUtilizador
             mDados(5, 0) = "Activo"
             mDados(5, 1) = IIf(dblActivo, -1, 0)
             mDados(6, 0) = "CodigoCartao"
-            mDados(6, 1) = strCodigoTag
+            mDados(6, 1) = "'" & Replace(strCodigoTag, "'", "''") & "'"
             If lngGrupoHorarioAcesso <> 0 Then
                 mDados(7, 0) = "GrupoHorarioAcesso"
                 mDados(7, 1) = lngGrupoHorarioAcesso
@@ -177,14 +177,13 @@ TrataErro:
             If lngIdHorAcesso > 0 Then
 
                 ' A zone is imported only when no schedule has its IdHorarioAcesso yet, so running
-                ' this again skips zones already imported. The Horarios row is written before the
-                ' clock is read.
+                ' this again skips zones already imported. The Horarios row is written only after
+                ' the clock is read.
                 If FuncoesWeb.LerCampoTabela("Horarios", "Horario", "IdHorarioAcesso=" & lngIdHorAcesso, 0) = 0 Then
-                    lngNumHorario = FuncoesWeb.ProximoNumero("Horario", "Horarios", 1, "", 0, 1)
-                    strComando = "Insert Into Horarios(Horario, Descricao, TipoHorario, IdHorarioAcesso, Activo) Values(" & lngNumHorario & ", " & "'Horário acesso nº " & lngIdHorAcesso & "', -2, " & lngIdHorAcesso & ", -1)"
-                    FastExecNonQuery(strComando)
-
                     If CZKEM1.GetTZInfo(Num_Relogio, lngIdHorAcesso, strDadosHorAcesso) = True Then
+                        lngNumHorario = FuncoesWeb.ProximoNumero("Horario", "Horarios", 1, "", 0, 1)
+                        strComando = "Insert Into Horarios(Horario, Descricao, TipoHorario, IdHorarioAcesso, Activo) Values(" & lngNumHorario & ", " & "'Horário acesso nº " & lngIdHorAcesso & "', -2, " & lngIdHorAcesso & ", -1)"
+                        FastExecNonQuery(strComando)
                         For intDiaSemana = 0 To 6
                             ' String day 0 is stored as DiaDeSemana 1, so days are saved as 1 to
                             ' 7.
