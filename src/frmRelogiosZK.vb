@@ -396,7 +396,7 @@ ErrorHandlerWithActualizarWeb:
                         Utilizador = Val(lst(1))
                         DataHora = lst(2)
 
-                        resultado = objSClient.InserirPonto(Utilizador, Format(lst(2), "yyyy-MM-dd HH:mm"), Leitura, 0)
+                        resultado = objSClient.InserirPonto(Utilizador, Format(DataHora, "yyyy-MM-dd HH:mm"), Leitura, 0)
 
                         ' Any reply containing "Ok" counts as accepted.
                         If InStr(1, resultado, "Ok") > 0 Then
@@ -424,7 +424,7 @@ ErrorHandlerWithActualizarWeb:
         Exit Function
 
 ErrorHandler:
-        Return Cancelar
+        Return False
         Resume Next
     End Function
 
