@@ -283,6 +283,7 @@ Partial Module Processamento
                 InserirFalhaPicagens(3, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
                 InserirFalhaPicagens(4, lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, strModulo = "Obras")
             ElseIf LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) = 3 Then
+                LimiteInferiorTempoExtra = LerCampoTabela("SisConfiguracaoGeral", "LimiteInferiorTempoExtra", "Codigo=1", #12:00:00 AM#)
                 RecolhaDados.InserirPontoPrevisto(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, False, True, True)
                 RecolhaDados.InserirPontoPrevistoAlmoco(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datas, datae, False, LimiteInferiorTempoExtra, False, True, False, True)
             End If
