@@ -19,7 +19,9 @@ Public Class frmLigarBDSql
          prima = Trim$(Command()) = "/Backup"
          segunda = Trim$(Command()) = "/Restore"
       End If
-      LerFicheiroIni("LigarBD.ini", aParametros)
+      If Not LerFicheiroIni("LigarBD.ini", aParametros) Then
+         MsgBox("Não foi possível ler o ficheiro LigarBD.ini.", MsgBoxStyle.Exclamation)
+      End If
       ' J is still 0 here, so only the first entry is tested.
       If aParametros(J, 0) <> "" Then
          For J = 0 To 11
