@@ -270,7 +270,7 @@ TrataSoapErro:
                         lngUser = Val(strLinha(1))
                         dtData = strLinha(2)
 
-                        strResultado = objSClient.InserirPonto(lngUser, Format(strLinha(2), "yyyy-MM-dd HH:mm"), intVerifyMode, 0)
+                        strResultado = objSClient.InserirPonto(lngUser, Format(dtData, "yyyy-MM-dd HH:mm"), intVerifyMode, 0)
                         If InStr(1, strResultado, "Ok") > 0 Then
                             ImportarFicheiroTxt = True
 
@@ -304,9 +304,9 @@ TrataSoapErro:
 
         ImportarFicheiroTxt = True
         Exit Function
-' On any error the import ends, returning whatever result was last assigned.
+' On any error the import ends and returns False, so the file is kept.
 TrataErro:
-        Exit Function
+        Return False
         Resume Next
     End Function
 
