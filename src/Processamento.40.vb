@@ -231,6 +231,7 @@ Partial Module Processamento
             InserirFalhaPicagens(1, varNumeroEmpregadoIni, varNumeroEmpregadoFim, datInicio, datFim, strModulo = "Obras")
             InserirFalhaPicagens(4, varNumeroEmpregadoIni, varNumeroEmpregadoFim, datInicio, datFim, strModulo = "Obras")
             If LerCampoTabela("Horarios", "InserirPontosEmFalta", "Horarios.InserirPontosEmFalta<>0", 0) = 2 Then
+                dtHorainicioDia = LerCampoTabela("SisConfiguracaoGeral", "LimiteInferiorTempoExtra", "Codigo=1", Nothing)
                 RecolhaDados.InserirPontoPrevistoAlmoco(lngNumeroEmpregadoIni, lngNumeroEmpregadoFim, datInicio, datFim, False, dtHorainicioDia, False, True, False, True)
             End If
         End If
