@@ -132,7 +132,7 @@ Private Function InserirPontoObra(ByVal IntNumeroEmpregado As Long, _
                             'Entrou na obra para mudar?
                             varEmissor = rsData.Rows(intI)("Emissor")
                             varOrdemTrabalho = rsData.Rows(intI)("OrdemTrabalho")
-                            strOficinaOF = rsData.Rows(intI)("Oficina")
+                            strOficinaOF = rsData.Rows(intI)("Oficina") & ""
                             varFaseOF = rsData.Rows(intI)("Fase")
 
                             dtDataMovimento = rsData.Rows(intI)("Data")
@@ -160,7 +160,7 @@ Private Function InserirPontoObra(ByVal IntNumeroEmpregado As Long, _
                             'Entrou na obra para mudar?
                             varEmissor = rsData.Rows(intI)("Emissor")
                             varOrdemTrabalho = rsData.Rows(intI)("OrdemTrabalho")
-                            strOficinaOF = rsData.Rows(intI)("Oficina")
+                            strOficinaOF = rsData.Rows(intI)("Oficina") & ""
                             varFaseOF = rsData.Rows(intI)("Fase")
                             dtDataMovimento = rsData.Rows(intI)("Data")
 
@@ -325,7 +325,7 @@ Private Function InserirPontoObra(ByVal IntNumeroEmpregado As Long, _
 
                             varEmissor = rsData.Rows(intI)("Emissor")
                             varOrdemTrabalho = rsData.Rows(intI)("OrdemTrabalho")
-                            strOficinaOF = rsData.Rows(intI)("Oficina")
+                            strOficinaOF = rsData.Rows(intI)("Oficina") & ""
                             varFaseOF = rsData.Rows(intI)("Fase")
                             dtDataMovimento = rsData.Rows(intI)("Data")
 
@@ -353,7 +353,7 @@ Private Function InserirPontoObra(ByVal IntNumeroEmpregado As Long, _
                             'Entra aqui quando as Obras repetidas Não foram Registadas como normais ou com "-1" de codigo de extra.
                             varEmissor = rsData.Rows(intI)("Emissor")
                             varOrdemTrabalho = rsData.Rows(intI)("OrdemTrabalho")
-                            strOficinaOF = rsData.Rows(intI)("Oficina")
+                            strOficinaOF = rsData.Rows(intI)("Oficina") & ""
                             varFaseOF = rsData.Rows(intI)("Fase")
                             dtDataMovimento = rsData.Rows(intI)("Data")
 
@@ -383,7 +383,7 @@ Private Function InserirPontoObra(ByVal IntNumeroEmpregado As Long, _
                                 ' changed.
                                 varEmissor = rsData.Rows(intI)("Emissor")
                                 varOrdemTrabalho = rsData.Rows(intI)("OrdemTrabalho")
-                                strOficinaOF = rsData.Rows(intI)("Oficina")
+                                strOficinaOF = rsData.Rows(intI)("Oficina") & ""
                                 varFaseOF = rsData.Rows(intI)("Fase")
                                 dtDataMovimento = rsData.Rows(intI)("Data")
 

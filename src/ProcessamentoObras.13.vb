@@ -54,11 +54,11 @@ Partial Module ProcessamentoObras
         ' time of the 1899-12-30 date base.
         If CodNormalNoturno <> 0 Then
             strSql3 = "SELECT EspecialidadesEscaloes.Escalao, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasNormais FROM EspecialidadesEscaloes " &
-                        "WHERE EspecialidadesEscaloes.NumeroHorasEscalao <> Null And EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM' " &
+                        "WHERE Not EspecialidadesEscaloes.NumeroHorasEscalao Is Null And EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM' " &
                         "ORDER BY EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Escalao"
         Else
             strSql3 = "SELECT EspecialidadesEscaloes.Escalao, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Grupo, 0 As NumeroHorasNormais FROM EspecialidadesEscaloes " &
-                      "WHERE EspecialidadesEscaloes.NumeroHorasEscalao <> Null And EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM' " &
+                      "WHERE Not EspecialidadesEscaloes.NumeroHorasEscalao Is Null And EspecialidadesEscaloes.NumeroHorasEscalao > '1899-12-30 12:00:00 AM' " &
                       "ORDER BY EspecialidadesEscaloes.Grupo, EspecialidadesEscaloes.NumeroHorasEscalao, EspecialidadesEscaloes.Escalao"
         End If
         rsRegistos3 = LigacaoFastOLEDB.FastExecReader(strSql3)
@@ -101,7 +101,7 @@ Partial Module ProcessamentoObras
             While indice < rsRegistos2.Rows.Count
                 EmissorObras = rsRegistos2.Rows(indice)("Emissor")
                 OrdemTrabObras = rsRegistos2.Rows(indice)("OrdemTrabalho")
-                oficina = rsRegistos2.Rows(indice)("Oficina")
+                oficina = rsRegistos2.Rows(indice)("Oficina") & ""
                 FaseObras = rsRegistos2.Rows(indice)("Fase")
                 EscalaoEvitaExtra = rsRegistos2.Rows(indice)("CodigoExtra")
                 dataExtra = rsRegistos2.Rows(indice)("DataHoraInicio")
@@ -347,7 +347,7 @@ TrataErrosLocal:
                         ' The tail record is inserted first; the original is shortened and
                         ' recalculated only if the insert succeeds. All three updates key on the
                         ' unchanged start, so they hit the same row.
-                        If InserirNovoRegistoObra(rsRegistos.Rows(i)("Emissor"), rsRegistos.Rows(i)("OrdemTrabalho"), rsRegistos.Rows(i)("Oficina"), rsRegistos.Rows(i)("Fase"), lngNumeroEmpregado, rsRegistos.Rows(i)("Data"), DataHoraIniEsc, DataHoraFimEsc, -2, 0, DataHoraIniEsc, DataHoraFimEsc) Then
+                        If InserirNovoRegistoObra(rsRegistos.Rows(i)("Emissor"), rsRegistos.Rows(i)("OrdemTrabalho"), rsRegistos.Rows(i)("Oficina") & "", rsRegistos.Rows(i)("Fase"), lngNumeroEmpregado, rsRegistos.Rows(i)("Data"), DataHoraIniEsc, DataHoraFimEsc, -2, 0, DataHoraIniEsc, DataHoraFimEsc) Then
 
                             FuncoesWeb.AlteraCampoTabela("PontoObras", "DataHoraFim", DataHoraIniEsc, "PontoObras.NumeroEmpregado = " & Str(lngNumeroEmpregado) &
                             " AND PontoObras.DataHoraInicio = '" & Format(rsRegistos.Rows(i)("DataHoraInicio"), "yyyy-MM-dd HH:mm") & "'")

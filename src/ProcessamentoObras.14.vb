@@ -440,7 +440,7 @@ TrataErro:
             If Not IsDBNull(rsFaltaExtra.Rows(i).Item("OrdemTrabalho")) Then
                 intEmissor = rsFaltaExtra.Rows(i).Item("Emissor")
                 lngOrdemTrabalho = rsFaltaExtra.Rows(i).Item("OrdemTrabalho")
-                tmpOficina = rsFaltaExtra.Rows(i).Item("Oficina")
+                tmpOficina = rsFaltaExtra.Rows(i).Item("Oficina") & ""
             Else
                 ' A new employee without a job that day resets to 0 and gets no fallback on that
                 ' row; only later rows of the same employee, and the very first row, look up the

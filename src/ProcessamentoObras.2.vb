@@ -161,7 +161,7 @@ TrataErro:
             Nemp = rs.Rows(y)("NumeroEmpregado")
             Emiss = rs.Rows(y)("Emissor")
             Of1 = rs.Rows(y)("OrdemTrabalho")
-            OfCod = rs.Rows(y)("Oficina")
+            OfCod = rs.Rows(y)("Oficina") & ""
             If Not IsDBNull(rs.Rows(y)("Fase")) Then Fase = rs.Rows(y)("Fase")
             Dt = rs.Rows(y)("Data")
 

@@ -100,7 +100,7 @@ Partial Module ProcessamentoObras
                 lngNumeroEmpregado = rs.Rows(i).Item("NumeroEmpregado")
                 Emissor = rs.Rows(i).Item("Emissor")
                 OrdemTrabalho = rs.Rows(i).Item("OrdemTrabalho")
-                Oficina = rs.Rows(i).Item("Oficina")
+                Oficina = rs.Rows(i).Item("Oficina") & ""
                 ' When Fase is null, the previous row's Fase is kept and is then used in the
                 ' duplicate test and the insert.
                 If Not IsDBNull(rs.Rows(i).Item("Fase")) Then
@@ -329,7 +329,7 @@ Partial Module ProcessamentoObras
                         ' Oficina and Fase, where the work type is not 7. The earlier row is
                         ' reopened, and the later one is deleted in the database and skipped by
                         ' the extra increment. The in-memory table still contains it.
-                        If IsDBNull(rs.Rows(i).Item("DataHoraFim")) And lngNumeroEmpregado = rs.Rows(i).Item("NumeroEmpregado") And Emissor = rs.Rows(i).Item("Emissor") And OrdemTrabalho = rs.Rows(i).Item("OrdemTrabalho") And Oficina = rs.Rows(i).Item("Oficina") And Not IsDBNull(rs.Rows(i).Item("Fase")) AndAlso Fase = rs.Rows(i).Item("Fase") And rs.Rows(i).Item("DataHoraInicio") = DataHoraInicioNova And rs.Rows(i).Item("TipoObra") <> 7 Then
+                        If IsDBNull(rs.Rows(i).Item("DataHoraFim")) And lngNumeroEmpregado = rs.Rows(i).Item("NumeroEmpregado") And Emissor = rs.Rows(i).Item("Emissor") And OrdemTrabalho = rs.Rows(i).Item("OrdemTrabalho") And Oficina = rs.Rows(i).Item("Oficina") & "" And Not IsDBNull(rs.Rows(i).Item("Fase")) AndAlso Fase = rs.Rows(i).Item("Fase") And rs.Rows(i).Item("DataHoraInicio") = DataHoraInicioNova And rs.Rows(i).Item("TipoObra") <> 7 Then
 
                             sSql = "Update PontoObras Set PontoObras.DataHoraFim=Null, PontoObras.NumeroHoras='1899-12-30 " & Format(#12:00:00 AM#, "HH:mm:ss") & "' Where PontoObras.NumeroEmpregado=" & rs.Rows(i - 1).Item("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rs.Rows(i - 1).Item("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'"
 

@@ -64,7 +64,7 @@ Partial Module ProcessamentoObras
                 If rsObras.Rows.Count <> 0 Then
                     intEmissor = CInt(rsObras.Rows(0).Item("Emissor"))
                     lngOrdemTrabalho = CLng(rsObras.Rows(0).Item("OrdemTrabalho"))
-                    strOficina = CStr(rsObras.Rows(0).Item("Oficina"))
+                    strOficina = rsObras.Rows(0).Item("Oficina") & ""
                     intFase = CInt(rsObras.Rows(0).Item("Fase"))
                 Else
                     lngOrdemTrabalho = 0
@@ -136,7 +136,7 @@ TrataErro:
             ' A hand-over is when this job starts exactly where the previous job ended, by current
             ' or original end, and differs in Emissor, OrdemTrabalho, Oficina or Fase. For
             ' example, job A runs 08:00–10:40 and job B, on another order, starts at 10:40.
-            If lngNumeroEmpregado = rsPonto.Rows(i).Item("NumeroEmpregado") And (rsPonto.Rows(i).Item("DataHoraInicio") = dtRecDataHoraFim Or rsPonto.Rows(i).Item("DataHoraInicio") = dtRecDataHoraFimOrig) And (intEmissor <> rsPonto.Rows(i).Item("Emissor") Or lngOrdemTrabalho <> rsPonto.Rows(i).Item("OrdemTrabalho") Or strOficina <> rsPonto.Rows(i).Item("Oficina") Or intFase <> rsPonto.Rows(i).Item("Fase")) Then
+            If lngNumeroEmpregado = rsPonto.Rows(i).Item("NumeroEmpregado") And (rsPonto.Rows(i).Item("DataHoraInicio") = dtRecDataHoraFim Or rsPonto.Rows(i).Item("DataHoraInicio") = dtRecDataHoraFimOrig) And (intEmissor <> rsPonto.Rows(i).Item("Emissor") Or lngOrdemTrabalho <> rsPonto.Rows(i).Item("OrdemTrabalho") Or strOficina <> rsPonto.Rows(i).Item("Oficina") & "" Or intFase <> rsPonto.Rows(i).Item("Fase")) Then
                 intMinutos = Minute(dtRecDataHoraFim)
                 ' An end already on the hour is left alone.
                 If intMinutos <> 0 Then
@@ -157,7 +157,7 @@ TrataErro:
             lngNumeroEmpregado = rsPonto.Rows(i).Item("NumeroEmpregado")
             intEmissor = rsPonto.Rows(i).Item("Emissor")
             lngOrdemTrabalho = rsPonto.Rows(i).Item("OrdemTrabalho")
-            strOficina = rsPonto.Rows(i).Item("Oficina")
+            strOficina = rsPonto.Rows(i).Item("Oficina") & ""
             intFase = rsPonto.Rows(i).Item("Fase")
             dtRecDataHoraIni = CDate(rsPonto.Rows(i).Item("DataHoraInicio"))
             ' A missing end is held as the zero time so the comparison above has a value.

@@ -71,7 +71,7 @@ Partial Module ProcessamentoObras
             lngNumeroEmpregado = tableAlmoco.Rows(RegPontoObras).Item("NumeroEmpregado")
             intEmissor = tableAlmoco.Rows(RegPontoObras).Item("Emissor")
             lngOrdemTrabalho = tableAlmoco.Rows(RegPontoObras).Item("OrdemTrabalho")
-            strOficina = tableAlmoco.Rows(RegPontoObras).Item("Oficina")
+            strOficina = tableAlmoco.Rows(RegPontoObras).Item("Oficina") & ""
             ' A null Fase keeps the value from the previous row, or 0 on the first row.
             If Not IsDBNull(tableAlmoco.Rows(RegPontoObras).Item("Fase")) Then
                 intFase = tableAlmoco.Rows(RegPontoObras).Item("Fase")
