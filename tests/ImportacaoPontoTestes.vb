@@ -61,6 +61,22 @@ Public Class ImportacaoPontoTestes
     End Sub
 
     <Fact>
+    Public Sub OsRegistosDoProgramaNaPastaNaoSaoLidosComoPonto()
+        Dim strPasta As String = NovaPasta()
+        Dim strBase As String = NovaBaseDados(strPasta, "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (5, 'Ana')")
+        File.WriteAllText(Path.Combine(strPasta, "cronos.mdw"), "")
+        File.WriteAllLines(Path.Combine(strPasta, "Ponto1.txt"), {"1,5,2026-03-02 08:00"})
+        File.WriteAllLines(Path.Combine(strPasta, "ErrosWS.txt"), {"01-03-2026 10:00:00 Erro"})
+        File.WriteAllLines(Path.Combine(strPasta, "WelnoLia_Log.txt"), {"01-03-2026 10:00:00 Início"})
+
+        Abrir(strPasta, 20, "/BASEACCESSCRONOS=" & strBase, "/FICHEIROTXT=.\*.txt", "/DIRECTORIAARQUIVO=" & Path.Combine(strPasta, "Arquivo"))
+
+        Assert.Equal({"5|2026-03-02 08:00:00|1"}, Consultar(strBase, "SELECT NumeroEmpregado, DataHora, Relogio FROM Ponto"))
+        Assert.Equal("01-03-2026 10:00:00 Erro", File.ReadAllLines(Path.Combine(strPasta, "ErrosWS.txt"))(0))
+        Assert.Equal("01-03-2026 10:00:00 Início", File.ReadAllLines(Path.Combine(strPasta, "WelnoLia_Log.txt"))(0))
+    End Sub
+
+    <Fact>
     Public Sub FicheiroTxtParaOServicoWebPedeOProcessamentoDosEmpregadosEDiasLidos()
         Dim strPasta As String = NovaPasta()
         Dim strBase As String = NovaBaseDados(strPasta,

@@ -32,6 +32,10 @@ Public Class LigarBDSqlTestes
         ' Sem a chave Servidor e com uma linha vazia: a caixa fica vazia e as outras são lidas
         Valores = AbrirForm({"LoginAdministrador=sa", "", "BaseDados=Cronos"})
         Assert.Equal({"", "sa", "Cronos", "", "", ""}, Valores)
+
+        ' 31 linhas enchem as 31 linhas do quadro: o form abre na mesma
+        Valores = AbrirForm(Enumerable.Range(1, 30).Select(Function(k) "Chave" & k & "=" & k).Concat({"Servidor=localhost"}).ToArray())
+        Assert.Equal({"localhost", "", "", "", "", ""}, Valores)
     End Sub
 
 End Class

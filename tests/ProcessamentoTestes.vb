@@ -208,4 +208,58 @@ Public Class ProcessamentoTestes
             Processar(strPasta, strBase))
     End Sub
 
+    <Fact>
+    Public Sub ObrasJuntaCadaPedacoContinuoAoAnterior()
+        Dim d As Date = Today.AddDays(-1)
+        Dim strPasta As String = NovaPasta()
+        Dim strBase As String = NovaBaseDados(strPasta,
+            "INSERT INTO PontoObras (NumeroEmpregado, Data, DataHoraInicio, DataHoraFim, Emissor, OrdemTrabalho, Oficina, Fase, CodigoExtra) VALUES " &
+            String.Join(", ", {"06:00", "08:00", "09:00"}.Zip({"07:00", "09:00", "15:00"}, Function(i, f) "(1, " & Dia(d, "00:00") & ", " & Dia(d, i) & ", " & Dia(d, f) & ", 1, 10, 'A', 1, 0)")))
+        Preparar(strPasta, 0)
+
+        ProcessamentoObras.JuntarPeriodosContinuos(1, 1, d, d)
+
+        ' Depois da pausa das 07:00 às 08:00 o pedaço das 09:00 junta-se ao das 08:00, não ao primeiro.
+        Assert.Equal({"06:00:00|07:00:00", "08:00:00|15:00:00"},
+            Consultar(strBase, "SELECT time(DataHoraInicio), time(DataHoraFim) FROM PontoObras ORDER BY DataHoraInicio"))
+    End Sub
+
+    <Fact>
+    Public Sub ObrasComOFimNumMesFechadoRecuamOFimParaOMesAberto()
+        Dim dInicio As Date = DateSerial(Year(Today), Month(Today) - 1, 1), dFim As Date = DateSerial(Year(Today), Month(Today), 2)
+        Dim strPasta As String = NovaPasta()
+        Dim strBase As String = NovaBaseDados(strPasta,
+            "INSERT INTO sisConfiguracaoGeral (Codigo, FronteiraInicioFimDia) VALUES (1, '1899-12-30 05:00:00')",
+            "INSERT INTO MesesAberturaFecho (Ano, Mes, DataInicio, DataFim, Situacao) VALUES (" & Year(dInicio) & ", " & Month(dInicio) & ", " & Dia(dInicio, "00:00") & ", " & Dia(DateAdd(DateInterval.Day, -1, DateSerial(Year(Today), Month(Today), 1)), "00:00") & ", 1), " &
+            "(" & Year(Today) & ", " & Month(Today) & ", " & Dia(DateSerial(Year(Today), Month(Today), 1), "00:00") & ", " & Dia(DateSerial(Year(Today), Month(Today) + 1, 0), "00:00") & ", 2)",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (1, 'Empregado 1')")
+        Preparar(strPasta, 0)
+
+        ProcessamentoObras.ProcessamentoExtrasObras(1, 1, dInicio, dFim, 0, 0, "", "", 0)
+
+        ' O mês da data de fim está fechado: o fim recua ao último dia aberto e nenhum mês novo é aberto.
+        Assert.Equal({"2"}, Consultar(strBase, "SELECT Count(*) FROM MesesAberturaFecho"))
+    End Sub
+
+    <Fact>
+    Public Sub PontosPrevistosDeCadaDiaComTresPeriodos()
+        Dim d1 As Date = Today.AddDays(-3), d2 As Date = Today.AddDays(-2)
+        Dim strPasta As String = NovaPasta()
+        Dim Dados As List(Of String) = Horario(d1, {1}, d1, d2)
+        Dados.Add("DELETE FROM HorariosPeriodos")
+        Dados.Add("UPDATE Horarios SET InserirPontoPrevisto = 1")
+        For Each d As Date In {d1, d2}
+            For Each p As String() In {({"01:00", "05:00", "04:00"}), ({"09:00", "13:00", "00:00"}), ({"17:00", "21:00", "00:00"})}
+                Dados.Add("INSERT INTO HorariosPeriodos (Horario, TipoPeriodo, DiaDeSemana, DiaInicio, HoraInicio, DiaFim, HoraFim, FlexInicio, ToleranciaInicio, FlexFim, ToleranciaFim, MinimoHoras, MaximoHoras) VALUES (1, 1, " & Weekday(d) & ", 0, '1899-12-30 " & p(0) & ":00', 0, '1899-12-30 " & p(1) & ":00', " & Zero & ", " & Zero & ", " & Zero & ", " & Zero & ", '1899-12-30 " & p(2) & ":00', " & Zero & ")")
+            Next
+        Next
+        Dim strBase As String = NovaBaseDados(strPasta, Dados.ToArray())
+
+        Processar(strPasta, strBase)
+
+        ' Os três períodos de cada dia têm a entrada e a saída previstas, também no segundo dia.
+        Assert.Equal({"01:00", "05:00", "09:00", "13:00", "17:00", "21:00"}.SelectMany(Function(h) {Dia(d1, h), Dia(d2, h)}).OrderBy(Function(h) h).Select(Function(h) h.Trim("'"c)),
+                     Consultar(strBase, "SELECT DataHora FROM Ponto WHERE Funcao = -2 AND date(Data) = date(DataHora) ORDER BY DataHora"))
+    End Sub
+
 End Class

@@ -94,6 +94,30 @@ Public Class RelogiosZKTestes
     End Sub
 
     <Fact>
+    Public Sub LerUtilizadoresSaltaONumeroNaoNumerico()
+        Dim strPasta As String = NovaPasta()
+        Dim strSaida As String = Path.Combine(strPasta, "Utilizadores.txt")
+        File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt"), {"USER|A7|Eva||0|1||1|", "USER|5|Ana|1234|0|1|123456|1|"})
+
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=16 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & strSaida & " /MSGOK=0 /DIRECTORIAAPLICACAO=" & strPasta))
+
+        Assert.Equal({"1,5,Ana,0,True,123456"}, File.ReadAllLines(strSaida))
+    End Sub
+
+    <Fact>
+    Public Sub EnviarUtilizadoresSemNomeNemTipoNaoHerdaODoAnterior()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {"DEVICE|SN0001"},
+            "INSERT INTO Objectos VALUES (1, 40, 'Ana'), (2, 40, NULL)",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome, IdObjecto, Processar) VALUES (5, 'Ana Silva', 1, -1), (7, 'Rui Costa', 2, -1)",
+            "INSERT INTO ConversaoNumCartaoNumEmp (NumeroCartaoPonto, NumeroEmpregado, TipoUtilizador, Activo) VALUES (5, 5, 14, -1), (7, 7, NULL, -1)")
+
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=17 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1" & Opcoes(strPasta, strBase)))
+
+        Assert.Equal({"DEVICE|SN0001", "USER|5|Ana||14|1||1|", "USER|7|||0|1||1|"}, File.ReadAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt")))
+    End Sub
+
+    <Fact>
     Public Sub EliminarUtilizadoresDoFicheiro()
         Dim strPasta As String = NovaPasta()
         Dim strRelogio As String = Path.Combine(strPasta, "ZK_127.0.0.1.txt")
@@ -124,6 +148,24 @@ Public Class RelogiosZKTestes
     End Sub
 
     <Fact>
+    Public Sub DigitaisDeRelogioNaoSSRVoltamAoMesmoDedoNoEventoPendente()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {"DEVICE|SN0001", "USER|5|Ana||0|1||1|", "USER|7|Rui||0|1||1|", "FP|5|0|1|TPLANA0", "FP|5|1|1|TPLANA1", "FP|7|0|1|TPLRUI0"},
+            "INSERT INTO sisConfiguracaoRelogios (TipoRelogio, Relogio, Versao) VALUES (1, 1, 9)",
+            "INSERT INTO sisEventos (Contador, TipoEvento, Status) VALUES (1, 20, 1), (2, 20, NULL)")
+        Dim strNovo As String = Path.Combine(strPasta, "ZK_127.0.0.2.txt")
+        File.WriteAllLines(strNovo, {"DEVICE|SN0002"})
+
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=3 /RELOGIO=ZK /IP=127.0.0.1 /NUMRELOGIO=1 /IDRELOGIO=1" & Opcoes(strPasta, strBase)))
+        Assert.Equal({"2|5", "2|7"}, Consultar(strBase, "SELECT Evento, NumeroEmpregado FROM sisEventosPessoal ORDER BY Evento, NumeroEmpregado"))
+        Assert.Equal({"1|1", "2|1"}, Consultar(strBase, "SELECT Contador, Status FROM sisEventos ORDER BY Contador"))
+
+        Consultar(strBase, "UPDATE Pessoal SET Processar = -1")
+        Assert.Equal(0, Executar(strPasta, "/OPERACAO=4 /RELOGIO=ZK /IP=127.0.0.2 /NUMRELOGIO=1 /IDRELOGIO=1" & Opcoes(strPasta, strBase)))
+        Assert.Equal({"DEVICE|SN0002", "USER|5|Ana||0|1||1|", "FP|5|0|0|TPLANA0", "FP|5|1|0|TPLANA1", "USER|7|Rui||0|1||1|", "FP|7|0|0|TPLRUI0"}, File.ReadAllLines(strNovo))
+    End Sub
+
+    <Fact>
     Public Sub PontoERefeicaoOnlineRegistamCadaMarcacaoDoRelogio()
         Dim strBase As String = ""
         Dim strPasta As String = Preparar(strBase, {},
@@ -141,6 +183,54 @@ Public Class RelogiosZKTestes
         File.Delete(Path.Combine(strPasta, "Online"))
         Assert.True(ExecutarOnline(strPasta, "/OPERACAO=15" & strArgumentos, "LOG|5|1|0|2026-03-02 12:31:00|3", Path.Combine(strPasta, "Online")))
         Assert.Equal("5|2|3|1", Consultar(strBase, "SELECT NumeroEmpregado, TipoRefeicao, Refeicao, Relogio FROM RefeicoesUtente")(0))
+    End Sub
+
+    ''' <summary>Uma refeição marcada no relógio para hoje (Data com hora, como os Insert a gravam) fica efectuada ao passar o cartão.</summary>
+    <Fact>
+    Public Sub RefeicaoOnlineMarcadaParaHojeFicaEfectuada()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {},
+            "INSERT INTO sisConfiguracaoGeral (Codigo) VALUES (1)",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome, TipoEmpregado) VALUES (5, 'Ana', 1)",
+            "INSERT INTO ConversaoNumCartaoNumEmp (NumeroCartaoPonto, NumeroEmpregado) VALUES (5, 5)",
+            "INSERT INTO FixaTipoEmpregados VALUES (1, 0, 0, -1, 0, 0, 0)",
+            "INSERT INTO Refeicoes VALUES (3, 'Bacalhau', 2)",
+            "INSERT INTO RefeicoesUtente (NumeroEmpregado, Data, DataHora, TipoRefeicao, Refeicao, Relogio, Efectuada) VALUES (5, '" & Format(Today, "yyyy-MM-dd") & " 12:30', '" & Format(Today.AddDays(-1), "yyyy-MM-dd") & " 12:30', 2, 3, 1, 0)")
+        Dim strArgumentos As String = " /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /FICHEIROTXT=" & Path.Combine(strPasta, "Online") & Opcoes(strPasta, strBase)
+
+        Assert.True(ExecutarOnline(strPasta, "/OPERACAO=15" & strArgumentos, "LOG|5|1|0|" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "|3", Path.Combine(strPasta, "Online")))
+        Assert.Equal({"1"}, Consultar(strBase, "SELECT Efectuada <> 0 FROM RefeicoesUtente WHERE date(Data) = '" & Format(Today, "yyyy-MM-dd") & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub PontoOnlineComServicoWebInacessivelFicaGravado()
+        Dim strBase As String = ""
+        Dim strPasta As String = Preparar(strBase, {},
+            "INSERT INTO sisConfiguracaoGeral (Codigo) VALUES (1)",
+            "INSERT INTO Pessoal (NumeroEmpregado, Nome, TipoEmpregado) VALUES (5, 'Ana', 1)",
+            "INSERT INTO ConversaoNumCartaoNumEmp (NumeroCartaoPonto, NumeroEmpregado) VALUES (5, 5)")
+        Dim strSaida As String = Path.Combine(strPasta, "Online")
+
+        Assert.True(ExecutarOnline(strPasta, "/OPERACAO=14 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /CRONOSWEB=http://127.0.0.1:" & PortaLivre() & "/cw /FICHEIROTXT=" & strSaida & Opcoes(strPasta, strBase), "LOG|5|1|0|2026-03-02 08:01:10|0", strSaida))
+        Assert.Equal("5|2026-03-02 08:01:00|1", Consultar(strBase, "SELECT NumeroEmpregado, DataHora, Relogio FROM Ponto")(0))
+    End Sub
+
+    <Fact>
+    Public Sub CopiaDeSegurancaComLinhaSemCamposFicaParaNovoEnvio()
+        Dim strPasta As String = NovaPasta()
+        Dim strBase As String = NovaBaseDados(strPasta, "INSERT INTO sisConfiguracaoGeral (Codigo, DataUltimaRecolha, LerNumerosNaoIdentificados) VALUES (1, '2026-01-01', 0)", "INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (5, 'Ana')")
+        File.WriteAllLines(Path.Combine(strPasta, "ZK_127.0.0.1.txt"), {"DEVICE|SN0001"})
+        File.WriteAllLines(Path.Combine(strPasta, "Backup.txt"), {"1,5,2026-12-14 08:30:00,0,0, 0, SN0001, Erro", "9 2026-12-14 08:31 Número Cartão deconhecido."})
+        Dim Servico As Process = Nothing
+        Dim strCronosWeb As String = IniciarServico(strBase, Servico)
+        Try
+            Assert.Equal(0, Executar(strPasta, "/OPERACAO=1 /RELOGIO=ZK_C /IP=127.0.0.1 /NUMRELOGIO=1 /CRONOSWEB=" & strCronosWeb & " /MSGOK=0 /DIRECTORIAAPLICACAO=" & strPasta))
+        Finally
+            Servico.Kill()
+        End Try
+
+        Assert.Equal({"5|2026-12-14 08:30:00"}, Consultar(strBase, "SELECT NumeroEmpregado, DataHora FROM Ponto"))
+        Assert.True(File.Exists(Path.Combine(strPasta, "Backup.txt")))
     End Sub
 
 End Class
