@@ -1,4 +1,4 @@
-' Stand-in for the ZK clock SDK COM class zkemkeeper.CZKEM (a device; PLAN.md "Stand-ins" 5).
+' Stand-in for the ZK clock SDK COM class zkemkeeper.CZKEM (a device library, not available here).
 ' Only the members frmRelogiosZK calls, written from those calls.
 '
 ' A simulated clock per address. Its content is a plain text file in the current directory:
