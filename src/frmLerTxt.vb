@@ -39,7 +39,7 @@ Inherits System.Windows.Forms.Form
         LerSemFiltrarData = False
         LerNumerosNaoIdentificados = False
 
-        If (CStr(FicheiroTXT) <> "" Or CStr(FicheiroImportacao) <> "") And CStr(BaseSql) = "" And (CStr(BaseAccessCronos) <> "" Or CStr(CronosWeb) <> "" Or CStr(BaseSqlCronos) <> "" And (CStr(strServidor) <> "" Or CStr(OdbcSql) <> "")) Then
+        If (FicheiroTXT <> "" Or FicheiroImportacao <> "") And BaseSql = "" And (BaseAccessCronos <> "" Or CronosWeb <> "" Or BaseSqlCronos <> "" And (strServidor <> "" Or OdbcSql <> "")) Then
             If Dir(FicheiroTXT) = "" And Dir(FicheiroImportacao) = "" Then
                 If MsgOk <> 0 Then
                     MsgBox("Ficheiro não existente: " & FicheiroTXT, vbInformation, "Aviso")
@@ -71,10 +71,10 @@ Inherits System.Windows.Forms.Form
 
             On Error GoTo LerTxt_Err
 
-            If CStr(BaseAccessCronos) <> "" Then
+            If BaseAccessCronos <> "" Then
                 BaseCronosLigada = True
             Else
-                If CStr(BaseSqlCronos) <> "" Then
+                If BaseSqlCronos <> "" Then
                     BaseCronosLigada = True
                     If BaseCronosLigada Then
 
@@ -82,7 +82,7 @@ Inherits System.Windows.Forms.Form
                 End If
             End If
 
-            If CStr(FicheiroTXT) <> "" And (BaseCronosLigada Or FicheiroWebOk) Then
+            If FicheiroTXT <> "" And (BaseCronosLigada Or FicheiroWebOk) Then
                 lngBaseSqlErro = 99999999
                 lngNumRegs = 0
 
@@ -133,12 +133,12 @@ Inherits System.Windows.Forms.Form
 
                 End If
             Else
-                If Not CStr(FicheiroImportacao) = "" And (BaseCronosLigada Or FicheiroWebOk) Then
+                If Not FicheiroImportacao = "" And (BaseCronosLigada Or FicheiroWebOk) Then
                     Call ImportarDadosExternos(FicheiroImportacao, 0, 0, 0, "", False, FicheiroWebOk)
                 End If
             End If
         Else
-            If CStr(BaseSql) <> "" And CStr(strServidor) <> "" Then
+            If BaseSql <> "" And strServidor <> "" Then
                 LerPontoServCom_Net()
             End If
         End If
@@ -445,7 +445,7 @@ NextReg:
         End Using
 
         ' Leitura Directa dos ficheiros de ponto sem ser preciso aceder a tabelas de configuração
-        If CStr(DirectoriaArquivo) <> "" And strErr = "" Then
+        If DirectoriaArquivo <> "" And strErr = "" Then
             RecolhaDados.ArquivarFicheiro2(strFicheiroTXT, dtDataFim, DirectoriaArquivo, strExtensao)
         Else
             If strErr <> "" Then
@@ -1217,7 +1217,7 @@ Form_Unload_Err:
         CronosWebService = ""
         strParamPonto = ""
         LerPontoServCom_Net = ""
-        If CStr(BaseAccessCronos) <> "" Then
+        If BaseAccessCronos <> "" Then
             ApostrofeOuDardo = "#"
             BaseCronosLigada = True
         End If
@@ -1245,7 +1245,7 @@ Form_Unload_Err:
         End If
 
         ' Se a Recolha é com serviços comutador para pontos CronosWeb
-        If CStr(CronosWeb) <> "" Then
+        If CronosWeb <> "" Then
             On Error GoTo LerPontoServCom_Net_Err2
 
             FicheiroWebOk = True
@@ -1281,7 +1281,7 @@ Form_Unload_Err:
 
         If intIdRelogio <> 0 And FicheiroWebOk Then
             strObra = objCronosWeb.LerCamposTabela("SisConfiguracaoGeral", "Aplicacao,NumeroCartaoObrasInicio,NumeroCartaoObrasFim", "Codigo=1")
-            If CStr(strObra) <> "" Then
+            If strObra <> "" Then
                 strHorasSegundas = Split(strObra, ";")
                 ModuloObras = InStr(strHorasSegundas(0), "Obras") <> 0
                 lngCartaoObraIni = Val(strHorasSegundas(1))
@@ -1387,7 +1387,7 @@ SQLBaseCronos:
             End If
 
             ' Arquivar o ficheiro: "Ponto.TXt" com o nome: DoToWinPonto.Txt"
-            If CStr(DirectoriaArquivo) <> "" Then
+            If DirectoriaArquivo <> "" Then
                 RecolhaDados.ArquivarFicheiro2(FicheiroTXT, dtDataLeitura, DirectoriaArquivo, ".Txt")
             End If
         Else
@@ -1418,7 +1418,7 @@ LerPontoServCom_Net_Err2:
         On Error GoTo Firma_Err
         Firma = ""
 
-        If CStr(strDescFirma) <> "" Then
+        If strDescFirma <> "" Then
             If LigacaoWebOk Then
                 CronosWebService = CronosWeb & "/cronosservice.asmx?wsdl"
                 Dim ResultTmp As String
@@ -1428,7 +1428,7 @@ LerPontoServCom_Net_Err2:
                 strFirma = objCronosWeb.LerCamposTabela("Firmas", "Firma", "Descricao='" & strDescFirma & "'")
                 strFirma = strFirma.Split(";"c)(0)
 
-                If CStr(strFirma) = "" Then
+                If strFirma = "" Then
                     ResultTmp = objCronosWeb.LerCamposTabela("Firmas", "Max(Firma)", "1=1")
                     ResultTmp = Replace(ResultTmp, ";", "")
                     strFirma = LordaVex.FuncoesWeb.rshift(Str(Val(ResultTmp) + 1), "0", 6)
@@ -1457,7 +1457,7 @@ Firma_Err:
         On Error GoTo Fase_Err
         Fase = ""
 
-        If CStr(strDescFase) <> "" Then
+        If strDescFase <> "" Then
             If LigacaoWebOk Then
 
                 CronosWebService = CronosWeb & "/cronosservice.asmx?wsdl"
@@ -1468,7 +1468,7 @@ Firma_Err:
                 strFase = objCronosWeb.LerCamposTabela("Fases", "Fase", "DescricaoFase='" & strDescFase & "'")
                 strFase = strFase.Split(";"c)(0)
 
-                If CStr(strFase) = "" Then
+                If strFase = "" Then
                     ResultTmp = objCronosWeb.LerCamposTabela("Fases", "Max(Fase)", "1=1")
                     ResultTmp = Replace(ResultTmp, ";", "")
                     strFase = Str(Val(ResultTmp) + 1)

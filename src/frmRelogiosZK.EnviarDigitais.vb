@@ -47,7 +47,7 @@ Partial Public Class frmRelogiosZK
             'comunicacao ok
             TemBaseDados = (BaseAccessCronos <> "") Or (BaseSqlCronos <> "")
             If FicheiroTXT <> "" Then
-                If CStr(strModeloRelogio) = "ZK_Face" Or CStr(strModeloRelogio) = "ZK_EFace10" Then
+                If strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
                     CZKEM1.EnableDevice(NEmpregadoZK, False)
                     iu = FreeFile()
                     Using objReader As New System.IO.StreamReader(FicheiroTXT)
@@ -67,7 +67,7 @@ Partial Public Class frmRelogiosZK
                                 sSql = CStr(NumCartaoZK)
                                 NDigitais = 50
                                 NLinha = Len(Trim(Digitaldados))
-                                If CStr(strModeloRelogio) = "ZK_Face" Then
+                                If strModeloRelogio = "ZK_Face" Then
                                     Certo = CZKEM1.SetUserFaceStr(NEmpregadoZK, sSql, NDigitais, Digitaldados, NLinha)
                                     If Certo = True Then
                                         enviarDigitaisRelogioZK += 1
@@ -103,7 +103,7 @@ Partial Public Class frmRelogiosZK
                                 NDigitais = 50
                                 NLinha = Len(Trim(Digitaldados))
                                 NRegistosAcertos = True
-                                If CStr(strModeloRelogio) = "ZK_C" Or CStr(strModeloRelogio) = "ZK_Face" Or CStr(strModeloRelogio) = "ZK_EFace10" Then
+                                If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
                                     If CodigoCartao <> "" Then
                                         CZKEM1.SetStrCardNumber(CodigoCartao)
                                     End If
@@ -234,7 +234,7 @@ Partial Public Class frmRelogiosZK
                     Digitaldados = Trim(Digitaldados)
                     'le detalhe envia digitais
 
-                    If CStr(strModeloRelogio) = "ZK_C" Or CStr(strModeloRelogio) = "ZK_Face" Or CStr(strModeloRelogio) = "ZK_EFace10" Then
+                    If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
                         ' The card code must be set before the user call on the next line so that
                         ' call stores it with the user.
                         If CodigoCartao <> "" Then
@@ -254,7 +254,7 @@ Partial Public Class frmRelogiosZK
                     End If
 
                     If Certo = True Then
-                        If CStr(strModeloRelogio) = "ZK_C" Or CStr(strModeloRelogio) = "ZK_Face" Or CStr(strModeloRelogio) = "ZK_EFace10" Then
+                        If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
                             If MsgOk = 2 Then
                                 MsgBox("Enviar Digital nº " & Digitaldados & " do Empregado nº" & CStr(PIN4ZK))
                             End If
@@ -271,7 +271,7 @@ Partial Public Class frmRelogiosZK
                                     FingerIDZk = 0
                                 End If
                                 PrivilegeZK = 1
-                                If CStr(strModeloRelogio) = "ZK_Face" Or CStr(strModeloRelogio) = "ZK_EFace10" Then
+                                If strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
                                     sSql = CStr(PIN7ZK)
                                     NLinha = Len(Trim(Digitaldados))
                                     NLinha = Convert.ToInt32(NLinha)

@@ -91,7 +91,7 @@ ContinuarDados:
                 NomeComputador = LordaVex.FuncoesWeb.NomeComputador()
                 objWSCronos.InserirPessoalLogin(lngEnrollNumber, NomeComputador)
                 If CodigoLogin = 0 Or CodigoLogin = lngWorkCode Then
-                    strEnvio = CronosWeb.Replace("_S", "") & IIf(CronosWeb.Replace("_S", "").EndsWith("/"), "", "/") & "loginpage.aspx?Identificador=" & Uri.EscapeDataString(CStr(strIdentificador)) & IIf(strPalavraPasse = "", "", ";") & Uri.EscapeDataString(CStr(strPalavraPasse)) & "&Localizacao=" & Uri.EscapeDataString(CStr(NomeComputador))
+                    strEnvio = CronosWeb.Replace("_S", "") & IIf(CronosWeb.Replace("_S", "").EndsWith("/"), "", "/") & "loginpage.aspx?Identificador=" & Uri.EscapeDataString(strIdentificador) & IIf(strPalavraPasse = "", "", ";") & Uri.EscapeDataString(strPalavraPasse) & "&Localizacao=" & Uri.EscapeDataString(CStr(NomeComputador))
                     System.Diagnostics.Process.Start(strEnvio)
                 Else
                     WSSend = objWSCronos.InserirPonto(lngEnrollNumber, Format(dtDataHora, "yyyy-MM-dd HH:mm"), numRelogio, lngIsInValid)
