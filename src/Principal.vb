@@ -352,7 +352,7 @@ Module Principal
             'Abre o endereço de login
             Call objShell.run(strObjectoWeb)
 
-        ElseIf IntOperacao = 30 Then
+        ElseIf IntOperacao = PrmOperaPEvREmGr Then
 
             'Mostra o form das Configurações
             Forms = New frmLogExecucao
@@ -561,7 +561,7 @@ Module Principal
         End If
 
         'Define o tipo de configuração
-        If IntOperacao = 30 Or IntOperacao = 31 Or IntOperacao = 32 Or IntOperacao = 33 Then
+        If IntOperacao = PrmOperaPEvREmGr Or IntOperacao = PrmOperaPEvREmGrAuto Or IntOperacao = 32 Or IntOperacao = PrmOperaPEvExecGr Then
 
             'Mostra o form das Configurações
             Forms = New frmLogExecucao

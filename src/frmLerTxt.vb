@@ -1116,7 +1116,7 @@ LerLinhaTxt_Err:
             LordaVex.FuncoesWeb.GravaLinha((DirectoriaAplicacao & "\WelnoLia.Ini"), Now & " Execução de eventos. ")
             dtTimeUltimaAccao = Now
         Else
-            If IntOperacao = 33 Then
+            If IntOperacao = PrmOperaPEvExecGr Then
                 Form_Unload(0)
             End If
         End If
@@ -1131,7 +1131,7 @@ FixaTiposEventos_Err:
         On Error GoTo Form_Unload_Err
 
         If Not sair Then
-            If IntOperacao = 33 Then
+            If IntOperacao = PrmOperaPEvExecGr Then
                 sair = True
                 Form_Unload(0)
                 Exit Sub

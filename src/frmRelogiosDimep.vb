@@ -63,7 +63,7 @@ Public Class frmRelogiosDimep
         End If
 
 
-        If (IntOperacao = 1 Or IntOperacao = 33) And _
+        If (IntOperacao = 1 Or IntOperacao = PrmOperaPEvExecGr) And _
           (BaseAccessCronos <> "" Or FicheiroTXT <> "" Or CronosWeb <> "") Then
 
             ' Walks Relogios row by row from index 0 until the first row whose column 0 is empty.

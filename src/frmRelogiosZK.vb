@@ -193,7 +193,7 @@ Partial Public Class frmRelogiosZK
 
         If strEndereco = "" And nCom > 0 Then strEndereco = nCom
 
-        If (IntOperacao = 1 Or IntOperacao = 33) And (BaseAccessCronos <> "" Or FicheiroTXT <> "" Or CronosWeb <> "") Then
+        If (IntOperacao = 1 Or IntOperacao = PrmOperaPEvExecGr) And (BaseAccessCronos <> "" Or FicheiroTXT <> "" Or CronosWeb <> "") Then
             ' An empty address, model or baud column keeps the value of the clock before.
             Do While Relogios(i, 0) <> ""
                 numRelogio = Relogios(i, 0)
