@@ -60,24 +60,36 @@ Public Class frmLigarBDSql
             ElseIf ficheirosIni(x, 0) = "DirectoriaBackup" Then
                 DiretoriaBackup = ficheirosIni(x, 1) & "\"
             ElseIf ficheirosIni(x, 0) = "Ficheiro1" Then
-                ' Each file key replaces the whole text, so the last of these keys read is the one
-                ' shown.
+                ' Ficheiro1 replaces the list and each later file key appends a line.
                 lstFicheiros.Text = ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro2" Then
-                lstFicheiros.Text = ficheirosIni(x, 1)
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro3" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro4" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro5" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro6" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro7" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro8" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro9" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro10" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro11" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro12" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro13" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro14" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             ElseIf ficheirosIni(x, 0) = "Ficheiro15" Then
+                lstFicheiros.Text = lstFicheiros.Text & vbCrLf & ficheirosIni(x, 1)
             End If
             x = x + 1
         End While

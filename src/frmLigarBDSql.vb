@@ -51,23 +51,36 @@ Public Class frmLigarBDSql
             ficheiroBackup = aParametros(J, 1) + "\"
          ElseIf aParametros(J, 0) = "Ficheiro1" Then
             ' Ficheiro1 replaces the list and Ficheiro2 appends a line, so Ficheiro2 has to come
-            ' after Ficheiro1 in the INI. Ficheiro3 to Ficheiro15 are accepted but ignored.
+            ' after Ficheiro1 in the INI, and so do Ficheiro3 to Ficheiro15.
             lstFicheiros.Text = aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro2" Then
             lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro3" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro4" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro5" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro6" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro7" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro8" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro9" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro10" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro11" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro12" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro13" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro14" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          ElseIf aParametros(J, 0) = "Ficheiro15" Then
+            lstFicheiros.Text = lstFicheiros.Text + vbCrLf + aParametros(J, 1)
          End If
          J = J + 1
       End While

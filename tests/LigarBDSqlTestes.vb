@@ -25,9 +25,9 @@ Public Class LigarBDSqlTestes
     <Fact>
     Public Sub Operacao60MostraOsValoresDeLigarBDIni()
         Dim Valores() As String = AbrirForm({"Servidor=localhost", "LoginAdministrador=sa", "LoginUtilizador=cronos", "BaseDados=Cronos",
-                                             "Directoria=\dados\sql", "Ficheiro1=Cronos.mdf", "Ficheiro2=Cronos_log.ldf"})
+                                             "Directoria=\dados\sql", "Ficheiro1=Cronos.mdf", "Ficheiro2=Cronos_log.ldf", "Ficheiro3=Cronos_2.ndf"})
 
-        Assert.Equal({"localhost", "sa", "Cronos", "cronos", "dados\sql\", "Cronos.mdf" & vbCrLf & "Cronos_log.ldf"}, Valores)
+        Assert.Equal({"localhost", "sa", "Cronos", "cronos", "dados\sql\", "Cronos.mdf" & vbCrLf & "Cronos_log.ldf" & vbCrLf & "Cronos_2.ndf"}, Valores)
 
         ' Sem a chave Servidor e com uma linha vazia: a caixa fica vazia e as outras são lidas
         Valores = AbrirForm({"LoginAdministrador=sa", "", "BaseDados=Cronos"})
