@@ -357,9 +357,9 @@ ErrorHandler:
                 Tmp = rs.Rows(Numero - 1)("Tipo")
                 Select Case Tmp
                     Case 0 'char
-                        If Left(strValorAnt, 1) <> "'" Then strValorAnt = "'" & strValorAnt & "'"
+                        If Left(strValorAnt, 1) <> "'" Then strValorAnt = "'" & Replace(strValorAnt, "'", "''") & "'"
                     Case 1 '*
-                        If InStr(strValorAnt, "*") > 0 Or InStr(strValorAnt, "%") > 0 Then strValorAnt = "'" & strValorAnt & "'"
+                        If InStr(strValorAnt, "*") > 0 Or InStr(strValorAnt, "%") > 0 Then strValorAnt = "'" & Replace(strValorAnt, "'", "''") & "'"
                     Case 2 'date
                         If Left(strValorAnt, 1) = "=" Then
                             strValorAnt = calcularValor(strValorAnt)

@@ -304,7 +304,7 @@ TrataErro:
                 Else
                     If strTipo = 1 Then
                         If InStr(strValor, "*") > 0 Or InStr(strValor, "%") > 0 Then
-                            strValor = "'" & strValor & "'"
+                            strValor = "'" & Replace(strValor, "'", "''") & "'"
                         End If
                     Else
                         If strTipo = 2 Then
