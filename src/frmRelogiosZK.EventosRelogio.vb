@@ -54,6 +54,13 @@ Partial Public Class frmRelogiosZK
                 If pegaDataUltimaRecolha <> "" Then
                     dtDataUltimaRecolha = CDate(StrTran(pegaDataUltimaRecolha, ";", "", 0, 0))
                 End If
+                Dim strObra As String = objWSCronos.LerCamposTabela("SisConfiguracaoGeral", "Aplicacao,NumeroCartaoObrasInicio,NumeroCartaoObrasFim", "Codigo=1")
+                If intIdRelogio <> 0 And strObra <> "" Then
+                    myArr1 = Split(strObra, ";")
+                    blnPontoObra = (InStr(myArr1(0), "Obras") <> 0)
+                    IntIni = Val(myArr1(1))
+                    IntFim = Val(myArr1(2))
+                End If
                 blnWSCronos = True
             End If
             On Error GoTo ErrorHandler

@@ -183,6 +183,18 @@ Public Class RelogiosZKTestes
         File.Delete(Path.Combine(strPasta, "Online"))
         Assert.True(ExecutarOnline(strPasta, "/OPERACAO=15" & strArgumentos, "LOG|5|1|0|2026-03-02 12:31:00|3", Path.Combine(strPasta, "Online")))
         Assert.Equal("5|2|3|1", Consultar(strBase, "SELECT NumeroEmpregado, TipoRefeicao, Refeicao, Relogio FROM RefeicoesUtente")(0))
+
+        ' Com o serviço web e o módulo de obras, o código de trabalho na gama dos cartões de obra vai para PontoObras.
+        Consultar(strBase, "UPDATE sisConfiguracaoGeral SET DataUltimaRecolha = '2026-01-01', Aplicacao = 'Cronos Obras', NumeroCartaoObrasInicio = 100, NumeroCartaoObrasFim = 199")
+        File.Delete(Path.Combine(strPasta, "Online"))
+        Dim Servico As Process = Nothing
+        Dim strCronosWeb As String = IniciarServico(strBase, Servico)
+        Try
+            Assert.True(ExecutarOnline(strPasta, "/OPERACAO=14 /IDRELOGIO=1 /CRONOSWEB=" & strCronosWeb & "/cw" & strArgumentos, "LOG|5|1|0|2026-03-03 08:01:10|150", Path.Combine(strPasta, "Online")))
+        Finally
+            Servico.Kill()
+        End Try
+        Assert.Equal({"5|150"}, Consultar(strBase, "SELECT NumeroEmpregado, OrdemTrabalho FROM PontoObras"))
     End Sub
 
     ''' <summary>Uma refeição marcada no relógio para hoje (Data com hora, como os Insert a gravam) fica efectuada ao passar o cartão.</summary>
