@@ -125,6 +125,7 @@ Private Sub CZKEM1_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInVa
         Dim utenteRefeicao As Boolean
         Dim WorkCodeIni As Long
         Dim WorkCodeFim As Long
+        Dim strObra As String
         Dim resultado_registo_refeicao As String
         Dim Url As String
         Dim resultado_registo As String = ""
@@ -159,6 +160,14 @@ Private Sub CZKEM1_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInVa
                 strNumCartao = VectorUser(0)
                 strNome = VectorUser(1)
                 strUltimaRecolha = .LerCamposTabela("sisConfiguracaoGeral", "DataUltimaRecolha", "Codigo=1")
+                ' Site module on and its card range: a work code in that range is a site punch.
+                strObra = .LerCamposTabela("SisConfiguracaoGeral", "Aplicacao,NumeroCartaoObrasInicio,NumeroCartaoObrasFim", "Codigo=1")
+                If intIdRelogio <> 0 And strObra <> "" Then
+                    VectorUser = Split(strObra, ";")
+                    utenteRefeicao = (InStr(VectorUser(0), "Obras") <> 0)
+                    WorkCodeIni = Val(VectorUser(1))
+                    WorkCodeFim = Val(VectorUser(2))
+                End If
             End With
             If strUltimaRecolha <> "" Then
                 dtDataUltimaRecolha = FuncoesWeb.StrTran(strUltimaRecolha, ";", "", 0, 0)
