@@ -376,6 +376,7 @@ ErrorHandler1:
 
 
         If iniciarComunicacaoRelogioDimep(strEndereco, Num_Relogio, intBaud_Rate) Then
+            b = (BaseAccessCronos <> "" Or BaseSqlCronos <> "")
             If intIdRelogio <> 0 Then
                 ' The block length comes from sisConfiguracaoRelogios.Versao for this TipoRelogio.
                 ' An intIdRelogio of 0 skips the lookup and uses 9. A non-numeric Versao makes
