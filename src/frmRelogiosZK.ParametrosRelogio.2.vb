@@ -629,8 +629,8 @@ Exit Function
 
          If FicheiroTXT <> "" Then
             lngNumeroOT = 1
-            ' This probes every work code number from 1 to 99,999,999, one call at a time, and
-            ' writes only the numbers the clock returns.
+            ' Work codes are read from number 1 upward, one call at a time, until the first number
+            ' the clock does not return.
             Do While lngNumeroOT <= 99999999
 
                If CZKEM1.SSR_GetWorkCode(lngNumeroOT, strOT) Then
@@ -640,6 +640,8 @@ Exit Function
                   strLinha = lngNumeroOT & "," & strOT
                   GravaLinha(FicheiroTXT, strLinha)
                   LerOTsRelogioZK += 1
+               Else
+                  Exit Do
                End If
                lngNumeroOT += 1
             Loop

@@ -426,14 +426,16 @@ ErrorHandler:
 
         If FicheiroTXT <> "" Then
 
-            ' Probes every work-code index from 1 to 99,999,999, one SDK call each, and writes a
-            ' line only for indexes that answer. Lines are written comma-separated, but
+            ' Reads work-code indexes from 1 upward, one SDK call each, and stops at the first
+            ' index that does not answer. Lines are written comma-separated, but
             ' EnviarOTsRelogioZK and EliminarOTsRelogioZK split on ';', so this output cannot be
             ' read back by them as it is.
             For i = 1 To 99999999
                 If CZKEM1.SSR_GetWorkCode(i, CodigoOT) Then
                     GravaLinha(FicheiroTXT, i & "," & CodigoOT)
                     NumeroOTs = NumeroOTs + 1
+                Else
+                    Exit For
                 End If
             Next
         End If
