@@ -496,8 +496,8 @@ Exit Function
    End Function
 
    ''' <summary>
-   ''' Writes each user with an empty password and privilege 0, followed by SSR_SetShortkey with the current
-   ''' values of the key variables.
+   ''' Writes each user again with the password and privilege it has on the device (empty and 0 for
+   ''' a new user), followed by SSR_SetShortkey with the current values of the key variables.
    ''' </summary>
    Public Function ConfigurarTeclasFuncaoZK(ByVal strEndereco As String, ByVal Num_Relogio As Byte, ByVal intBaud_Rate As Long) As Boolean
 
@@ -523,6 +523,7 @@ Exit Function
       Dim strCartao As String
       Dim strData As String
       Dim bolInseriu As Boolean
+      Dim bolActivo As Boolean
 
       bolInseriu = False
 
@@ -552,17 +553,21 @@ Exit Function
                lngNumeroEmpregado = datSQL.Rows(intContador)("NumeroEmpregado")
                strNomeAbreviado = datSQL.Rows(intContador)("NomeAbreviado")
 
+               strSenha = ""
+               lngPrivilegio = 0
                bolResultado = strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face"
 
                If bolResultado Then
 
                   ' Inserir utilizador
-                  bolResultado = CZKEM1.SSR_SetUserInfo(Num_Relogio, Trim(Str(lngNumeroEmpregado)), strNomeAbreviado, "", 0, True)
+                  CZKEM1.SSR_GetUserInfo(Num_Relogio, Trim(Str(lngNumeroEmpregado)), strNome, strSenha, lngPrivilegio, bolActivo)
+                  bolResultado = CZKEM1.SSR_SetUserInfo(Num_Relogio, Trim(Str(lngNumeroEmpregado)), strNomeAbreviado, strSenha, lngPrivilegio, True)
 
                Else
 
                   ' Inserir utilizador
-                  bolResultado = CZKEM1.SetUserInfo(Num_Relogio, lngNumeroEmpregado, strNomeAbreviado, "", 0, True)
+                  CZKEM1.GetUserInfo(Num_Relogio, lngNumeroEmpregado, strNome, strSenha, lngPrivilegio, bolActivo)
+                  bolResultado = CZKEM1.SetUserInfo(Num_Relogio, lngNumeroEmpregado, strNomeAbreviado, strSenha, lngPrivilegio, True)
 
                End If
 

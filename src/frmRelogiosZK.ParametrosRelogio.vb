@@ -365,7 +365,7 @@ ErrorHandler:
         Dim NOME As String = ""
         Dim senha As String = ""
         Dim filtro As String
-
+        Dim strNomeUser As String = "", strSenhaUser As String = "", intPrivilegio As Integer, Enable As Boolean
 
         Dim Result As Boolean = False
 
@@ -385,10 +385,14 @@ ErrorHandler:
                 NumeroEmpregado = CLng(tblRelógio.Rows(n)("NumeroEmpregado"))
                 NomeUser = CStr(tblRelógio.Rows(n)("NomeAbreviado"))
 
+                ' The user is written again with the password and privilege it already has on the device.
+                strSenhaUser = "" : intPrivilegio = 0
                 If strModeloRelogio = "ZK_C" Or strModeloRelogio = "ZK_Face" Or strModeloRelogio = "ZK_EFace10" Then
-                    Resposta = CZKEM1.SSR_SetUserInfo(Num_Relogio, Trim(Str(NumeroEmpregado)), NomeUser, senha, 0, 1)
+                    CZKEM1.SSR_GetUserInfo(Num_Relogio, Trim(Str(NumeroEmpregado)), strNomeUser, strSenhaUser, intPrivilegio, Enable)
+                    Resposta = CZKEM1.SSR_SetUserInfo(Num_Relogio, Trim(Str(NumeroEmpregado)), NomeUser, strSenhaUser, intPrivilegio, 1)
                 Else
-                    Resposta = CZKEM1.SetUserInfo(Num_Relogio, NumeroEmpregado, NomeUser, senha, 0, 1)
+                    CZKEM1.GetUserInfo(Num_Relogio, NumeroEmpregado, strNomeUser, strSenhaUser, intPrivilegio, Enable)
+                    Resposta = CZKEM1.SetUserInfo(Num_Relogio, NumeroEmpregado, NomeUser, strSenhaUser, intPrivilegio, 1)
                 End If
 
                 If Resposta Then
