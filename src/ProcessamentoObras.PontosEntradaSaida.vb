@@ -138,8 +138,12 @@ TrataErro:
                 If dt.Rows(i + 1).Item("DataHoraInicio") = dtDataHoraInicio Then
 
                     ' A following row with the same employee and start makes row i a duplicate. It
-                    ' is deleted, and False tells the caller the row is gone.
-                    LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Delete From PontoObras Where PontoObras.NumeroEmpregado=" & dt.Rows(i).Item("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(dt.Rows(i).Item("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'")
+                    ' is deleted, and False tells the caller the row is gone. Row i is matched on its
+                    ' job, phase and extra code too, so the following row stays unless it is the same
+                    ' in all of them.
+                    LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecNonQuery("Delete From PontoObras Where PontoObras.NumeroEmpregado=" & dt.Rows(i).Item("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(dt.Rows(i).Item("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'" & _
+                        " And PontoObras.Emissor=" & dt.Rows(i).Item("Emissor") & " And PontoObras.OrdemTrabalho=" & dt.Rows(i).Item("OrdemTrabalho") & " And PontoObras.Oficina" & IIf(IsDBNull(dt.Rows(i).Item("Oficina")), " Is Null", "='" & Replace(dt.Rows(i).Item("Oficina") & "", "'", "''") & "'") & _
+                        " And PontoObras.Fase" & IIf(IsDBNull(dt.Rows(i).Item("Fase")), " Is Null", "=" & dt.Rows(i).Item("Fase")) & " And PontoObras.CodigoExtra=" & dt.Rows(i).Item("CodigoExtra"))
                     Encerrar = False
 
                     Exit Function
