@@ -66,8 +66,9 @@ Module ProcessamentoObras
           If objDstDadosPontoObras.Rows.Count <> 0 Then
             intEmissor = CInt(objDstDadosPontoObras.Rows(0)!Emissor)
             lngOrdemTrabalho = CLng(objDstDadosPontoObras.Rows(0)!OrdemTrabalho)
-            strOficina = CStr(objDstDadosPontoObras.Rows(0)!Oficina)
-            ' A null Fase leaves intFase holding the value from an earlier row.
+            strOficina = objDstDadosPontoObras.Rows(0)!Oficina & ""
+            ' A null Fase leaves intFase holding the value from an earlier row. A null Oficina
+            ' reads as "".
             If Not IsDBNull(objDstDadosPontoObras.Rows(0)!Fase) Then
               intFase = CInt(objDstDadosPontoObras.Rows(0)!Fase)
             End If
@@ -100,7 +101,8 @@ Module ProcessamentoObras
 
                 objDstDadosPontoObrasIntervalos = LigacaoFastOLEDB.FastExecReader(strCMDText)
                 If objDstDadosPontoObrasIntervalos.Rows.Count <> 0 Then
-                    If InserirNovoRegistoObra(CInt(objDstDadosPontoObrasIntervalos.Rows(0)!Emissor), CLng(objDstDadosPontoObrasIntervalos.Rows(0)!OrdemTrabalho), CStr(objDstDadosPontoObrasIntervalos.Rows(0)!Oficina), CInt(objDstDadosPontoObrasIntervalos.Rows(0)!Fase),
+                    ' The copy takes a null Oficina as "" (none) and a null Fase as 0.
+                    If InserirNovoRegistoObra(CInt(objDstDadosPontoObrasIntervalos.Rows(0)!Emissor), CLng(objDstDadosPontoObrasIntervalos.Rows(0)!OrdemTrabalho), objDstDadosPontoObrasIntervalos.Rows(0)!Oficina & "", CInt(Val(objDstDadosPontoObrasIntervalos.Rows(0)!Fase & "")),
                                                                    lngNumeroEmpregado, CDate(objDstDadosPonto.Rows(c)!DataHoraPonto), CDate(objDstDadosPonto.Rows(c)!DataHoraPonto), Nothing, 0, 0, CDate(objDstDadosPonto.Rows(c)!DataHoraPonto), Nothing) Then
                     End If
 
@@ -139,7 +141,7 @@ Module ProcessamentoObras
                     ' yyyy-MM-dd text sorts in the same order as the dates, so this string
                     ' comparison inserts only when the last processed day precedes the punch day.
                     If Format$(dtUltimaDataPontoProcessada, "yyyy-MM-dd") < Format$(objDstDadosPonto.Rows(c)!DataHoraPonto, "yyyy-MM-dd") Then
-                      If InserirNovoRegistoObra(CInt(objDstDadosPontoObrasIntervalos.Rows(0)!Emissor), CLng(objDstDadosPontoObrasIntervalos.Rows(0)!OrdemTrabalho), CStr(objDstDadosPontoObrasIntervalos.Rows(0)!Oficina), CInt(objDstDadosPontoObrasIntervalos.Rows(0)!Fase),
+                      If InserirNovoRegistoObra(CInt(objDstDadosPontoObrasIntervalos.Rows(0)!Emissor), CLng(objDstDadosPontoObrasIntervalos.Rows(0)!OrdemTrabalho), objDstDadosPontoObrasIntervalos.Rows(0)!Oficina & "", CInt(Val(objDstDadosPontoObrasIntervalos.Rows(0)!Fase & "")),
                                                                    lngNumeroEmpregado, CDate(objDstDadosPonto.Rows(c)!DataHoraPonto), CDate(objDstDadosPonto.Rows(c)!DataHoraPonto), Nothing, 0, 0, CDate(objDstDadosPonto.Rows(c)!DataHoraPonto), Nothing) Then
                       End If
                     End If
