@@ -56,10 +56,11 @@ Partial Module ProcessamentoObras
             If IsDBNull(rsPonto.Rows(i).Item("ObraDataHora")) = False Then
                 lngNumeroEmpregado = CLng(rsPonto.Rows(i).Item("NumeroEmpregado"))
                 dtRecDataHora = CDate(rsPonto.Rows(i).Item("ObraDataHora"))
-                ' Times are compared as minute-precision text, and the job is found by either its
-                ' start or its end. Only the first match is used.
+                ' Times are compared as minute-precision text, and the job is found by its start
+                ' for Tipo 1 and by its end for Tipo 2, the field the update below matches. Only the
+                ' first match is used.
                 strSQL = "SELECT PontoObras.Emissor, PontoObras.OrdemTrabalho, PontoObras.Oficina, PontoObras.Fase FROM PontoObras WHERE PontoObras.NumeroEmpregado = " & _
-                    Str(lngNumeroEmpregado) & " And (PontoObras.DataHoraInicio = '" & Format(dtRecDataHora, "yyyy-MM-dd HH:mm") & "' OR PontoObras.DataHoraFim = '" & Format(dtRecDataHora, "yyyy-MM-dd HH:mm") & "')"
+                    Str(lngNumeroEmpregado) & " And PontoObras." & IIf(Tipo = 1, "DataHoraInicio", "DataHoraFim") & " = '" & Format(dtRecDataHora, "yyyy-MM-dd HH:mm") & "'"
                 rsObras = LigacaoFastOLEDB.FastExecReader(strSQL)
                 If rsObras.Rows.Count <> 0 Then
                     intEmissor = CInt(rsObras.Rows(0).Item("Emissor"))
