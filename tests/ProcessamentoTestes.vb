@@ -222,6 +222,27 @@ Public Class ProcessamentoTestes
         ' Depois da pausa das 07:00 às 08:00 o pedaço das 09:00 junta-se ao das 08:00, não ao primeiro.
         Assert.Equal({"06:00:00|07:00:00", "08:00:00|15:00:00"},
             Consultar(strBase, "SELECT time(DataHoraInicio), time(DataHoraFim) FROM PontoObras ORDER BY DataHoraInicio"))
+
+        ' Empregado 2: a entrada das 05:50 puxa o início do pedaço das 06:00, não o do dia anterior que
+        ' acaba às 06:00. Empregado 3: o último pedaço do dia anterior, sem fase, continua na entrada
+        ' das 08:00. Empregado 4: o pedaço vazio das 08:00 sai, o de outra obra à mesma hora fica.
+        Dim a As Date = d.AddDays(-1)
+        For Each strSql As String In {"INSERT INTO Pessoal (NumeroEmpregado, Nome) VALUES (2, 'Empregado 2'), (3, 'Empregado 3')",
+            "INSERT INTO Horarios (Horario, ExportarInicioFimDiaPonto) VALUES (1, 1)",
+            "INSERT INTO DiasProcEmpregado (NumeroEmpregado, Inicio, Horario) VALUES (2, " & Dia(d, "00:00") & ", 1), (3, " & Dia(d, "00:00") & ", 1)",
+            "INSERT INTO PontoObras (NumeroEmpregado, Data, DataHoraInicio, DataHoraFim, Emissor, OrdemTrabalho, Oficina, Fase, CodigoExtra) VALUES " &
+                "(2, " & Dia(a, "00:00") & ", " & Dia(a, "22:00") & ", " & Dia(d, "06:00") & ", 1, 30, 'A', 1, 0), (2, " & Dia(d, "00:00") & ", " & Dia(d, "06:00") & ", " & Dia(d, "14:00") & ", 1, 40, 'A', 1, 0), " &
+                "(3, " & Dia(a, "00:00") & ", " & Dia(a, "14:00") & ", " & Dia(a, "18:00") & ", 1, 50, 'A', NULL, 0), " &
+                "(4, " & Dia(d, "00:00") & ", " & Dia(d, "08:00") & ", " & Dia(d, "08:00") & ", 1, 60, 'A', 1, 0), (4, " & Dia(d, "00:00") & ", " & Dia(d, "08:00") & ", " & Dia(d, "12:00") & ", 1, 70, 'A', 1, 0)",
+            Picagens(2, d, "05:50"), Picagens(3, d, "08:00")}
+            Consultar(strBase, strSql)
+        Next
+        Assert.True(ProcessamentoObras.AlterarPontoObra(2, 2, d, d, 1, False, False))
+        Assert.True(ProcessamentoObras.InserirPontoObraAnterior(3, 3, a, d, #12:00:00 AM#))
+        Dim Pedacos As DataTable = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader("SELECT * FROM PontoObras WHERE NumeroEmpregado = 4 ORDER BY DataHoraInicio, OrdemTrabalho")
+        Assert.False(ProcessamentoObras.Encerrar(Pedacos, 0, 4, Pedacos.Rows(0)("DataHoraInicio")))
+        Assert.Equal({"2|30|22:00:00", "2|40|05:50:00", "3|50|14:00:00", "3|50|08:00:00", "4|70|08:00:00"},
+            Consultar(strBase, "SELECT NumeroEmpregado, OrdemTrabalho, time(DataHoraInicio) FROM PontoObras WHERE NumeroEmpregado > 1 ORDER BY NumeroEmpregado, DataHoraInicio"))
     End Sub
 
     <Fact>
