@@ -282,13 +282,16 @@ Partial Module Processamento
 
         Exit Function
 PmdError:
+        Dim Erro As Exception = Err.GetException()
         If Principal.MsgOk = 0 Then
-            ' When MsgOk is 0, no message box can be shown, so the error is only appended to
+            ' When MsgOk is 0, no message box can be shown, so the error is appended to
             ' ErrosWS.txt.
             GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Format(Now) & " CompensacaoMensalAnual(). " & Err.Description)
         Else
             MsgBox(Err.Description)
         End If
+        ' The error is passed on, so the caller does not read the 00:00 as a full compensation.
+        Throw Erro
 
     End Function
 

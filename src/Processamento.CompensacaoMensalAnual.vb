@@ -6,7 +6,7 @@ Partial Module Processamento
     ''' <summary>
     ''' Offsets absence hours (dtHorasFalta) against the employee's unvalidated, unjustified
     ''' overtime of one CodigoExtra. It returns the overtime total only when that total is short.
-    ''' Otherwise, and after an error, it returns the default Date.
+    ''' Otherwise it returns the default Date. An error is logged and passed on to the caller.
     ''' </summary>
     Public Function CompensacaoMensalAnual(ByVal lngNumeroEmpregado As Long _
                                      , ByVal dtInicioFalta As Date _
@@ -199,12 +199,15 @@ Fim:
         Exit Function
 
 TrataErro:
+        Dim Erro As Exception = Err.GetException()
         If (MsgOk = 0) Then
             GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now & " CompensacaoMensalAnual(). ")
         Else
             MsgBox(Err.Description)
         End If
-        Resume Fim
+        ' The error is passed on, so the caller does not read the default Date as a full
+        ' compensation.
+        Throw Erro
 
     End Function
 
