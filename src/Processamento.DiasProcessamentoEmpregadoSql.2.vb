@@ -300,11 +300,11 @@ ExitHere:
 TrataErro:
 
         ' Only errors 3022 and 3146 resume at the next statement, so the run carries on past them.
-        ' Any other error resets Lock to 0, calls AnulaRegistoComputador and then jumps to
-        ' ExitHere.
+        ' Any other error is shown (MsgOk 2) or written to ErrosWS.txt, resets Lock to 0, calls
+        ' AnulaRegistoComputador and then jumps to ExitHere.
         If Err.Number = 3022 Or Err.Number = 3146 Then Resume Next
 
-        If MsgOk = 2 Then MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, vbCritical, "Erro")
+        If MsgOk = 2 Then MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, vbCritical, "Erro") Else FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " DiasProcessamentoEmpregadoSql() " & Err.Description)
         FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & Aplicacao & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador() & "'")
         Funcoes.AnulaRegistoComputador(Aplicacao)
         Resume ExitHere

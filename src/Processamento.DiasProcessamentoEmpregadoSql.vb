@@ -198,8 +198,12 @@ ErrorHandler:
         If Err.Number = 3022 Or Err.Number = 3146 Then 'chave duplicada
             Resume Next
         End If
+        ' Without message boxes the error goes to ErrosWS.txt, so a stopped run is not taken for
+        ' a finished one.
         If MsgOk = 2 Then
             MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, MsgBoxStyle.Critical, "Erro")
+        Else
+            FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " DiasProcessamentoEmpregadoSql() " & Err.Description)
         End If
         Call FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", _
                               "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & AplicacaoWs & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & FuncoesWeb.NomeComputador & "'")
