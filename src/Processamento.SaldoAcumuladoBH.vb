@@ -6,8 +6,8 @@ Partial Module Processamento
 
     ''' <summary>
     ''' Carries the bank-hour balance forward month by month for employees with processed days in
-    ''' the range. The return value is always an empty string, whether the loop finishes or an error
-    ''' jumps to TrataErro.
+    ''' the range. The return value is an empty string when the loop finishes and the error's
+    ''' description when an error jumps to TrataErro.
     ''' </summary>
     Public Function SaldoAcumuladoBH(ByVal lngNumeroEmpregadoIni As Long, ByVal lngNumeroEmpregadoFim As Long, ByVal dtDataIni As Date, ByVal dtDataFim As Date) As String
 
@@ -264,6 +264,14 @@ Partial Module Processamento
         Return sResultado
 
 TrataErro:
+        ' A run stopped by an error returns the error's description instead of "", and the error
+        ' goes to ErrosWS.txt (MsgOk 0) or to a message box.
+        sResultado = Err.Description
+        If MsgOk = 0 Then
+            LordaVex.FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " SaldoAcumuladoBH() " & Err.Description)
+        Else
+            MsgBox(Err.Description)
+        End If
         Return sResultado
 
     End Function
