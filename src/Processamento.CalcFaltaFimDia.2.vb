@@ -49,8 +49,8 @@ Partial Module Processamento
                 'eventos
                 strQryEventos = "SELECT HorasEmpregado.NumeroEmpregado, HorasEmpregado.Data, " &
                     "HorasEmpregado.DataInicio, HorasEmpregado.DataFim, HorasEmpregado.Horas, HorasEmpregado.CodigoFalta, " &
-                    "DateAdd(""Minute"", DatePart(""Minute"", HorariosPeriodos.DiaFim), DateAdd(""Hour"", " &
-                    "DatePart(""Hour"", HorariosPeriodos.DiaFim), DateAdd(""D"", HorariosPeriodos.DiaFim, " &
+                    "DateAdd(""Minute"", DatePart(""Minute"", HorariosPeriodos.HoraFim), DateAdd(""Hour"", " &
+                    "DatePart(""Hour"", HorariosPeriodos.HoraFim), DateAdd(""D"", HorariosPeriodos.DiaFim, " &
                     "DiasProcEmpregado.Inicio))) AS " &
                     "HorarioSaida, FlexFim AS Flexibilidade, Descanso, TipoHoras, " &
                     "Horarios.TipoCompensacao From HorasEmpregado, HorariosPeriodos, HorariosTiposPeriodos, Horarios, " &
