@@ -93,6 +93,7 @@ Partial Module Processamento
                 ' event is not reused.
                 intCodigoFalta = 0
                 bCompensaHoras = False
+                bVerifExtras = False
                 intCodigoFaltaMensal = 0
                 dtHorasFaltaMes = CDate("00:00")
                 dtMaxFaltaMensal = CDate("00:00")

@@ -68,6 +68,7 @@ Partial Module Processamento
                 'entretato vai limpando as variáveis e fazendo todas as combinações das fixas para atribuir os códigos de atraso
                 CodigoFalta = 0
                 TemFaltaValida = False
+                temFalta = False
                 Indice = 0
                 MinToleranciaAux = #12:00:00 AM#
                 ' Indice is the absence code whose monthly total limits this rule: AposCodigoFalta

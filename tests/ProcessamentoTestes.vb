@@ -148,17 +148,18 @@ Public Class ProcessamentoTestes
         Dim Dados As List(Of String) = Horario(d, {1, 2, 3, 4}, d)
         Dados.Add("UPDATE HorariosPeriodos SET CodigoFalta = 12 WHERE TipoPeriodo = 1")
         Dados.Add("UPDATE Horarios SET AtrasosGrupo = 1")
-        Dados.Add("INSERT INTO Faltas (CodigoFalta, Descricao, TipoFalta) VALUES (12, 'Falta ao dia', 1), (13, 'Atraso', 1), (14, 'Saída antecipada', 1)")
-        Dados.Add("INSERT INTO Atrasos (Grupo, CodigoFalta, Activo, Periodo, Tipo, AtrasoDe, AtrasoAte) VALUES (1, 13, -1, 0, 0, " & Zero & ", '1899-12-30 00:30:00'), (1, 14, -1, 3, 0, " & Zero & ", '1899-12-30 00:30:00')")
+        Dados.Add("INSERT INTO Faltas (CodigoFalta, Descricao, TipoFalta) VALUES (12, 'Falta ao dia', 1), (13, 'Atraso', 1), (14, 'Saída antecipada', 1), (15, 'Saída com crédito', 1)")
+        Dados.Add("INSERT INTO Atrasos (Grupo, CodigoFalta, Activo, Periodo, Tipo, AtrasoDe, AtrasoAte) VALUES (1, 13, -1, 0, 0, " & Zero & ", '1899-12-30 00:30:00'), (1, 14, -1, 3, 0, " & Zero & ", '1899-12-30 00:30:00'), (1, 15, -1, 3, 1, " & Zero & ", '1899-12-30 02:00:00')")
         Dados.Add(Picagens(1, d, "09:00", "13:00", "14:00", "23:00"))
         Dados.Add(Picagens(2, d, "09:20", "13:00", "14:00", "18:00"))
-        Dados.Add(Picagens(4, d, "09:00", "13:00", "14:00", "17:45"))
+        Dados.Add(Picagens(4, d, "09:00", "12:00", "14:00", "17:45"))
         Dim strBase As String = NovaBaseDados(strPasta, Dados.ToArray())
 
         Dim s As String = Format(d, "yyyy-MM-dd")
         ' Extras pelo escalão de cada período; o atraso de 20 minutos com o código da regra de atrasos;
         ' o dia inteiro em falta com o código do período do horário; a saída 15 minutos antes do fim do
-        ' dia com o código da regra de fim de dia.
+        ' dia com o código da regra de fim de dia; a regra de tipo 1 sem crédito não dá código à hora em
+        ' falta antes do almoço.
         Assert.Equal({
             "1|0|" & s & "|00:00:00|00:00:00|13:00:00||",
             "1|2|" & s & "|18:00:00|22:00:00|04:00:00||1",
@@ -167,7 +168,8 @@ Public Class ProcessamentoTestes
             "2|1|" & s & "|09:00:00|09:20:00|00:20:00|13|",
             "3|0|" & s & "|00:00:00|00:00:00|00:00:00||",
             "3|1|" & s & "|14:00:00|18:00:00|08:00:00|12|",
-            "4|0|" & s & "|00:00:00|00:00:00|07:45:00||",
+            "4|0|" & s & "|00:00:00|00:00:00|06:45:00||",
+            "4|1|" & s & "|12:00:00|13:00:00|01:00:00|11|",
             "4|1|" & s & "|17:45:00|18:00:00|00:15:00|14|"},
             Processar(strPasta, strBase))
     End Sub
