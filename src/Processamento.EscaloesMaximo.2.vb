@@ -202,7 +202,7 @@ Erro:
             sSql = sSql & " AND HorasEmpregado.Data <= " & sqlDelim & Format(dtDataFim, "yyyy-MM-dd") & sqlDelim
             sSql = sSql & " ORDER BY HorasEmpregado.NumeroEmpregado, HorasEmpregado.DataInicio"
             TabHoras = FastExecReader(sSql)
-            If TabEsc.Rows.Count > 1 Then
+            If TabEsc.Rows.Count >= 1 Then
                 Escalao = TabEsc.Rows(0)("Escalao")
                 GrupoAux = TabEsc.Rows(0)("Grupo")
             Else

@@ -251,7 +251,7 @@ escaloesMaximoMes_Error:
                 " ORDER BY HorasEmpregado.NumeroEmpregado, HorasEmpregado.DataInicio"
             DtTHorasEscalao = LordaVex.DAL.OLEDB.LigacaoFastOLEDB.FastExecReader(DtTSQL)
 
-            If DtTEscaloes.Rows.Count > 1 Then
+            If DtTEscaloes.Rows.Count >= 1 Then
                 'actualiza a tabela Horas
                 EscalaoINT = CInt(DtTEscaloes.Rows(0)("Escalao"))
                 GrupoFixo = CInt(DtTEscaloes.Rows(0)("Grupo"))
