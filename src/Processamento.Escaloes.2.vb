@@ -195,7 +195,7 @@ Partial Module Processamento
                         LigacaoFastOLEDB.FastExecNonQuery(sql)
                     Else
 
-                        If ctc = False And y > 0 And Format(dtFoneFimEfectivo, "HH:mm") = Format(dtInevitavel, "HH:mm") And Hour(inicioTroca) <> Hour(CDate(rsDadosHE.Rows(y2).Item("DataInicio"))) And dtRegistoExiste = #12:00:00 AM# And rsDadosHE.Rows(y2).Item("CodigoExtra") = intEscalao Then
+                        If ctc = False And y > 0 And Format(dtFoneFimEfectivo, "HH:mm") = Format(dtInevitavel, "HH:mm") And Hour(inicioTroca) <> Hour(CDate(rsDadosHE.Rows(y2).Item("DataInicio"))) And dtRegistoExiste = #12:00:00 AM# And rsDadosHE.Rows(y2).Item("CodigoExtra") <> intEscalao Then
 
                             sql = "Update HorasEmpregado Set CodigoExtra=" & intEscalao & " Where HorasEmpregado.TipoHora = " & rsDadosHE.Rows(y2).Item("TipoHora") & " And HorasEmpregado.NumeroEmpregado = " & lngNumeroEmpregado & " And HorasEmpregado.DataInicio = " & chavedata & Format(rsDadosHE.Rows(y2).Item("DataInicio"), "yyyy-MM-dd HH:mm:ss") & chavedata
                             LigacaoFastOLEDB.FastExecNonQuery(sql)

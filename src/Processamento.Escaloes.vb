@@ -240,7 +240,7 @@ Partial Module Processamento
                     LigacaoFastOLEDB.FastExecNonQuery(StrSql)
                 Else
                     If (Not limpaHora) And i > 0 And CStr(Format(HoraInicio, "HH:mm")) = CStr(Format(dtsaldo, "HH:mm")) _
-                      And Hour(IncMin) <> Hour(CDate(rsHoras.Rows(varContador1)("DataInicio"))) And DataLimite = Nothing And rsHoras.Rows(varContador1)("CodigoExtra") = GrupoEscaloes Then
+                      And Hour(IncMin) <> Hour(CDate(rsHoras.Rows(varContador1)("DataInicio"))) And DataLimite = Nothing And rsHoras.Rows(varContador1)("CodigoExtra") <> GrupoEscaloes Then
 
                         StrSql = "Update HorasEmpregado Set CodigoExtra=" & GrupoEscaloes & _
                                " Where HorasEmpregado.TipoHora = " & rsHoras.Rows(varContador1)("TipoHora") & _

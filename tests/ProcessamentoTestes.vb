@@ -172,6 +172,22 @@ Public Class ProcessamentoTestes
             "4|1|" & s & "|12:00:00|13:00:00|01:00:00|11|",
             "4|1|" & s & "|17:45:00|18:00:00|00:15:00|14|"},
             Processar(strPasta, strBase))
+
+        ' Escalões do grupo 1 até 01:00, 01:20 e 05:00 de extra: cada extra passa ao escalão seguinte
+        ' no limite, também a das 22:00, que começa já depois de 01:20.
+        strPasta = NovaPasta()
+        Dados = Horario(d, {1}, d)
+        Dados.Add("INSERT INTO EspecialidadesEscaloes (Escalao, LimiteInferiorTempoExtra) VALUES (3, " & Zero & ")")
+        Dados.Add("UPDATE EspecialidadesEscaloes SET Grupo = 1, NumeroHorasEscalao = CASE Escalao WHEN 1 THEN '1899-12-30 01:00:00' WHEN 2 THEN '1899-12-30 01:20:00' ELSE '1899-12-30 05:00:00' END")
+        Dados.Add(Picagens(1, d, "09:00", "13:00", "14:00", "23:40"))
+        strBase = NovaBaseDados(strPasta, Dados.ToArray())
+        Assert.Equal({
+            "1|0|" & s & "|00:00:00|00:00:00|13:40:00||",
+            "1|2|" & s & "|18:00:00|19:00:00|01:00:00||1",
+            "1|2|" & s & "|19:00:00|19:20:00|00:20:00||2",
+            "1|2|" & s & "|19:20:00|22:00:00|02:40:00||3",
+            "1|2|" & s & "|22:00:00|23:40:00|01:40:00||3"},
+            Processar(strPasta, strBase))
     End Sub
 
     <Fact>
