@@ -110,8 +110,9 @@ Partial Module Processamento
                     tbFaltas.Clear()
 
                     ' With no matching rule Date.MinValue comes back, which equals #12:00:00 AM#,
-                    ' so the credit check below is skipped.
-                    MinToleranciaAux = LordaVex.FuncoesWeb.LerCampoTabela("Atrasos", "Grupo=" & tbAtrasos.Rows(i)("Grupo") & " And CreditoMensal", "CodigoFalta=" & Str(Indice), Date.MinValue)
+                    ' so the credit check below is skipped. Rules read without a Grupo column (the
+                    ' second pass) take the credit by code alone.
+                    MinToleranciaAux = LordaVex.FuncoesWeb.LerCampoTabela("Atrasos", "CreditoMensal", "CodigoFalta=" & Str(Indice) & If(tbAtrasos.Columns.Contains("Grupo"), " And Grupo=" & tbAtrasos.Rows(i)("Grupo"), ""), Date.MinValue)
                 End If
 
                 ' DiaFim  tambem preencheu a falta

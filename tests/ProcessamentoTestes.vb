@@ -188,6 +188,19 @@ Public Class ProcessamentoTestes
             "1|2|" & s & "|19:20:00|22:00:00|02:40:00||3",
             "1|2|" & s & "|22:00:00|23:40:00|01:40:00||3"},
             Processar(strPasta, strBase))
+
+        ' Regra de fim de dia de tipo 1 com crédito mensal de 3 horas: a hora em falta cabe no crédito.
+        strPasta = NovaPasta()
+        Dados = Horario(d, {5}, d)
+        Dados.Add("UPDATE Horarios SET AtrasosGrupo = 1")
+        Dados.Add("INSERT INTO Faltas (CodigoFalta, Descricao, TipoFalta) VALUES (15, 'Saída com crédito', 1)")
+        Dados.Add("INSERT INTO Atrasos (Grupo, CodigoFalta, Activo, Periodo, Tipo, AtrasoDe, AtrasoAte, CreditoMensal) VALUES (1, 15, -1, 3, 1, " & Zero & ", '1899-12-30 02:00:00', '1899-12-30 03:00:00')")
+        Dados.Add(Picagens(5, d, "09:00", "13:00", "14:00", "17:00"))
+        strBase = NovaBaseDados(strPasta, Dados.ToArray())
+        Assert.Equal({
+            "5|0|" & s & "|00:00:00|00:00:00|07:00:00||",
+            "5|1|" & s & "|17:00:00|18:00:00|01:00:00|15|"},
+            Processar(strPasta, strBase))
     End Sub
 
     <Fact>
