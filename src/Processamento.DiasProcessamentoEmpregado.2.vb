@@ -302,6 +302,8 @@ ErrTrataSql:
 
         If MsgOk = 2 Then
             MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, MsgBoxStyle.Critical, "Erro")
+        Else
+            FuncoesWeb.GravaLinha(DirectoriaAplicacao & "\ErrosWS.txt", Now & " DiasProcessamentoEmpregado() " & Err.Description)
         End If
 
         If NomeComputador <> "" Then

@@ -225,7 +225,7 @@ TrataErro:
         If Err.Number = 3022 Or Err.Number = 3146 Then
             Resume Next
         End If
-        If Principal.MsgOk = 2 Then MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, vbCritical, "Erro")
+        If Principal.MsgOk = 2 Then MsgBox("Erro imprevisto em (DiasProcessamentoEmpregado): " & Err.Description, vbCritical, "Erro") Else LordaVex.FuncoesWeb.GravaLinha(Principal.DirectoriaAplicacao & "\ErrosWS.txt", Now & " DiasProcessamentoEmpregado() " & Err.Description)
         LordaVex.FuncoesWeb.AlteraCampoTabela("sisUtilizadoresLogon", "Lock", 0, "sisUtilizadoresLogon.Aplicacao='" & strNomeRotina & "' And sisUtilizadoresLogon.NumeroEmpregado=" & Str(Principal.lngUtilizadorActual) & " And sisUtilizadoresLogon.NomeComputador='" & LordaVex.FuncoesWeb.NomeComputador & "'")
         Call Funcoes.AnulaRegistoComputador(strNomeRotina)
         Resume Fim
