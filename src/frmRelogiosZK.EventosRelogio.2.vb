@@ -169,7 +169,7 @@ Private Sub CZKEM1_OnAttTransactionEx(ByVal EnrollNumber As String, ByVal IsInVa
                     WorkCodeFim = Val(VectorUser(2))
                 End If
             End With
-            If strUltimaRecolha <> "" Then
+            If Replace(strUltimaRecolha, ";", "") <> "" Then
                 dtDataUltimaRecolha = FuncoesWeb.StrTran(strUltimaRecolha, ";", "", 0, 0)
             End If
             ' ErrFind is set only when the lookup completed. It picks the longer display format

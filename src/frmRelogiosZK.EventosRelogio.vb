@@ -51,7 +51,7 @@ Partial Public Class frmRelogiosZK
                     strPalavraPasse = Encriptar(strPalavraPasse)
                 End If
                 pegaDataUltimaRecolha = objWSCronos.LerCamposTabela("sisConfiguracaoGeral", "DataUltimaRecolha", "Codigo=1")
-                If pegaDataUltimaRecolha <> "" Then
+                If Replace(pegaDataUltimaRecolha, ";", "") <> "" Then
                     dtDataUltimaRecolha = CDate(StrTran(pegaDataUltimaRecolha, ";", "", 0, 0))
                 End If
                 Dim strObra As String = objWSCronos.LerCamposTabela("SisConfiguracaoGeral", "Aplicacao,NumeroCartaoObrasInicio,NumeroCartaoObrasFim", "Codigo=1")

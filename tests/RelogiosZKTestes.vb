@@ -185,7 +185,7 @@ Public Class RelogiosZKTestes
         Assert.Equal("5|2|3|1", Consultar(strBase, "SELECT NumeroEmpregado, TipoRefeicao, Refeicao, Relogio FROM RefeicoesUtente")(0))
 
         ' Com o serviço web e o módulo de obras, o código de trabalho na gama dos cartões de obra vai para PontoObras.
-        Consultar(strBase, "UPDATE sisConfiguracaoGeral SET DataUltimaRecolha = '2026-01-01', Aplicacao = 'Cronos Obras', NumeroCartaoObrasInicio = 100, NumeroCartaoObrasFim = 199")
+        Consultar(strBase, "UPDATE sisConfiguracaoGeral SET Aplicacao = 'Cronos Obras', NumeroCartaoObrasInicio = 100, NumeroCartaoObrasFim = 199")
         File.Delete(Path.Combine(strPasta, "Online"))
         Dim Servico As Process = Nothing
         Dim strCronosWeb As String = IniciarServico(strBase, Servico)
