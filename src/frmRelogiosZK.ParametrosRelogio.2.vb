@@ -806,13 +806,14 @@ errLocal:
 
       If iniciarComunicacaoRelogioZK(strEndereco, Num_Relogio, intBaud_Rate) Then
          bolResultado = 1
+         CZKEM1.GetUserInfo(Num_Relogio, lngNumeroEmpregado, "", strData, lngContador, bolResultado)
 
          ' The card number is staged in the SDK first and stored by the SetUserInfo call that
          ' follows, so these two calls must stay in this order.
          CZKEM1.SetStrCardNumber(strCartao)
 
-         ' This writes an empty password and privilege 0, because lngContador is never assigned.
-         ' The user is enabled only while this form is enabled.
+         ' The user keeps the password and privilege it has on the device (empty and 0 for a new
+         ' user). It is enabled only while this form is enabled.
          inserirCartaoZK = CZKEM1.SetUserInfo(Num_Relogio, lngNumeroEmpregado, strNomeEmpregado, strData, lngContador, Me.Enabled)
       End If
    End Function

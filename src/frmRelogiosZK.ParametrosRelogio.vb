@@ -587,11 +587,13 @@ ErrorHandler:
 
         If iniciarComunicacaoRelogioZK(strEndereco, Num_Relogio, intBaud_Rate) Then
 
+            ' The user keeps the password and privilege it has on the device.
+            CZKEM1.GetUserInfo(Num_Relogio, lngNumeroEmpregado, "", strPass, strCategorias, Enable)
             Enable = True
 
             CZKEM1.SetStrCardNumber(strCartao)
 
-            Result = CZKEM1.SetUserInfo(Num_Relogio, lngNumeroEmpregado, strNomeEmpregado, strPass, strCategorias, Enabled)
+            Result = CZKEM1.SetUserInfo(Num_Relogio, lngNumeroEmpregado, strNomeEmpregado, strPass, strCategorias, Enable)
         End If
 
 
