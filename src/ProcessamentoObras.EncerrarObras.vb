@@ -341,7 +341,7 @@ Partial Module ProcessamentoObras
                             ' so a next row with the same start on another job stays.
                             sSql = "Delete From PontoObras Where PontoObras.NumeroEmpregado=" & rs.Rows(i).Item("NumeroEmpregado") & " And PontoObras.DataHoraInicio='" & Format(rs.Rows(i).Item("DataHoraInicio"), "yyyy-MM-dd HH:mm:ss") & "'" & _
                                 " And PontoObras.Emissor=" & rs.Rows(i).Item("Emissor") & " And PontoObras.OrdemTrabalho=" & rs.Rows(i).Item("OrdemTrabalho") & " And PontoObras.Oficina" & IIf(IsDBNull(rs.Rows(i).Item("Oficina")), " Is Null", "='" & Replace(rs.Rows(i).Item("Oficina") & "", "'", "''") & "'") & _
-                                " And PontoObras.Fase=" & rs.Rows(i).Item("Fase") & " And PontoObras.CodigoExtra=" & rs.Rows(i).Item("CodigoExtra")
+                                " And PontoObras.Fase" & IIf(IsDBNull(rs.Rows(i).Item("Fase")), " Is Null", "=" & rs.Rows(i).Item("Fase")) & " And PontoObras.CodigoExtra=" & rs.Rows(i).Item("CodigoExtra")
                             lResult = LigacaoFastOLEDB.FastExecNonQuery(sSql)
                             i = i + 1
 
