@@ -640,9 +640,8 @@ Exit Function
 
                If CZKEM1.SSR_GetWorkCode(lngNumeroOT, strOT) Then
 
-                  ' Lines are written as "number,code" with a comma, while the send and delete
-                  ' routines split lines on a semicolon.
-                  strLinha = lngNumeroOT & "," & strOT
+                  ' Lines are written as "number;code", the format the send and delete routines read.
+                  strLinha = lngNumeroOT & ";" & strOT
                   GravaLinha(FicheiroTXT, strLinha)
                   LerOTsRelogioZK += 1
                Else

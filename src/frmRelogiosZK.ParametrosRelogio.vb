@@ -431,12 +431,11 @@ ErrorHandler:
         If FicheiroTXT <> "" Then
 
             ' Reads work-code indexes from 1 upward, one SDK call each, and stops at the first
-            ' index that does not answer. Lines are written comma-separated, but
-            ' EnviarOTsRelogioZK and EliminarOTsRelogioZK split on ';', so this output cannot be
-            ' read back by them as it is.
+            ' index that does not answer. Lines are written as "index;code", the format
+            ' EnviarOTsRelogioZK and EliminarOTsRelogioZK read back.
             For i = 1 To 99999999
                 If CZKEM1.SSR_GetWorkCode(i, CodigoOT) Then
-                    GravaLinha(FicheiroTXT, i & "," & CodigoOT)
+                    GravaLinha(FicheiroTXT, i & ";" & CodigoOT)
                     NumeroOTs = NumeroOTs + 1
                 Else
                     Exit For
